@@ -219,7 +219,7 @@ Public Class cSimpleTCPClient
     Public Function GetPacket(ByVal iTimeOutSecs As Integer, ByVal bStartMarker As Byte, ByVal bEndMarker As Byte) As cGetPacketResult
         Dim objReply As New cGetPacketResult
         Dim lRecv As Integer
-        Dim objTimer As New cWaitTimer(0)
+        Dim objTimer As New EposDatabase.cTimer(0)
         Dim lTotalRecv As Long = 0
         ' New Byte(1024) holds 1025 bytes, the most a single Receive here can return.
         Dim arrWork() As Byte = New Byte(1024) {}

@@ -412,7 +412,7 @@ Public Class cSimpleTCPSession
         tcpResult.StartMarker = m_iStartMarker
         tcpResult.Encoding = m_eEncoding
         Dim lDataRead As Integer
-        Dim timer As New cWaitTimer(0)
+        Dim timer As New EposDatabase.cTimer(0)
         Dim lTotalBytesRead As Long = 0
 
 

@@ -30,7 +30,7 @@ Partial Public Class cTCPClient2
         ' FORMAT = clerkid,transguid
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetTrackForUpdate, objCurrentClerk.ClerkID & ChrW(31) & szTransGUID & ChrW(31), 10)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             ' Field 0 is the master's result code. Anything other than 1 to 4 falls to Case Else.
             Select Case cUtilities.StringToInt(objReply(0))
@@ -131,7 +131,7 @@ Partial Public Class cTCPClient2
                 ' Send the file request
                 If SendData(String.Empty) = True Then
                     objReply = GetReply(objStream, lReplyFileSize, RECIEVE_TIMEOUT_SECONDS)
-                    If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+                    If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                         bOK = True
                     Else
                         bOK = False
@@ -205,7 +205,7 @@ Partial Public Class cTCPClient2
         ' This request joins its fields with a comma rather than ChrW(31).
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SetTrackOwner, objTrackRec.m_szFileName & "," & iNewOwner, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' Only "1" counts as success. Any other value means field 1 tells the caller who holds
             ' the track.
             If objReply(0) = "1" Then
@@ -259,7 +259,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.ResetWastage, szIDS, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status <> cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status <> cTCPDataBuffer2.enumStatusTypes.OK Then
             ' Only failure is reported here. Reply data is not read.
             objret.m_bError = True
             objret.m_szError = objReply.ErrorMessage
@@ -277,7 +277,7 @@ Partial Public Class cTCPClient2
         Dim objReply As cTCPDataBuffer2
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetWastageBook, String.Empty, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 Dim iRecNo As Integer
                 For x As Integer = 0 To objReply.DataArray.Length - 1
@@ -313,7 +313,7 @@ Partial Public Class cTCPClient2
 
         ' Only failure is reported here. Reply data is ignored, and m_bError is not cleared on
         ' success.
-        If objReply.Status <> cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status <> cTCPDataBuffer2.enumStatusTypes.OK Then
             objrec.m_bError = True
             objrec.m_szError = objReply.ErrorMessage
         End If
@@ -329,7 +329,7 @@ Partial Public Class cTCPClient2
         objReply = InitJob(cTCPServer2.IRCJobTypes.UpdateInStoreOrder, objInStoreOrderRec.TrackInfoReply, RECIEVE_TIMEOUT_SECONDS)
 
         ' As in UpdateKioskOrder, only a failed status changes objrec.
-        If objReply.Status <> cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status <> cTCPDataBuffer2.enumStatusTypes.OK Then
             objrec.m_bError = True
             objrec.m_szError = objReply.ErrorMessage
         End If
@@ -344,7 +344,7 @@ Partial Public Class cTCPClient2
         Dim objReply As cTCPDataBuffer2
         objReply = InitJob(cTCPServer2.IRCJobTypes.UpdateWaitingList, objWaitListRec.TrackInfoReply, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
 
                 ' Only a value of 1 sets m_bDeleted. Any other value leaves the flag as it was and
@@ -370,7 +370,7 @@ Partial Public Class cTCPClient2
         ' The status enum is sent as its underlying number after the GUID.
         objReply = InitJob(cTCPServer2.IRCJobTypes.UpdateSMSStatus, szGUID & ChrW(31) & eStatus, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 ' As in UpdateWaitingList, 1 means the entry was removed.
                 If objReply.GetDataArrayValue(0) = 1 Then ' DELETED
@@ -393,7 +393,7 @@ Partial Public Class cTCPClient2
         Dim objReply As cTCPDataBuffer2
         objReply = InitJob(cTCPServer2.IRCJobTypes.RemoveWaitingList, szGuid, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
 
                 ' As in UpdateWaitingList, 1 means the entry was removed, and any other value
@@ -421,7 +421,7 @@ Partial Public Class cTCPClient2
 
         objreply = InitJob(cTCPServer2.IRCJobTypes.GetRandomCodes, szDat, RECIEVE_TIMEOUT_SECONDS)
 
-        If objreply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objreply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If objreply.DataArray Is Nothing = False Then
 
@@ -485,7 +485,7 @@ Partial Public Class cTCPClient2
 
         objreply = InitJob(cTCPServer2.IRCJobTypes.ResetRandomCodes, szDat, RECIEVE_TIMEOUT_SECONDS)
 
-        If objreply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objreply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' FORMAT , STATUS, (SUCC) MSG
             If objreply(0) = "0" Then
                 objret.m_bError = True
@@ -509,7 +509,7 @@ Partial Public Class cTCPClient2
 
         cLog.Log(m_szAppPath, cLog.eLogType.TCPClientDebug, "In DeductStockQtyAdvanced")
         Dim objreply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.DeductStockQtyAdvanced, objData.TCPSendString, RECIEVE_TIMEOUT_SECONDS)
-        If objreply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objreply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' Records are separated by ChrW(3). Splitting an empty reply still yields one empty
             ' line, so one decoded record is added even when there is no data.
             Dim arrLines() As String = objreply.DataString.Split(ChrW(3))
@@ -534,7 +534,7 @@ Partial Public Class cTCPClient2
         Dim alRet As New ArrayList
         cLog.Log(m_szAppPath, cLog.eLogType.TCPClientDebug, "In SetAdvancedPLUStockQty")
         Dim objreply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SetAdvancedPLUStockQty, objData.TCPSendString, RECIEVE_TIMEOUT_SECONDS)
-        If objreply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objreply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             ' The format is the same as in DeductStockQtyAdvanced: ChrW(3) between records, and at
             ' least one record is always returned.
@@ -561,7 +561,7 @@ Partial Public Class cTCPClient2
         ' ChrW(31). The master relies on field order, not on a formatted date string.
         Dim objreply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.GetAdvancedPLUStockOpeningBalances, dtBusDate.Day & ChrW(31) & dtBusDate.Month & ChrW(31) & dtBusDate.Year, RECIEVE_TIMEOUT_SECONDS)
 
-        If objreply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objreply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             objret.DecodeTcpSendString(objreply.DataString)
         Else
             objret.m_bError = True
@@ -579,7 +579,7 @@ Partial Public Class cTCPClient2
         ' opening-balances request.
         Dim objreply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.GetAdvancedPLUStockQty, lPluNo.ToString & ChrW(31) & dtBusDate.Day & ChrW(31) & dtBusDate.Month & ChrW(31) & dtBusDate.Year, RECIEVE_TIMEOUT_SECONDS)
 
-        If objreply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objreply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             objRet.DecodeTCPReplyData(objreply.DataString)
         Else
             objRet.m_bError = True
@@ -606,7 +606,7 @@ Partial Public Class cTCPClient2
                            lOffset.ToString & ChrW(31) & eLineType & ChrW(31) & eStatusCode & ChrW(31) & szOrderNo, _
                            RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 Dim iRecNo As Integer
                 For x As Integer = 0 To objReply.DataArray.Length - 1
@@ -640,7 +640,7 @@ Partial Public Class cTCPClient2
         ' The area number is sent as the only field.
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetWaitingList, iAreaNo.ToString, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 Dim iRecNo As Integer
                 For x As Integer = 0 To objReply.DataArray.Length - 1
@@ -670,7 +670,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.UpdatePlayLinkRecord, objRec.SendString, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If Not objReply.DataArray Is Nothing Then
                 ' "0" means the master refused the update, with its reason in field 1.
@@ -703,7 +703,7 @@ Partial Public Class cTCPClient2
         ' objRec was Nothing the new record's default status is sent.
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetPlayLinkCheckins, objRec.m_eStatus, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 Dim iRecNo As Integer
                 For x As Integer = 0 To objReply.DataArray.Length - 1
@@ -740,7 +740,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetKioskOrders, String.Empty, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 Dim iRecNo As Integer
                 For x As Integer = 0 To objReply.DataArray.Length - 1
@@ -773,7 +773,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetInStoreOrders, String.Empty, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eStatus.ReplyOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataArray Is Nothing = False Then
                 Dim iRecNo As Integer
                 For x As Integer = 0 To objReply.DataArray.Length - 1

@@ -178,7 +178,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.TAList, "", RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If Not objReply.DataArray Is Nothing Then
                 For iloop As Integer = 0 To objReply.DataArray.Length - 1
@@ -206,7 +206,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.ListFiles, szFolderFromRoot & Chr(2) & szMask, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If Not objReply.DataString Is Nothing Then
                 arrFiles = objReply.DataString.Split(Chr(2))
@@ -246,7 +246,7 @@ Partial Public Class cTCPClient2
                             bAdjustedOnly, _
                             90)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If Not objReply.DataArray Is Nothing Then
                 For iloop As Integer = 0 To objReply.DataArray.Length - 1
@@ -302,7 +302,7 @@ Partial Public Class cTCPClient2
                                     objNewTrack.Offset, _
                                     RECIEVE_TIMEOUT_SECONDS)
 
-                If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+                If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                     If objReply(0) = "1" Then
 
@@ -310,19 +310,19 @@ Partial Public Class cTCPClient2
 
                             objResultSend = GetReply(RECIEVE_TIMEOUT_SECONDS)
 
-                            If objResultSend.Status = cTCPDataBuffer2.eState.eNone Then
+                            If objResultSend.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                                 If objResultSend.DataString = "1" Then
                                     objResult.m_bError = False
                                     objResult.m_szError = String.Empty
                                 Else
                                     objResult.m_bError = True
-                                    objResult.m_szError = objReply(1)
+                                    objResult.m_szError = objResultSend(1)
                                 End If
 
                             Else
                                 objResult.m_bError = True
-                                objResult.m_szError = objReply.ErrorMessage
+                                objResult.m_szError = objResultSend.ErrorMessage
                             End If
 
                         Else
@@ -369,7 +369,7 @@ Partial Public Class cTCPClient2
                             eStatus, _
                             RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If Not objReply.DataArray Is Nothing Then
                 For iloop As Integer = 0 To objReply.DataArray.Length - 1
@@ -400,7 +400,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.DeleteClerkMessages, szData, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataString = "1" Then
                 bResult = True
             End If
@@ -427,7 +427,7 @@ Partial Public Class cTCPClient2
                                 RECIEVE_TIMEOUT_SECONDS)
         End If
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataString = "1" Then
                 bResult = True
             End If
@@ -449,7 +449,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.TrackCount, bLocal & "," & bBackup, RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             lResult = EposDatabase.cUtilities.StringToLong(objReply.DataString)
         End If
 
@@ -469,7 +469,7 @@ Partial Public Class cTCPClient2
                             eType, _
                             RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply.DataString = "1" Then
                 bResult = True
             End If
@@ -491,7 +491,7 @@ Partial Public Class cTCPClient2
                             lMaxNo, _
                             RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             lResult = EposDatabase.cUtilities.StringToLong(objReply.DataString)
         End If
 
@@ -508,7 +508,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.NextTabTableSequence, CStr(eTrackType), RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             lResult = EposDatabase.cUtilities.StringToLong(objReply.DataString)
         End If
 
@@ -524,7 +524,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.ResetBillNumbers, "", RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ResetBillNumbers = True
         End If
 
@@ -537,7 +537,7 @@ Partial Public Class cTCPClient2
 
         objReply = InitJob(cTCPServer2.IRCJobTypes.ResetTicketNumbers, "", RECIEVE_TIMEOUT_SECONDS)
 
-        If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ResetTicketNumbers = True
         End If
 
@@ -565,14 +565,14 @@ Partial Public Class cTCPClient2
                             EposDatabase.cUtilities.BoolToNumber(bLock), _
                             RECIEVE_TIMEOUT_SECONDS)
 
-            If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+            If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 If objReply(0) = "1" Then
 
                     objResult.m_lBytesExpected = objReply.GetDataArrayValue(2)
 
                     If SendData(String.Empty) = True Then
-                        If GetReply(objFS, objResult.m_lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.eState.eNone Then
+                        If GetReply(objFS, objResult.m_lBytesExpected, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             objResult.m_bError = False
                             objResult.m_szError = String.Empty
                         Else
@@ -629,7 +629,7 @@ Partial Public Class cTCPClient2
 
             objReply = InitJob(cTCPServer2.IRCJobTypes.GetPluStock, String.Empty, RECIEVE_TIMEOUT_SECONDS)
 
-            If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+            If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 Select Case objReply(0)
 
@@ -637,7 +637,7 @@ Partial Public Class cTCPClient2
 
                         lBytes = objReply.GetDataArrayValue(2)
                         If SendData(String.Empty) = True Then
-                            If GetReply(objFS, lBytes, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.eState.eNone Then
+                            If GetReply(objFS, lBytes, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 bResult = True
                             Else
                                 bResult = False
@@ -696,13 +696,13 @@ Partial Public Class cTCPClient2
 
             objReply = InitJob(cTCPServer2.IRCJobTypes.GetTrackFile, szFileName, RECIEVE_TIMEOUT_SECONDS)
 
-            If objReply.Status = cTCPDataBuffer2.eState.eNone Then
+            If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 If objReply(0) = "1" Then
 
                     lBytes = objReply.GetDataArrayValue(2)
                     If SendData(String.Empty) = True Then
-                        If GetReply(objFS, lBytes, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.eState.eNone Then
+                        If GetReply(objFS, lBytes, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             bResult = True
                         Else
                             bResult = False

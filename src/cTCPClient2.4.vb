@@ -34,7 +34,7 @@ Partial Public Class cTCPClient2
             ' The reply is a list of fields. Field 0 is "1" when the terminal has prepared the
             ' file, field 2 then holds its size in bytes, and field 1 holds the terminal's error
             ' text otherwise.
-            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 If thisPacket(0) = "1" Then
 
@@ -43,7 +43,7 @@ Partial Public Class cTCPClient2
                     ' The empty message comes after the size reply and before the file bytes are
                     ' read. GetReply then writes exactly lSize bytes into stream.
                     If SendData(String.Empty) Then
-                        If Me.GetReply(stream, lSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                        If Me.GetReply(stream, lSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             result.m_bError = False
                         Else
                             'Failed To Get Reply From Terminal
@@ -113,7 +113,7 @@ Partial Public Class cTCPClient2
             'SEND COMMAND TO GET TRACKING FILE
             thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.GetInStoreTrackFile, szFileName, RECIEVE_TIMEOUT_SECONDS)
 
-            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 If thisPacket(0) = "1" Then
 
@@ -122,7 +122,7 @@ Partial Public Class cTCPClient2
                     lSize = thisPacket.GetDataArrayValue(2)
 
                     If SendData(String.Empty) Then
-                        If Me.GetReply(stream, lSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                        If Me.GetReply(stream, lSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             result.m_bError = False
                         Else
                             'Failed To Get Reply From Terminal
@@ -173,7 +173,7 @@ Partial Public Class cTCPClient2
 
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.IsMasterTerminal, Nothing, RECIEVE_TIMEOUT_SECONDS)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If thisPacket.DataString = "1" Then
                 Return True
             End If
@@ -191,10 +191,10 @@ Partial Public Class cTCPClient2
 
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.InitThisTerminal, Nothing, RECIEVE_TIMEOUT_SECONDS)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
-            If thisPacket.DataString(0) <> "1" Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            If thisPacket(0) <> "1" Then
                 results.m_bError = True
-                results.m_szError = thisPacket.DataString(1)
+                results.m_szError = thisPacket(1)
             End If
         Else
             results.m_bError = True
@@ -214,7 +214,7 @@ Partial Public Class cTCPClient2
         ' instead of RECIEVE_TIMEOUT_SECONDS.
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.EditClerkLock, szFileName & "," & lClerkToLock, 10)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If thisPacket.DataString = "1" Then
                 Return True
             End If
@@ -242,7 +242,7 @@ Partial Public Class cTCPClient2
         ' field "Qty" and clerk 7 give "T1␟5␟Qty␟7".
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.EditTrackingRecord, szFileName & Chr(31) & szValue & Chr(31) & szField & Chr(31) & lClerk, 10)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If thisPacket.DataString = "1" Then
                 Return True
             End If
@@ -262,7 +262,7 @@ Partial Public Class cTCPClient2
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SetClerkStatus, lLocation & "," & lClerk & "," & bLoggedon, RECIEVE_TIMEOUT_SECONDS)
 
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             Return True
         End If
 
@@ -328,7 +328,7 @@ Partial Public Class cTCPClient2
                         Case cTCPServer2.IRCJobTypes.SetTableEnabledDisabled
 
                             thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SetTableEnabledDisabled, Me.m_eDoRunJob_szData, RECIEVE_TIMEOUT_SECONDS)
-                            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If thisPacket.DataString = "1" Then
                                 End If
                             End If
@@ -375,7 +375,7 @@ Partial Public Class cTCPClient2
 
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SetDateAndTime, szPacket, RECIEVE_TIMEOUT_SECONDS)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If thisPacket.DataString = "1" Then
                 Return True
             End If
@@ -411,7 +411,7 @@ Partial Public Class cTCPClient2
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendProgram, szFileNameOnly & "," & fs.Length, RECIEVE_TIMEOUT_SECONDS)
 
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If thisPacket.DataString = "1" Then
 
@@ -419,7 +419,7 @@ Partial Public Class cTCPClient2
 
                     finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
 
-                    If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                    If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                         If finalReply.DataString = "1" Then
                             bResult = True
                         End If
@@ -443,7 +443,7 @@ Partial Public Class cTCPClient2
 
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.DoPosUpgrade, String.Empty, RECIEVE_TIMEOUT_SECONDS)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             If thisPacket.DataString = "1" Then
 
@@ -483,7 +483,7 @@ Partial Public Class cTCPClient2
                 'SEND COMMAND TO RECEIVE CLERK MESSAGE FILE
                 thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendClerkMsgFile, szFileNameOnly & "," & fs.Length & "," & szDestSubFolder & "," & bOnlyCopyIfFileDoesNotExist _
                  & "," & lClerkID & "," & bHasRead & "," & bFromStockNet, RECIEVE_TIMEOUT_SECONDS)
-                If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                     ' "1" means the terminal is ready for the bytes. "2" means it already has the
                     ' file and chose to skip it, which counts as success. Any other reply returns
                     ' False.
@@ -491,7 +491,7 @@ Partial Public Class cTCPClient2
                         Case "1"
                             If Me.SendFileStream(fs, objProgBar) Then
                                 finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                                If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                     If finalReply.DataString = "1" Then
                                         bResult = True
                                     End If
@@ -548,14 +548,14 @@ Partial Public Class cTCPClient2
                 'SEND COMMAND TO RECEIVE FILE
                 thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendFile, szFileNameOnly & "," & fs.Length & "," & szDestSubFolder & "," & bOnlyCopyIfFileDoesNotExist, RECIEVE_TIMEOUT_SECONDS)
 
-                If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
-                    Select Case thisPacket.DataString
+                    Select Case thisPacket(0)
 
                         Case "1"
                             If Me.SendFileStream(fs, objProgBar) Then
                                 finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                                If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                     If finalReply.DataString = "1" Then
                                         bResult = True
                                         Call Me.UpdateControlText(lblMessage, szFileNameOnly & " Sent OK")
@@ -623,14 +623,14 @@ Partial Public Class cTCPClient2
             'SEND COMMAND TO RECEIVE FILE
             thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendFile, szFileNameOnly & "," & fs.Length & "," & szDestSubFolder & "," & bOnlyCopyIfFileDoesNotExist, RECIEVE_TIMEOUT_SECONDS)
 
-            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 Select Case thisPacket.DataString
 
                     Case "1"
                         If Me.SendFileStream(fs, objProgBar) Then
                             finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                            If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If finalReply.DataString = "1" Then
                                     bResult = True
                                 End If
@@ -660,7 +660,7 @@ Partial Public Class cTCPClient2
         'SEND COMMAND TO DELETE FILE
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.DeleteFile, szFileName & "," & szDestSubFolder, RECIEVE_TIMEOUT_SECONDS)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If thisPacket.DataString = "1" Then
                 bResult = True
             End If
@@ -691,13 +691,13 @@ Partial Public Class cTCPClient2
             'SEND COMMAND TO SEND BINS
             thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.GetProgramData, szData, iTimeOutSeconds)
 
-            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
                 If thisPacket(0) = "1" Then
                     lSize = thisPacket.GetDataArrayValue(2)
 
                     If Me.SendData(String.Empty) Then
-                        If Me.GetReply(stream, lSize, RECIEVE_TIMEOUT_SECONDS).Status <> cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                        If Me.GetReply(stream, lSize, RECIEVE_TIMEOUT_SECONDS).Status <> cTCPDataBuffer2.enumStatusTypes.OK Then
                             'Failed To Get Reply From Terminal
                             szFileName = String.Empty
                         End If
@@ -737,7 +737,7 @@ Partial Public Class cTCPClient2
         'SEND COMMAND TO DELETE THE IMAGES.
         thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.DeleteALLImages, CStr(CInt(EnumImageType)), RECIEVE_TIMEOUT_SECONDS)
 
-        If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+        If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If thisPacket.DataString = "1" Then
                 bResult = True
             End If
@@ -772,7 +772,7 @@ Partial Public Class cTCPClient2
                 szFileNameOnly = System.IO.Path.GetFileName(szFile)
                 ' The payload is type, name, length, for example "2,logo.bmp,5120".
                 thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendImage, lImageType & "," & szFileNameOnly & "," & lFileLength, RECIEVE_TIMEOUT_SECONDS)
-                If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                     ' Image replies are field lists, not a single value. Field 0 is "1" on
                     ' success, and field 1 carries the terminal's error text otherwise.
                     If thisPacket(0) = "1" Then
@@ -780,7 +780,7 @@ Partial Public Class cTCPClient2
                         ' progress display.
                         If Me.SendFileStream(stream, Nothing) Then
                             finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                            If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If finalReply(0) = "1" Then
                                     bResult = True
                                 Else
@@ -828,11 +828,11 @@ Partial Public Class cTCPClient2
             ' This uses the same payload and reply layout as SendSingleImage: type, name, length,
             ' with field 0 as the status.
             thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendImage, lImageType & "," & szFileNameOnly & "," & lFileLength, RECIEVE_TIMEOUT_SECONDS)
-            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 If thisPacket(0) = "1" Then
                     If Me.SendFileStream(stream, Nothing) Then
                         finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                        If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                        If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             If finalReply(0) = "1" Then
                                 bResult = True
                                 iTimeOutSeconds = 2000
@@ -886,13 +886,13 @@ Partial Public Class cTCPClient2
             lFileLength = stream.Length
             ' The theme command carries only the name and length, for example "blue.thm,20480".
             thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendTheme, szFileNameOnly & "," & lFileLength, RECIEVE_TIMEOUT_SECONDS)
-            If thisPacket.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+            If thisPacket.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 ' The reply to the theme command has field 0 "1" when the terminal is ready.
                 ' Otherwise field 1 holds its reason.
                 If thisPacket(0) = "1" Then
                     If Me.SendFileStream(stream, Nothing) Then
                         finalReply = Me.GetReply(RECIEVE_TIMEOUT_SECONDS)
-                        If finalReply.Status = cTCPDataBuffer2.cTCPDataBuffer.eTCPBufferStatus.OK Then
+                        If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             If finalReply(0) = "1" Then
                                 bResult = True
                                 iTimeOutSeconds = 2000

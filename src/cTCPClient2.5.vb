@@ -125,12 +125,12 @@ Partial Public Class cTCPClient2
                             ' for example <type>,logo.bmp,20480. The terminal must reply "1"
                             ' before the stream is sent.
                             objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.SendImage, lImageType & "," & szDescription & "," & lFileSize, RECIEVE_TIMEOUT_SECONDS)
-                            If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+                            If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If objDataBuffer(0) = "1" Then
 
                                     If SendFileStream(objFStream, Nothing) Then
                                         objReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                        If objReply.Status = cTCPServer2.ircResult.ircOK Then
+                                        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                             ' A reply of "1" means the terminal accepted the file.
                                             ' Otherwise field 1 carries its error text.
                                             If objReply(0) = "1" Then
@@ -239,12 +239,12 @@ Partial Public Class cTCPClient2
                             ' The type is sent as the numeric value of enBiometricTemplate,
                             ' matching what SendImages sends for that type.
                             objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.SendImage, CLng(EposDatabase.cImages.eImageType.enBiometricTemplate) & "," & szDescription & "," & lFileSize, RECIEVE_TIMEOUT_SECONDS)
-                            If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+                            If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If objDataBuffer(0) = "1" Then
 
                                     If SendFileStream(objFStream, Nothing) Then
                                         objReply = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                                        If objReply.Status = cTCPServer2.ircResult.ircOK Then
+                                        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                             If objReply(0) = "1" Then
                                                 bSent = True
                                                 UpdateControlText(lblMessage, szDescription & " Sent OK")
@@ -295,7 +295,7 @@ Partial Public Class cTCPClient2
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.enDebug, "In PendingSalesFilesCount iLoopTimes " & iLoopTimes)
 
         objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.PendingSalesFilesCount, iLoopTimes, RECIEVE_TIMEOUT_SECONDS)
-        If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+        If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' On ircOK the reply must be numeric text, or CLng throws.
             lCount = CLng(objDataBuffer.DataString)
         End If
@@ -449,7 +449,7 @@ Partial Public Class cTCPClient2
             ' The terminal replies with the list of file names it holds for this type. An empty
             ' list fetches nothing but still allows local files to be deleted.
             objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.GetImagesList, lImageType, RECIEVE_TIMEOUT_SECONDS)
-            If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+            If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 If objDataBuffer.DataArray IsNot Nothing Then
                     ' For Each reads DataArray once at the start, so reassigning objDataBuffer
                     ' inside the loop does not change the list being walked.
@@ -474,7 +474,7 @@ Partial Public Class cTCPClient2
                                 UpdateControlText(lblMessage, "Getting Image: " & szDescription)
 
                                 objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.GetImage, lImageType & "," & szDescription, RECIEVE_TIMEOUT_SECONDS)
-                                If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+                                If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                     If objDataBuffer.DataArray IsNot Nothing Then
                                         If objDataBuffer(0) = "1" Then
 
@@ -494,7 +494,7 @@ Partial Public Class cTCPClient2
                                                 ' The empty send comes after the header reply and
                                                 ' before lFileSize bytes are read into the stream.
                                                 If SendData(String.Empty) Then
-                                                    If GetReply(objFStream, lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPServer2.ircResult.ircOK Then
+                                                    If GetReply(objFStream, lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                                         bOK = True
                                                     Else
                                                         bOK = False
@@ -586,7 +586,7 @@ Partial Public Class cTCPClient2
 
         ' Chr(2) separates the file name from the folder, so commas may appear in either.
         objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.GetFile, szGetFileName & Chr(2) & szFolderFromEposRoot, RECIEVE_TIMEOUT_SECONDS)
-        If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+        If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objDataBuffer(0) = "1" Then
 
                 ' Field 2 of the reply is the size used to read the body into the stream.
@@ -595,7 +595,7 @@ Partial Public Class cTCPClient2
                 objFStream = EposDatabase.cUtilities.CreateFileStream(szLocalFile)
                 If objFStream IsNot Nothing Then
                     If SendData(String.Empty) Then
-                        If GetReply(objFStream, lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPServer2.ircResult.ircOK Then
+                        If GetReply(objFStream, lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             bOK = True
                         Else
                             bOK = False
@@ -611,6 +611,8 @@ Partial Public Class cTCPClient2
             Else
                 bOK = False
             End If
+        Else
+            bOK = False
         End If
         Return bOK
 
@@ -634,7 +636,7 @@ Partial Public Class cTCPClient2
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.enDebug, "In GetMasterTrackFile GetFileName " & szGetFileName & " LocalFile " & szLocalFile)
 
         objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.GetMasterTrackFile, szGetFileName, RECIEVE_TIMEOUT_SECONDS)
-        If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+        If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objDataBuffer(0) = "1" Then
 
                 lFileSize = objDataBuffer.GetDataArrayValue(2)
@@ -642,7 +644,7 @@ Partial Public Class cTCPClient2
                 objFStream = EposDatabase.cUtilities.CreateFileStream(szLocalFile)
                 If objFStream IsNot Nothing Then
                     If SendData(String.Empty) Then
-                        If GetReply(objFStream, lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPServer2.ircResult.ircOK Then
+                        If GetReply(objFStream, lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             bOK = True
                         Else
                             bOK = False
@@ -658,6 +660,8 @@ Partial Public Class cTCPClient2
             Else
                 bOK = False
             End If
+        Else
+            bOK = False
         End If
         Return bOK
 
@@ -705,7 +709,7 @@ Partial Public Class cTCPClient2
             ' paper flag and whole-packet flag. For example:
             ' COM1,9600,False,1024,<handshake>,<delay>,1,0.
             objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.OpenComPort, szPortName & "," & iBaudRate & "," & False & "," & iSendBufferLength & "," & CInt(eHandShake) & "," & CInt(iPrinterDelay) & "," & iDoPaperStatus & "," & iDoWholePacket, RECIEVE_TIMEOUT_SECONDS)
-            If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+            If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 iResult = EposDatabase.cUtilities.StringToInt(objDataBuffer(0))
 
                 If iResult <> 1 Then
@@ -787,7 +791,7 @@ Partial Public Class cTCPClient2
             ' The field order matches OpenComPort, so the terminal can parse both requests the
             ' same way.
             objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.OpenUSBPort, iPortNo & ",0," & False & "," & iSendBufferLength & "," & CInt(eHandShake) & "," & CInt(iPrinterDelay) & "," & iDoPaperStatus & "," & iDoWholePacket, RECIEVE_TIMEOUT_SECONDS)
-            If objDataBuffer.Status = cTCPServer2.ircResult.ircOK Then
+            If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 iResult = EposDatabase.cUtilities.StringToInt(objDataBuffer(0))
 
                 If iResult <> 1 Then

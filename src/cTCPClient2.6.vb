@@ -30,7 +30,7 @@ Partial Public Class cTCPClient2
             ' "LPT1", buffer 0, handshake value 2, delay 50, paper status on and whole packet off
             ' give "LPT1,0,False,1024,2,50,1,0".
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenLPTPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & iGetPaperStatus & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
-            If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 ' Item 0 is the server's result code. Items 1 and 2 may be absent, which is why
                 ' they are read inside Try blocks.
                 iRes = EposDatabase.cUtilities.StringToInt(objReply.Item(0))
@@ -96,7 +96,7 @@ Partial Public Class cTCPClient2
             ' bSendLogo is concatenated as "True" or "False" text, while the paper-status and
             ' whole-packet flags are sent as 1 or 0.
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenOPOSPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iGetPaperStatus & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
-            If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 iRes = EposDatabase.cUtilities.StringToInt(objReply.Item(0))
                 If iRes <> 1 Then
                     Try
@@ -153,7 +153,7 @@ Partial Public Class cTCPClient2
             ' Field order: port, fixed "0,False", buffer, handshake, delay, logo, code page, paper
             ' status, printer number, whole packet.
             objReply = InitJob(cTCPServer2.IRCJobTypes.OpenWindowsPort, szPortName & ",0," & False & "," & iSendBufferLength & "," & eHandShake & "," & iPrinterDelay & "," & bSendLogo & "," & iCodePage & "," & iGetPaperStatus & "," & lPrinterNo & "," & iSendWholePacket, RECIEVE_TIMEOUT_SECONDS)
-            If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 iRes = EposDatabase.cUtilities.StringToInt(objReply.Item(0))
                 If iRes <> 1 Then
                     Try
@@ -195,7 +195,7 @@ Partial Public Class cTCPClient2
     Public Function CloseUSBPort() As Boolean
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In CloseUSBPort")
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CloseUSBPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply.Item(0) = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.Item(0) = "1" Then
             Return True
         Else
             Return False
@@ -204,7 +204,7 @@ Partial Public Class cTCPClient2
     Public Function CloseLPTPort() As Boolean
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In CloseLPTPort")
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CloseLPTPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply.Item(0) = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.Item(0) = "1" Then
             Return True
         Else
             Return False
@@ -213,7 +213,7 @@ Partial Public Class cTCPClient2
     Public Function CloseOPOSPort() As Boolean
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In CloseOPOSPort")
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CloseOPOSPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply.Item(0) = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.Item(0) = "1" Then
             Return True
         Else
             Return False
@@ -222,7 +222,7 @@ Partial Public Class cTCPClient2
     Public Function CloseWindowsPort() As Boolean
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In CloseWindowsPort")
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CloseWindowsPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply.Item(0) = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.Item(0) = "1" Then
             Return True
         Else
             Return False
@@ -232,7 +232,7 @@ Partial Public Class cTCPClient2
     Public Function CloseComPort() As Boolean
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In CloseComPort")
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CloseComPort, String.Empty, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply.Item(0) = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.Item(0) = "1" Then
             Return True
         Else
             Return False
@@ -259,13 +259,13 @@ Partial Public Class cTCPClient2
                     ' The length in the header must equal the number of bytes SendFileStream then
                     ' writes.
                     objReply1 = InitJob(cTCPServer2.IRCJobTypes.SendTrackToBackup, szFileName & "," & fs.Length & "," & lLastAudit, RECIEVE_TIMEOUT_SECONDS)
-                    If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+                    If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                         If objReply1.DataString = "1" Then
                             If SendFileStream(fs, Nothing) = True Then
                                 objReply2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
                                 ' True only when the server confirms receipt with "1" after the
                                 ' stream. The local file is not deleted here.
-                                If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply2.DataString = "1" Then bRes = True
+                                If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply2.DataString = "1" Then bRes = True
                             End If
                         End If
                     End If
@@ -309,7 +309,7 @@ Partial Public Class cTCPClient2
             objData.CourseStatus = iCourseStatus
             EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In StoreTrack FileName " & objData.TrackGUID & " FileSize  " & objData.FileSize & " TrackDescription  " & objData.TrackDescription & " Total: " & objData.SubTotal)
             objReply1 = InitJob(cTCPServer2.IRCJobTypes.SendTrackToMaster, objData.SendString, RECIEVE_TIMEOUT_SECONDS)
-            If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 szReply = objReply1.DataString
                 ' "2" means the server holds a newer copy of this track. It maps to
                 ' eTrackChangedSinceLastStore and no data is sent.
@@ -318,7 +318,7 @@ Partial Public Class cTCPClient2
                         If SendMemoryStream(s, Nothing) Then
                             ' Waits 10 seconds here, not RECIEVE_TIMEOUT_SECONDS.
                             objReply2 = GetReply(10)
-                            If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+                            If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If objReply2.DataString = "1" Then
                                     objResult.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
                                     objResult.m_szError = String.Empty
@@ -382,7 +382,7 @@ Partial Public Class cTCPClient2
             objData.SetTrackType(eNewType)
             objData.LocalTrack = bWasLocalMode
             objReply1 = InitJob(cTCPServer2.IRCJobTypes.MakeTrackNextTableOrTab, objData.SendString, RECIEVE_TIMEOUT_SECONDS)
-            If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 ' Reads the reply as an array of values rather than as a single string, unlike
                 ' StoreTrack.
                 lReturn = objReply1.GetDataArrayValue(0)
@@ -393,7 +393,7 @@ Partial Public Class cTCPClient2
                         objResult.m_lLongData = objReply1.GetDataArrayValue(1)
                         If SendMemoryStream(s, Nothing) Then
                             objReply2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+                            If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 If objReply2.DataString = "1" Then
                                     objResult.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
                                     objResult.m_szError = String.Empty
@@ -447,11 +447,11 @@ Partial Public Class cTCPClient2
                 ' year, and bSendToBackOffice is sent as "True" or "False". Unlike
                 ' SendBackupTrack, a zero-length file is still announced.
                 objReply1 = InitJob(cTCPServer2.IRCJobTypes.HandheldWriteSales, szLocalFileName & Chr(2) & fs.Length & Chr(2) & dtBusDate.Day & Chr(2) & dtBusDate.Month & Chr(2) & dtBusDate.Year & Chr(2) & bSendToBackOffice, RECIEVE_TIMEOUT_SECONDS)
-                If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+                If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                     If objReply1.DataString = "1" Then
                         If SendFileStream(fs, Nothing) = True Then
                             objReply2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                            If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply2.DataString = "1" Then bRes = True
+                            If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply2.DataString = "1" Then bRes = True
                         End If
                     End If
                 End If
@@ -481,11 +481,11 @@ Partial Public Class cTCPClient2
             ' Fields are separated by Chr(31), and the date is sent down to the minute. Doubles
             ' are concatenated using the current culture's number format.
             objReply1 = InitJob(cTCPServer2.IRCJobTypes.SaveReceipt, lClerkID & Chr(31) & lTransNo & Chr(31) & iTransPos & Chr(31) & eTrackType & Chr(31) & lTrackOffset & Chr(31) & dSaleTotal & Chr(31) & dtDate.Day & Chr(31) & dtDate.Month & Chr(31) & dtDate.Year & Chr(31) & dtDate.Hour & Chr(31) & dtDate.Minute & Chr(31) & szTrackName & Chr(31) & szTransGUID & Chr(31) & objResult.m_lFileLen.ToString & Chr(31) & lMainMediaNo & Chr(31) & dDiscount, RECIEVE_TIMEOUT_SECONDS)
-            If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 If objReply1.Item(0) = "1" Then
                     If SendFileStream(fs, Nothing) = True Then
                         objReply2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                        If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+                        If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             If objReply2.Item(0) = "1" Then
                                 objResult.m_bSent = True
                             Else
@@ -536,11 +536,11 @@ Partial Public Class cTCPClient2
             objData.LastEcrStored = iThisEcr
             objData.FirstClerkSoldItem = objTransaction.FirstClerkSoldItem
             objReply1 = InitJob(cTCPServer2.IRCJobTypes.StoreTrackAfterUpdate, objData.SendString, RECIEVE_TIMEOUT_SECONDS)
-            If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+            If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 If objReply1.DataString = "1" Then
                     If SendFileStream(fs, Nothing) = True Then
                         objReply2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                        If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply2.DataString = "1" Then bRes = True
+                        If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply2.DataString = "1" Then bRes = True
                     End If
                 End If
             End If
@@ -575,11 +575,11 @@ Partial Public Class cTCPClient2
         objData.ReleaseTrackLock = bReleaseTrackLock
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In UpdateTrackInfo FileName " & objData.TrackGUID)
         objReply1 = InitJob(cTCPServer2.IRCJobTypes.UpdateTrackInfo, objData.SendString, RECIEVE_TIMEOUT_SECONDS)
-        If objReply1.Status = cTCPDataBuffer2.eComErrorCodes.eOK Then
+        If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply1.DataString = "1" Then
                 If SendFileStream(fs, Nothing) = True Then
                     objReply2 = GetReply(RECIEVE_TIMEOUT_SECONDS)
-                    If objReply2.Status = cTCPDataBuffer2.eComErrorCodes.eOK AndAlso objReply2.DataString = "1" Then bRes = True
+                    If objReply2.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply2.DataString = "1" Then bRes = True
                 End If
             End If
         End If

@@ -19,7 +19,7 @@ Partial Public Class cTCPClient2
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.AnySuspendedSales, lLocation & "," & lClerkID & "," & szCurrentTrackGUID & "," & bTraining & "," & bFloatInLocationOnly, RECIEVE_TIMEOUT_SECONDS)
 
         ' Unlike the other calls, this one also requires PacketComplete before the reply counts.
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK AndAlso ccReceivedData.PacketComplete Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso ccReceivedData.PacketComplete Then
             If ccReceivedData.DataString = "1" Then
                 Return True
             Else
@@ -43,7 +43,7 @@ Partial Public Class cTCPClient2
         ' RemoveTrackFromMaster: here bFinalize is seventh, followed by iTransPOS.
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             ' "1" is success and "2" means the track changed since it was last stored. Any other
             ' reply is an error carrying the reply text; a non-OK status puts the status value in
@@ -79,7 +79,7 @@ Partial Public Class cTCPClient2
         ' only 10 seconds.
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize, 10)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             Select Case ccReceivedData.DataString
                 Case "1"
@@ -108,7 +108,7 @@ Partial Public Class cTCPClient2
 
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.DeleteTrack, szTransID, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             Select Case ccReceivedData.DataString
                 ' Both "OK" and "1" are accepted as success.
@@ -140,7 +140,7 @@ Partial Public Class cTCPClient2
         ' always False here, and the track name.
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTrackName, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If ccReceivedData.DataString = "1" Then
                 Return True
             Else
@@ -160,7 +160,7 @@ Partial Public Class cTCPClient2
 
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveBackupTrack, szFileName, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If ccReceivedData.DataString = "1" Then
                 Return True
             Else
@@ -359,7 +359,7 @@ Partial Public Class cTCPClient2
 
         ' On a comms failure the record is only flagged, not decoded; otherwise cTimeAttendanceRec
         ' parses the reply text.
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             res.DecodeReplyString(ccReceivedData.DataString)
         Else
             res.m_bCommsError = True
@@ -377,7 +377,7 @@ Partial Public Class cTCPClient2
 
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             res.DecodeReplyString(ccReceivedData.DataString)
         Else
             res.m_bCommsError = True
@@ -397,7 +397,7 @@ Partial Public Class cTCPClient2
         ' in TaLogonLogoff. Seconds are not sent.
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TaLogoffByID, lDatabaseID & "," & iDay & "," & iMonth & "," & iYear & "," & iHour & "," & iMin, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             res.DecodeReplyString(ccReceivedData.DataString)
         Else
             res.m_bCommsError = True
@@ -426,7 +426,7 @@ Partial Public Class cTCPClient2
         ' than commas. A clerk ID of 0 is sent when no clerk is given.
         Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.MoveTrack, szSourceTrackGUID & cTCPDataBuffer2.SEPERATOR & lToOffset & cTCPDataBuffer2.SEPERATOR & lClerkID, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.eNumStatus.eOK Then
+        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             ' Field 0 is the result code. On 0, fields 3 to 6 carry the KPs, the KVs, the file
             ' name and the file size; fields 1 and 2 are not read here. Every non-zero code is
@@ -489,15 +489,15 @@ Partial Public Class cTCPClient2
 
                 ' Clear any file left by an earlier move before the download is written to the
                 ' same path.
-                Call DeleteFile(szTrackFullPath)
+                Call cUtilities.DeleteFile(szTrackFullPath)
 
                 fs = CreateFileStream(szTrackFullPath)
 
                 If Not fs Is Nothing Then
                     ' The empty send comes before GetReply, which writes the ret.lFileSize bytes
                     ' of the file reply into fs.
-                    If SendData(Nothing) Then
-                        If GetReply(fs, ret.lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.eNumStatus.eOK Then
+                    If SendData(String.Empty) Then
+                        If GetReply(fs, ret.lFileSize, RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             bOK = True
                         Else
                             bOK = False
@@ -533,7 +533,7 @@ Partial Public Class cTCPClient2
 
                 ' The temporary file is removed whether or not the download and deserialization
                 ' worked.
-                Call DeleteFile(szTrackFullPath)
+                Call cUtilities.DeleteFile(szTrackFullPath)
 
             End If
 

@@ -27,7 +27,7 @@ Partial Public Class cTCPClient2
             Dim bConnected As Boolean
             If Not m_objClientSocket.Connected Then
                 bConnected = False
-            ElseIf DataTransmit(String.Empty, cTCPServer2.PacketTypes.PINGBACK) AndAlso GetReply(5).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+            ElseIf DataTransmit(String.Empty, cTCPServer2.PacketTypes.PINGBACK) AndAlso GetReply(5).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 bConnected = True
             Else
                 Disconnect()
@@ -75,7 +75,7 @@ Partial Public Class cTCPClient2
         ' The ECR number and the report are separated by Chr(4). A report containing Chr(4) would
         ' be split into extra fields.
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CompleteReportData, CStr(iEcrNo) & Chr(4) & szReport, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' Only "1" in field 0 means the report was completed. Any other value, or any comms
             ' status other than PACKETOK, returns False.
             If objReply(0) = "1" Then
@@ -95,7 +95,7 @@ Partial Public Class cTCPClient2
         ' The fields are separated by Chr(4) in the order ECR, status, customer ID, order number.
         ' The customer ID is sent but not logged.
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoteSetWebOrderStatus, iEcrNo.ToString() & Chr(4) & iStatus.ToString() & Chr(4) & lCustomerID.ToString() & Chr(4) & lOrderNo.ToString(), RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             If objReply(0) = "1" Then
                 bResult = True
             Else
@@ -122,7 +122,7 @@ Partial Public Class cTCPClient2
         ' and "0,0" is sent when no clerk is given. This job waits 10 seconds instead of the usual
         ' 30.
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.ResetAllTrackLocks, lAllLocks.ToString() & "," & CStr(lClerkID), 10)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' The reply may carry the server clock as at least seven comma fields: day, month,
             ' year, hour, minute, second, and one more that is not read. The device clock is set
             ' only when the built date's year is after 1900.
@@ -157,7 +157,7 @@ Partial Public Class cTCPClient2
         ' separators. Only the comms status is checked; the reply content is ignored.
         Dim szEncoded As String = EposDatabase.cUtilities.ToBase64String(szFileString)
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.UpdateDbConfig, szEncoded, 10)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             bResult = True
         Else
             bResult = False
@@ -172,7 +172,7 @@ Partial Public Class cTCPClient2
         ' only on a PACKETOK reply.
         Dim szEncoded As String = EposDatabase.cUtilities.ToBase64String(folderPath)
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SetWorkingFolder, szEncoded, 10)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             bResult = True
         Else
             bResult = False
@@ -188,7 +188,7 @@ Partial Public Class cTCPClient2
         End If
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TCPClient, "In ResetTrackLocksForTill TerminalNo " & CStr(lTerminalNo) & " CurrentClerk " & CStr(lClerkID))
         ' The payload is "terminal,clerkID". When no clerk is given, the clerk ID is sent as 0.
-        If InitJob(cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill, lTerminalNo.ToString() & "," & lClerkID.ToString(), RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If InitJob(cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill, lTerminalNo.ToString() & "," & lClerkID.ToString(), RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             bResult = True
         Else
             bResult = False
@@ -201,7 +201,7 @@ Partial Public Class cTCPClient2
         Dim bResult As Boolean
         ' The fields are comma separated, so szTrackFileName must not contain a comma.
         ' bResetClerkLock is sent as "True" or "False".
-        If InitJob(cTCPServer2.IRCJobTypes.ResetTrackLocksForTrack, lTerminalNo.ToString() & "," & szTrackFileName & "," & lCurrentClerk.ToString() & "," & bResetClerkLock.ToString(), RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If InitJob(cTCPServer2.IRCJobTypes.ResetTrackLocksForTrack, lTerminalNo.ToString() & "," & szTrackFileName & "," & lCurrentClerk.ToString() & "," & bResetClerkLock.ToString(), RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             bResult = True
         Else
             bResult = False
@@ -213,7 +213,7 @@ Partial Public Class cTCPClient2
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TCPClient, "In SetDateAndTime")
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.GetDateAndTime, "", RECIEVE_TIMEOUT_SECONDS)
         Dim bResult As Boolean = False
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString.Length > 0 Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString.Length > 0 Then
             Dim arrParts() As String = Split(objReply.DataString, ",")
             ' The fields are in the order day, month, year, hour, minute, second. The seventh
             ' field is present but not used.
@@ -246,7 +246,7 @@ Partial Public Class cTCPClient2
         ' The comms status is copied to the result, so a caller can tell a failed request apart
         ' from "cash declaration not required".
         objResult.m_eCommsStatus = objReply.Status
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString.Length > 0 Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString.Length > 0 Then
             Dim arrParts() As String = Split(objReply.DataString, ",")
             ' The reply is "flag,salesTotal,cashDecTotal". Field 1 is the sales total and field 2
             ' is the cash declaration total, which is not the order the assignments below use. Any
@@ -271,7 +271,7 @@ Partial Public Class cTCPClient2
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.EndOfSessionMarker, szGUID & Chr(31) & szLocation & Chr(31) & CStr(dtBusDate.Day) & Chr(31) & CStr(dtBusDate.Month) & Chr(31) & CStr(dtBusDate.Year) & Chr(31) & CStr(iSessionNo) & Chr(31) & CStr(iTillNo) & Chr(31) & CStr(iNewSessionNo) & Chr(31) & CStr(bSelected) & Chr(31) & CStr(bSessionsFromTill), RECIEVE_TIMEOUT_SECONDS)
         ' Success requires the whole reply to be exactly "1". Any other text counts as failure
         ' even with PACKETOK.
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString = "1" Then
             bResult = True
         End If
         Return bResult
@@ -283,7 +283,7 @@ Partial Public Class cTCPClient2
         ' The date is sent as "day,month,year". For example, 7 June 2024 is sent as "7,6,2024".
         ' The reply must be exactly "1".
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.ResetKVMonitor, CStr(dtResetForDate.Day) & "," & CStr(dtResetForDate.Month) & "," & CStr(dtResetForDate.Year), RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString = "1" Then
             bResult = True
         Else
             bResult = False
@@ -296,7 +296,7 @@ Partial Public Class cTCPClient2
         Dim bResult As Boolean
         ' This uses the KV job list and InitKVJob, not the general job list.
         Dim objReply As cTCPDataBuffer2 = InitKVJob(cTCPServer2.IRCKV2JobTypes.SendTransItemsToKV, szData, RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString = "1" Then
             bResult = True
         Else
             bResult = False
@@ -308,7 +308,7 @@ Partial Public Class cTCPClient2
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TCPClient, "In ClearAllTracks")
         Dim bResult As Boolean
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.ClearAllTracks, "", RECIEVE_TIMEOUT_SECONDS)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK AndAlso objReply.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString = "1" Then
             bResult = True
         Else
             bResult = False
@@ -333,7 +333,7 @@ Partial Public Class cTCPClient2
         Dim objResult As New EposDatabase.cSalesHistory.GetSalesResult
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.GetSalesTotals, szSend, RECIEVE_TIMEOUT_SECONDS)
         Select Case objReply.Status
-            Case cTCPDataBuffer2.enumStatusTypes.PACKETOK
+            Case cTCPDataBuffer2.enumStatusTypes.OK
                 ' Field 0 is "1" on success, and then field 1 holds the totals, separated by
                 ' Chr(4). Otherwise field 1 holds the error text from the terminal.
                 If objReply(0) = "1" Then
@@ -386,14 +386,14 @@ Partial Public Class cTCPClient2
         If objFile IsNot Nothing Then
             objJobReply = InitJob(cTCPServer2.IRCJobTypes.GetReport, CStr(iEcrNo) & Chr(4) & CStr(dtBusDate.Day) & Chr(4) & CStr(dtBusDate.Month) & Chr(4) & CStr(dtBusDate.Year) & Chr(4) & szReport, iTimeOut)
             Select Case objJobReply.Status
-                Case cTCPDataBuffer2.enumStatusTypes.PACKETOK
+                Case cTCPDataBuffer2.enumStatusTypes.OK
                     If objJobReply(0) = "1" Then
                         lFileSize = objJobReply.GetDataArrayValue(2)
                         ' This empty send tells the terminal to start sending the file. Without
                         ' it, the file GetReply below would wait for data that never comes.
                         If SendData(String.Empty) Then
                             objFileReply = GetReply(objFile, lFileSize, RECIEVE_TIMEOUT_SECONDS)
-                            If objFileReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                            If objFileReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                                 objResult.m_bOK = True
                             Else
                                 objResult.m_szError = "No Response From Terminal" & vbCrLf & objFileReply.ErrorMessage
@@ -426,6 +426,7 @@ Partial Public Class cTCPClient2
         Dim bIsDigit As Boolean
         Dim szDigits As String = String.Empty
         For Each ch In szString
+            bIsDigit = False
             Select Case ch
                 Case "0"c
                     bIsDigit = True
@@ -462,7 +463,7 @@ Partial Public Class cTCPClient2
         Dim bOK As Boolean = True
         Dim objResult As New Return_Result
         objResult.szError = String.Empty
-        objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.PACKETOK
+        objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.OK
         Dim lFileSize As Long
         Dim szFolder As String = m_szAppPath & "StockLinkReports"
         EposDatabase.cUtilities.CreateFolder(szFolder)
@@ -478,14 +479,14 @@ Partial Public Class cTCPClient2
         eReport = CType(MakeNumber(szReport), EposDatabase.cReportTotals.eNumReports)
         If objFile IsNot Nothing Then
             objJobReply = InitJob(cTCPServer2.IRCJobTypes.BackOfficeGetSalesData, CStr(eReport) & "," & CStr(dtSLBusDate.Day) & "," & CStr(dtSLBusDate.Month) & "," & CStr(dtSLBusDate.Year), RECIEVE_TIMEOUT_SECONDS)
-            If objJobReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+            If objJobReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 If objJobReply(0) = "1" Then
                     lFileSize = objJobReply.GetDataArrayValue(2)
                     ' This empty send is the go-ahead for the terminal to stream the file, as in
                     ' GetReportFile.
                     If SendData(String.Empty) Then
                         objFileReply = GetReply(objFile, lFileSize, RECIEVE_TIMEOUT_SECONDS)
-                        If objFileReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+                        If objFileReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             bOK = True
                         Else
                             bOK = False
@@ -516,7 +517,7 @@ Partial Public Class cTCPClient2
         ' On success the status and error are reset, and szFileName is set only here. A caller
         ' that gets a failure never receives a file name.
         If bOK Then
-            objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.PACKETOK
+            objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.OK
             objResult.szError = String.Empty
             objResult.szFileName = szFileName
         End If
@@ -531,8 +532,8 @@ Partial Public Class cTCPClient2
         objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED
         Dim eReport As EposDatabase.cReportTotals.eNumReports = Nothing
         eReport = CType(MakeNumber(szReport), EposDatabase.cReportTotals.eNumReports)
-        If InitJob(cTCPServer2.IRCJobTypes.BackOfficeClearSalesData, CStr(eReport), RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
-            objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.PACKETOK
+        If InitJob(cTCPServer2.IRCJobTypes.BackOfficeClearSalesData, CStr(eReport), RECIEVE_TIMEOUT_SECONDS).Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.OK
         End If
         Return objResult
     End Function
@@ -573,7 +574,7 @@ Partial Public Class cTCPClient2
         szSend = szSend & CStr(iMaximumReturnedMatches) & Chr(31)
         ' Room enquiries wait 10 seconds instead of the usual 30.
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetRoomInfo, szSend, 10)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' For a PACKETOK reply, DecodePacket decides success and error details. Only comms
             ' failures set the error description here.
             objResult.DecodePacket(objReply.DataString)
@@ -590,7 +591,7 @@ Partial Public Class cTCPClient2
         ' The posting data is sent exactly as objRoomData builds it. The result's error flag is
         ' set here only on a comms failure.
         objReply = InitJob(cTCPServer2.IRCJobTypes.PostRoomInfo, objRoomData.DataString, 10)
-        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.PACKETOK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             objResult.DecodePacket(objReply.DataString)
         Else
             objResult.m_bError = True
