@@ -44,4 +44,15 @@ Public Class ServerTests
             Assert.Equal({cTCPServer2.IRCJobTypes.IsMasterTerminal}, arrJobs.ToArray)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CloseAllSessionsEndsConnectedTills()
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
+            Assert.True(objTill.ConnectedWithPingBack)
+            objMaster.Server.CloseAllSessions()
+            Threading.Thread.Sleep(300)
+            Assert.False(objTill.ConnectedWithPingBack)
+        End Using
+    End Sub
 End Class
