@@ -121,7 +121,7 @@ Public Class cSimpleTCPSession
     End Sub
     Function SendReply(ByVal szData As String, ByVal bWaitForACK As Boolean) As Boolean
         szData &= ChrW(10)
-        If m_objClient.Send(szData) = szData.Length Then
+        If m_objClient.Send(szData) = System.Text.Encoding.Default.GetByteCount(szData) Then
             If bWaitForACK Then
                 Dim szReply As String = m_objClient.GetPacket(60, StartMarker, EndMarker).Data
                 If szReply = ChrW(6) Then
@@ -338,7 +338,7 @@ Public Class cSimpleTCPSession
                             Next
                         End If
                     Else
-                        m_iStartMarkerPos = 0
+                        m_iStartMarkerPos = -1
                     End If
                     If m_iEndMarker > 0 Then
                         If m_iEndMarkerPos = -1 Then
