@@ -239,6 +239,19 @@ Public Class cPluStockQtyBalance
         End Function
 
         ''' <summary>
+        ''' Every stored balance, from szAppPath (remembered as SaveChange remembers it); Nothing,
+        ''' with szError, when they cannot be read.
+        ''' </summary>
+        Public Shared Function GetBalances(ByVal szAppPath As String, ByRef szError As String) As List(Of cBalanceRec)
+            SyncLock m_objLock
+                If Not String.IsNullOrEmpty(szAppPath) Then m_szAppPath = szAppPath
+                Dim objAll As Dictionary(Of Long, cBalanceRec) = LoadBalances(szError)
+                If objAll Is Nothing Then Return Nothing
+                Return New List(Of cBalanceRec)(objAll.Values)
+            End SyncLock
+        End Function
+
+        ''' <summary>
         ''' Stores the notify state of the PLU (the last out-of-stock or restock notice raised).
         ''' </summary>
         Public Shared Sub UpdateApiState(ByVal lPLUNo As Long, ByVal eState As cBalanceRec.eNotifyApiState)

@@ -1,0 +1,219 @@
+Imports System.IO
+Imports EposComms
+Imports EposDatabase
+Imports Xunit
+Imports StockData = EposComms.cTCPClient2.cSetAdvancedPLUStockQtyData
+Imports Balance = EposDatabase.cPluStockQtyBalance.cEngine.cBalanceRec
+
+Public Class OrderTests
+
+    Private Shared Sub WriteTable(ByVal m As TestMaster, ByVal szTable As String, ByVal ParamArray arrRecords() As String)
+        File.WriteAllLines(m.AppPath & szTable & ".dat", arrRecords)
+    End Sub
+
+    <Fact>
+    Public Sub KioskAndInStoreOrdersListUpdateAndTrack()
+        Using m As New TestMaster
+            Dim objKiosk As New cKioskOrders.cKioskOrdersRec With {.m_szKioskOrderRef = "K1", .m_szKioskID = "KS", .m_iStatus = 1, .m_szTrackFileName = "T1", .m_dOrderTotal = 9.5}
+            Dim objInStore As New cInstoreOrders.cInStoreOrdersRec With {.m_szOrderRef = "S1", .m_lTableNo = 4, .m_szTrackFileName = "T2"}
+            WriteTable(m, "KioskOrders", objKiosk.TrackInfoReply)
+            WriteTable(m, "InStoreOrders", objInStore.TrackInfoReply)
+            Dim objTrans As New cTransaction With {.Description = "Order"}
+            Dim szTotals As String = Nothing
+            Directory.CreateDirectory(m.AppPath & "KioskOrders")
+            Directory.CreateDirectory(m.AppPath & "InStoreOrders")
+            Directory.CreateDirectory(m.TillPath & "Temp")
+            objTrans.Serialize(m.AppPath & "KioskOrders/T1.Bin", szTotals)
+            objTrans.Serialize(m.AppPath & "InStoreOrders/T2.Bin", szTotals)
+            Dim objEvent As cTCPServer2.KioskOrderUpdatedEventArgs = Nothing
+            AddHandler m.Server.OnKioskOrderUpdated, Sub(s, e) objEvent = e
+            Dim objTill As cTCPClient2 = m.Till
+
+            Dim objKiosks As cTCPClient2.cKioskOrdersTillRec = Nothing
+            objTill.GetKioskOrders(objKiosks)
+            Assert.Equal(9.5, objKiosks.m_arrRecords.Single.m_dOrderTotal)
+            objKiosk.m_iStatus = 3
+            objTill.UpdateKioskOrder(objKiosk, Nothing)
+            Assert.Equal({"2", "K1", "KS", "3"}, {CStr(objEvent.FromECR), objEvent.KioskOrderRef, objEvent.KioskID, CStr(objEvent.Status)})
+            objKiosks = Nothing
+            objTill.GetKioskOrders(objKiosks)
+            Assert.Equal(3, objKiosks.m_arrRecords.Single.m_iStatus)
+            Assert.Equal(objTrans.TransactionGUID, objTill.GetKioskTransaction("T1").m_objTransaction.TransactionGUID)
+
+            Dim objStores As cTCPClient2.cInStoreOrdersTillRec = Nothing
+            objInStore.m_iStatus = 2
+            objTill.UpdateInStoreOrder(objInStore, Nothing)
+            objTill.GetInStoreOrders(objStores)
+            Assert.Equal(2, objStores.m_arrRecords.Single.m_iStatus)
+            Assert.Equal("Order", objTill.GetInStoreTransaction("T2").m_objTransaction.Description)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnOrderThatDoesNotExist()
+        Using m As New TestMaster
+            Directory.CreateDirectory(m.TillPath & "Temp")
+            Dim bEvent As Boolean
+            AddHandler m.Server.OnKioskOrderUpdated, Sub(s, e) bEvent = True
+            Dim objTill As cTCPClient2 = m.Till
+            Dim objTrack As cTCPClient2.cGetKioskTransactionResult = objTill.GetKioskTransaction("T9")
+            Assert.True(objTrack.m_bError)
+            Assert.Equal("Cannot Open File: T9.Bin", objTrack.m_szError)
+            objTill.UpdateKioskOrder(New cKioskOrders.cKioskOrdersRec With {.m_szKioskOrderRef = "K9"}, Nothing)
+            Dim objKiosks As cTCPClient2.cKioskOrdersTillRec = Nothing
+            objTill.GetKioskOrders(objKiosks)
+            Assert.False(bEvent)
+            Assert.Null(objKiosks.m_arrRecords)
+            Dim objResult As New cTCPClient2.cUpdatePlayLinkRecordResult
+            objTill.UpdatePlayLinkRecord(New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec With {.m_lDataBaseID = 7}, objResult)
+            Assert.True(objResult.m_bError)
+            Assert.Equal("Booking Not Found: 7", objResult.m_szError)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SteltronicOrdersFilterAndPlayLinkCheckins()
+        Using m As New TestMaster
+            WriteTable(m, "SteltronicOrders",
+                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_lDataBaseID = 1, .m_szOrderNo = "A1", .m_lOffset = 10, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNew}.TrackInfoReply,
+                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_lDataBaseID = 2, .m_szOrderNo = "A2", .m_lOffset = 10, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eProduct, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNew}.TrackInfoReply,
+                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_lDataBaseID = 3, .m_szOrderNo = "A3", .m_lOffset = 11, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eSent}.TrackInfoReply)
+            Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec With {.m_lDataBaseID = 1, .m_szBookingRef = "B1", .m_eStatus = cPlayLinkBookingsHead.eStatus.eBooked}
+            WriteTable(m, "PlayLinkBookings", objBooking.TrackInfoReply,
+                       New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec With {.m_lDataBaseID = 2, .m_eStatus = cPlayLinkBookingsHead.eStatus.eCheckedIn}.TrackInfoReply)
+            Dim objTill As cTCPClient2 = m.Till
+
+            Dim objOrders As cTCPClient2.cSteltronicOrdersTillRec = Nothing
+            objTill.GetSteltronicOrders(objOrders, 10, cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNone, "")
+            Assert.Equal(1, objOrders.m_arrRecords.Single.m_lDataBaseID)
+            objOrders = Nothing
+            objTill.GetSteltronicOrders(objOrders, 0, cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eNone, cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eSent, "A3")
+            Assert.Equal(3, objOrders.m_arrRecords.Single.m_lDataBaseID)
+
+            Dim objEcr As cECRRec = cGlobal.FindTerminal(m.AppPath, 1, Nothing)
+            Dim objCheckins As New cTCPClient2.cPlayLinkCheckinRec With {.m_eStatus = cPlayLinkBookingsHead.eStatus.eCheckedIn}
+            objTill.GetPlayLinkCheckins(objCheckins, objEcr)
+            Assert.Equal(2, objCheckins.m_arrRecords.Single.m_lDataBaseID)
+            Assert.Same(objEcr, objCheckins.m_arrRecords(0).m_objOnEcr)
+            objBooking.m_eStatus = cPlayLinkBookingsHead.eStatus.eCheckedIn
+            Dim objResult As New cTCPClient2.cUpdatePlayLinkRecordResult
+            objTill.UpdatePlayLinkRecord(objBooking, objResult)
+            Assert.False(objResult.m_bError)
+            objCheckins.m_arrRecords = Nothing
+            objTill.GetPlayLinkCheckins(objCheckins, objEcr)
+            Assert.Equal({2L, 1L}, objCheckins.m_arrRecords.Select(Function(r) r.m_lDataBaseID).OrderByDescending(Function(l) l).ToArray)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WaitingListByAreaSMSAndRemove()
+        Using m As New TestMaster
+            Dim objTill As cTCPClient2 = m.Till
+            Dim objResult As cTCPClient2.cRemoveWaitingListResult = Nothing
+            objTill.UpdateWaitingList(New cWaitingList.cWaitingListRec With {.m_szGUID = "G1", .m_iAreaNo = 1, .m_szName = "Ann"}, objResult)
+            objTill.UpdateWaitingList(New cWaitingList.cWaitingListRec With {.m_szGUID = "G2", .m_iAreaNo = 2}, objResult)
+            objTill.UpdateSMSStatus("G1", cWaitingList.cWaitingListRec.eSMSStatus.eSent, objResult)
+            Assert.False(objResult.m_bDeleted)
+            Dim objList As cTCPClient2.cWaitingListTillRec = Nothing
+            objTill.GetWaitingList(objList, 1)
+            Assert.Equal("Ann", objList.m_arrRecords.Single.m_szName)
+            Assert.Equal(cWaitingList.cWaitingListRec.eSMSStatus.eSent, objList.m_arrRecords(0).m_eSMSStatus)
+
+            objTill.RemoveWaitingList("G3", objResult)
+            Assert.False(objResult.m_bDeleted)
+            objTill.RemoveWaitingList("G1", objResult)
+            Assert.True(objResult.m_bDeleted)
+            objResult = Nothing
+            objTill.UpdateSMSStatus("G1", cWaitingList.cWaitingListRec.eSMSStatus.eDelivered, objResult)
+            Assert.True(objResult.m_bDeleted)
+            objList = Nothing
+            objTill.GetWaitingList(objList, 1)
+            Assert.Null(objList.m_arrRecords)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    Private Shared Function SendStock(ByVal objTill As cTCPClient2, ByVal bDeduct As Boolean, ByVal eType As StockData.ePLUItemType, ByVal lPLUNo As Long, ByVal dQty As Double, ByVal lBuffer As Long) As Balance
+        Dim objData As New StockData
+        objData.AddItem(eType, Date.Today.AddHours(12), lPLUNo, dQty, 0, lBuffer)
+        Dim arrBalances As ArrayList = If(bDeduct, objTill.DeductStockQtyAdvanced(objData), objTill.SetAdvancedPLUStockQty(objData))
+        Return arrBalances.Cast(Of Balance).Single
+    End Function
+
+    <Fact>
+    Public Sub StockBalancesOpeningBalancesAndWastage()
+        Using m As New TestMaster
+            Dim objTill As cTCPClient2 = m.Till
+            Assert.Equal(20.0, SendStock(objTill, False, StockData.ePLUItemType.eReset, 100, 20, 0).m_dBalance)
+            SendStock(objTill, True, StockData.ePLUItemType.eSale, 100, 3, 0)
+            Assert.Equal(15.0, SendStock(objTill, True, StockData.ePLUItemType.eWastage, 100, 2, 0).m_dBalance)
+
+            Dim objQty As cTCPClient2.cGetAdvancedPLUStockQtyResult = objTill.GetAdvancedPLUStockQty(100, Date.Today)
+            Assert.Equal({20.0, 3.0, 2.0, 15.0}, {objQty.m_dPrevBalance, objQty.m_dTotalSold, objQty.m_dTotalWasted, CDbl(objQty.TotalBalance)})
+            objQty = objTill.GetAdvancedPLUStockQty(100, Date.Today.AddDays(1))
+            Assert.Equal({15.0, 0.0, 15.0}, {objQty.m_dPrevBalance, objQty.m_dTotalSold, CDbl(objQty.TotalBalance)})
+            Assert.True(objTill.GetAdvancedPLUStockQty(100, Date.Today.AddDays(-1)).m_bError)
+            Dim objOpening As cTCPClient2.cGetAdvancedPLUOpeningBalances = objTill.GetAdvancedPLUOpeningBalances(Date.Today)
+            Assert.Equal(100, objOpening.m_arrItems.Single.m_lPLUNo)
+            Assert.Equal(20.0, objOpening.m_arrItems(0).m_dOpeningBalance)
+
+            WriteTable(m, "WastageBook", New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 1, .m_lPLUNo = 100, .m_dQty = 2}.TrackInfoReply,
+                       New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 2, .m_lPLUNo = 101}.TrackInfoReply)
+            Dim objBook As cTCPClient2.cWasteageTillRec = Nothing
+            objTill.GetWastageBook(objBook)
+            Assert.Equal(2, objBook.m_arrRecords.Length)
+            Assert.False(objTill.ResetWastage("1").m_bError)
+            objBook = Nothing
+            objTill.GetWastageBook(objBook)
+            Assert.Equal(101, objBook.m_arrRecords.Single.m_lPLUNo)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StockGoesOutOfStockAndBack()
+        Using m As New TestMaster
+            Dim objTill As cTCPClient2 = m.Till
+            Assert.Equal(Balance.eNotifyApiState.eRestock, SendStock(objTill, False, StockData.ePLUItemType.eReset, 200, 10, 5).m_eNotifyApiState)
+            Assert.Equal(Balance.eNotifyApiState.eOutOfStock, SendStock(objTill, True, StockData.ePLUItemType.eSale, 200, 6, 5).m_eNotifyApiState)
+            Assert.Equal(Balance.eNotifyApiState.eNone, SendStock(objTill, True, StockData.ePLUItemType.eSale, 200, 1, 5).m_eNotifyApiState)
+            Dim objBalance As Balance = SendStock(objTill, False, StockData.ePLUItemType.eAdjustment, 200, 10, 5)
+            Assert.Equal(Balance.eNotifyApiState.eRestock, objBalance.m_eNotifyApiState)
+            Assert.Equal(13.0, objBalance.m_dBalance)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RandomCodesAreUniquePerTypeUntilReset()
+        Using m As New TestMaster
+            Dim objTill As cTCPClient2 = m.Till
+            Dim arrCodes As New List(Of String)(objTill.GetRandomCodes(3, 1, 5, "A").m_arrCodes)
+            arrCodes.AddRange(objTill.GetRandomCodes(2, 1, 5, "A").m_arrCodes)
+            Assert.Equal({"1", "2", "3", "4", "5"}, arrCodes.OrderBy(Function(s) s).ToArray)
+            Assert.Equal(5, objTill.GetRandomCodes(5, 1, 5, "B").m_arrCodes.Length)
+            Dim objReset As cTCPClient2.cGetRandomCodesResult = objTill.ResetRandomCodes("A")
+            Assert.False(objReset.m_bError)
+            Assert.Equal("5 Codes Reset", objReset.m_szError)
+            Assert.Equal(5, objTill.GetRandomCodes(5, 1, 5, "A").m_arrCodes.Length)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RandomCodeRangeUsedUp()
+        Using m As New TestMaster
+            Dim objTill As cTCPClient2 = m.Till
+            objTill.GetRandomCodes(2, 7, 8, "A")
+            Dim objCodes As cTCPClient2.cGetRandomCodesResult = objTill.GetRandomCodes(2, 7, 9, "A")
+            Assert.Equal({"9"}, objCodes.m_arrCodes)
+            Assert.True(objCodes.m_bError)
+            Assert.Equal("No Codes Left Between 7 And 9", objCodes.m_szError)
+            objTill.Disconnect()
+        End Using
+    End Sub
+
+End Class
