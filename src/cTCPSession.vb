@@ -129,6 +129,7 @@ Partial Public Class cTCPSession
             SendStatus(cTCPServer2.IRCJobTypes.NoJobSpecified, "Session Error: " & ex.Message)
         End Try
 
+        ClosePrinterPort()
         Try
             m_objClient.Close()
         Catch ex As Exception

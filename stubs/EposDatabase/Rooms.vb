@@ -1,6 +1,8 @@
 ' Part of the stand-in for the maker's EposDatabase library (which cannot be had), written from its
 ' callers in EposComms. Hotel rooms: the rooms-interface settings, the data of a posting to a room
-' and the records of the hotel-system link (its guests and folio lines).
+' and the records of the hotel-system link (its guests and folio lines). cExternalDeviceRoomComms
+' also stands in for the hotel system (an outside program) the master's rooms interface talks to.
+Imports System.IO
 
 ''' <summary>
 ''' The settings of a site's link to its hotel system (GetRoomInfo sends them to the master).
@@ -194,11 +196,94 @@ Public Class cPostToRoomData
 End Class
 
 ''' <summary>
-''' The link to the hotel system. For now only the records it answers with.
+''' The link to the hotel system, with a stand-in hotel system behind it. It answers room enquiries
+''' from Rooms.txt in the app folder, one guest a line: Room,BookingNo,Folio,CanCharge(1/0),
+''' CreditLimit,GuestName ("#" starts a comment); a room's guests are numbered from 1 in the order of
+''' their lines. A posting names the guest by folio, or by guest number, or neither when the room has
+''' one guest; otherwise it is refused with the room's folio list ("?" and then each folio, in
+''' 16-character fields). Each posting taken is added to RoomPostings.txt in the app folder, one a
+''' line, tab-separated: reference (the line number), date-time, room, guest number, folio, amount,
+''' transaction GUID, clerk, ECR, description.
 ''' </summary>
 Public Class cExternalDeviceRoomComms
 
+    Private Shared m_objPostingsLock As New Object
+    Private m_szAppPath As String
+
+    Public Sub New(ByVal szAppPath As String)
+        m_szAppPath = szAppPath
+    End Sub
+
+    ''' <summary>
+    ''' The room's booking and guests; m_bError with "Room Not Found" when Rooms.txt does not list it.
+    ''' </summary>
+    Public Function GetRoomInfo(ByVal szRoomNo As String) As cRoomResult
+        Dim objResult As New cRoomResult
+        objResult.m_szRoomNo = cUtilities.StringtoString(szRoomNo).Trim
+        If File.Exists(m_szAppPath & "Rooms.txt") Then
+            For Each szLine As String In File.ReadAllLines(m_szAppPath & "Rooms.txt")
+                Dim arr() As String = szLine.Split(New Char() {","c}, 6)
+                If arr.Length = 6 AndAlso Not szLine.StartsWith("#") AndAlso String.Equals(arr(0).Trim, objResult.m_szRoomNo, StringComparison.OrdinalIgnoreCase) Then
+                    objResult.m_lBookingNo = cUtilities.StringToLong(arr(1))
+                    Dim objGuest As New cRoomResult.cRoomGuest
+                    objGuest.m_iGuestNo = objResult.m_arrGuests.Count + 1
+                    objGuest.m_szFolio = arr(2).Trim
+                    objGuest.m_bCanCharge = cUtilities.StringToBool(arr(3))
+                    objGuest.m_dCreditLimit = cUtilities.StringToDouble(arr(4))
+                    objGuest.m_szGuestName = arr(5).Trim
+                    objResult.m_arrGuests.Add(objGuest)
+                End If
+            Next
+        End If
+        If objResult.m_arrGuests.Count = 0 Then
+            objResult.m_bError = True
+            objResult.m_szErrorDesc = "Room Not Found"
+        End If
+        Return objResult
+    End Function
+
+    ''' <summary>
+    ''' Takes the posting and gives its reference, or refuses it (m_bError with the reason or the
+    ''' folio list).
+    ''' </summary>
+    Public Function PostToRoom(ByVal objPost As cPostToRoomData) As cPostToRoomResult
+        Dim objResult As New cPostToRoomResult
+        Dim objRoom As cRoomResult = GetRoomInfo(objPost.m_szRoomNo)
+        Dim objGuest As cRoomResult.cRoomGuest = Nothing
+        For Each objRoomGuest As cRoomResult.cRoomGuest In objRoom.m_arrGuests
+            If objPost.m_szFolio.Length > 0 Then
+                If String.Equals(objRoomGuest.m_szFolio, objPost.m_szFolio.Trim, StringComparison.OrdinalIgnoreCase) Then objGuest = objRoomGuest
+            ElseIf objRoomGuest.m_iGuestNo = objPost.m_iGuestNo OrElse (objPost.m_iGuestNo = 0 AndAlso objRoom.m_arrGuests.Count = 1) Then
+                objGuest = objRoomGuest
+            End If
+        Next
+        objResult.m_bError = True
+        If objRoom.m_bError Then
+            objResult.m_szErrorDesc = objRoom.m_szErrorDesc
+        ElseIf objGuest Is Nothing Then
+            objResult.m_szErrorDesc = "?".PadRight(16)
+            For Each objRoomGuest As cRoomResult.cRoomGuest In objRoom.m_arrGuests
+                objResult.m_szErrorDesc &= Left(objRoomGuest.m_szFolio, 16).PadRight(16)
+            Next
+        ElseIf Not objGuest.m_bCanCharge Then
+            objResult.m_szErrorDesc = "Guest Cannot Charge"
+        Else
+            objResult.m_bError = False
+            SyncLock m_objPostingsLock
+                Dim szFile As String = m_szAppPath & "RoomPostings.txt"
+                objResult.m_szReference = CStr(If(File.Exists(szFile), File.ReadAllLines(szFile).Length, 0) + 1)
+                File.AppendAllText(szFile, cRecordText.RecJoin(ControlChars.Tab, objResult.m_szReference, Now, objRoom.m_szRoomNo, objGuest.m_iGuestNo, objGuest.m_szFolio, objPost.m_dAmount,
+                                                               objPost.m_szTransGUID, objPost.m_lClerkID, objPost.m_iEcrNo, objPost.m_szDescription) & Environment.NewLine)
+            End SyncLock
+        End If
+        Return objResult
+    End Function
+
     Public Class cPostToRoomResult
+
+        Public m_bError As Boolean
+        Public m_szErrorDesc As String = String.Empty
+        Public m_szReference As String = String.Empty
 
         ''' <summary>
         ''' One folio line of a posting the hotel system refused with a list of folios.
@@ -212,6 +297,12 @@ Public Class cExternalDeviceRoomComms
     End Class
 
     Public Class cRoomResult
+
+        Public m_szRoomNo As String = String.Empty
+        Public m_lBookingNo As Long
+        Public m_bError As Boolean
+        Public m_szErrorDesc As String = String.Empty
+        Public m_arrGuests As New List(Of cRoomGuest)
 
         ''' <summary>
         ''' One guest of a room. SendString is the guest line of cRoomInfoResult.DataString: "D",
