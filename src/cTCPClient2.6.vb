@@ -239,7 +239,7 @@ Partial Public Class cTCPClient2
         End If
     End Function
     ''' <summary>
-    ''' Sends BACKUPTOSEND\&lt;name&gt;.Bin in two phases. A header gives the name, length and last
+    ''' Sends BackupToSend\&lt;name&gt;.Bin in two phases. A header gives the name, length and last
     ''' audit, then the raw stream follows only after the server answers "1". A missing or empty
     ''' file returns False without contacting the server.
     ''' </summary>
@@ -249,7 +249,7 @@ Partial Public Class cTCPClient2
         Dim bRes As Boolean = False
         ' Always sent as 0 from this method.
         Dim lLastAudit As Integer = 0
-        Dim szFullName As String = m_szAppPath & "BACKUPTOSEND\" & szFileName & ".Bin"
+        Dim szFullName As String = m_szAppPath & "BackupToSend\" & szFileName & ".Bin"
 
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In SendBackupTrack FileName " & szFileName)
         If EposDatabase.cUtilities.FileExists(szFullName) = True Then
