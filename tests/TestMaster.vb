@@ -67,5 +67,11 @@ Public Class TestMaster
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.StopServer(False)
+        For Each szFolder As String In {AppPath, TillPath}
+            Try
+                Directory.Delete(szFolder, True)
+            Catch ex As Exception
+            End Try
+        Next
     End Sub
 End Class
