@@ -1,8 +1,439 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Threading
 Imports EposDatabase
 
 ' Till administration, clock, time and attendance, reservations, numbers and reports.
 Partial Public Class cTCPSession
+    ''' <summary>
+    ''' The database settings file UpdateDbConfig writes in the app folder.
+    ''' </summary>
+    Private Const DB_CONFIG_FILE As String = "DbConfig.txt"
+
     Private Function DoAdminJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String) As Boolean
-        Return False
+        Dim arr() As String
+        Select Case eJob
+            Case cTCPServer2.IRCJobTypes.TALogonLogoff, cTCPServer2.IRCJobTypes.TAStatus, cTCPServer2.IRCJobTypes.TaLogoffByID
+                SendReply(DoTimeAttendance(eJob, SplitData(szData, ","c, 10)).ReplyString)
+            Case cTCPServer2.IRCJobTypes.TAList
+                SendReply(String.Join(ControlChars.Lf, LoadTable("TimeAttendance")))
+
+            Case cTCPServer2.IRCJobTypes.GetReservations
+                arr = SplitData(szData, ","c, 2)
+                SendReply(String.Join(ControlChars.Lf, LoadReservations.FindAll(Function(r) IsReservationOf(r, arr)).ConvertAll(Function(r) r.ReplyString)))
+            Case cTCPServer2.IRCJobTypes.UpdateReservationByID, cTCPServer2.IRCJobTypes.DeleteReservationByID, cTCPServer2.IRCJobTypes.RemoveReservationType
+                SendReply(DoReservation(eJob, szData))
+
+            Case cTCPServer2.IRCJobTypes.NextOrderNo
+                ' billType,maxNo: the next number of the kind, back to 1 past the maximum.
+                arr = SplitData(szData, ","c, 2)
+                Dim lNext As Long
+                SyncLock m_objTableLock
+                    lNext = cUtilities.StringToLong(SplitData(KeyedLine("Control", ","c, 0, arr(0)), ","c, 2)(1)) + 1
+                    If cUtilities.StringToLong(arr(1)) > 0 AndAlso lNext > cUtilities.StringToLong(arr(1)) Then lNext = 1
+                    SetKeyedLine("Control", ","c, 0, arr(0) & "," & lNext)
+                End SyncLock
+                SendReply(CStr(lNext))
+            Case cTCPServer2.IRCJobTypes.ResetBillNumbers
+                SetKeyedLine("Control", ","c, 0, CInt(cControl.ControlTypes.eBillNo) & ",0")
+                SendReply("1")
+            Case cTCPServer2.IRCJobTypes.ResetTicketNumbers
+                SetKeyedLine("Control", ","c, 0, CInt(cControl.ControlTypes.eTicketNo) & ",0")
+                SendReply("1")
+
+            Case cTCPServer2.IRCJobTypes.UpdateDbConfig
+                Dim szConfig As String = FromBase64(szData)
+                If szConfig Is Nothing Then
+                    SendReply("0" & ControlChars.Lf & "Invalid Data")
+                Else
+                    File.WriteAllText(m_szAppPath & DB_CONFIG_FILE, szConfig)
+                    RaiseEvent OnRecache(Me, New cTCPServer2.TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, m_iFromEcr, eJob, m_szClientIP, m_szAppPath & DB_CONFIG_FILE))
+                    SendReply("1")
+                End If
+            Case cTCPServer2.IRCJobTypes.SetWorkingFolder
+                Dim szFolder As String = FromBase64(szData)
+                If szFolder Is Nothing OrElse Not Directory.Exists(szFolder) Then
+                    SendReply("0" & ControlChars.Lf & "Folder Not Found")
+                Else
+                    If Not szFolder.EndsWith("\") AndAlso Not szFolder.EndsWith("/") Then szFolder &= Path.DirectorySeparatorChar
+                    RaiseEvent OnWorkingFolderChanged(Me, New cTCPServer2.TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, m_iFromEcr, eJob, m_szClientIP, szFolder))
+                    SendReply("1")
+                End If
+            Case cTCPServer2.IRCJobTypes.CashDecRequired
+                ' The asking till's takings and cash declarations of today; a declaration is
+                ' wanted once it has takings and no declaration.
+                Dim dSales As Double = 0
+                Dim dCashDec As Double = 0
+                Dim bDeclared As Boolean = False
+                For Each objSale As cSalesFigures In LoadSales()
+                    If objSale.m_iEcrNo <> m_iFromEcr OrElse objSale.m_dtDate.Date <> Today Then Continue For
+                    If objSale.m_eReport = cReportTotals.eNumReports.eFixedTotals Then dSales += objSale.m_dValue
+                    If objSale.m_eReport = cReportTotals.eNumReports.eCashDeclaration Then
+                        dCashDec += objSale.m_dValue
+                        bDeclared = True
+                    End If
+                Next
+                SendReply(If(dSales <> 0 AndAlso Not bDeclared, "1", "0") & "," & Number(dSales) & "," & Number(dCashDec))
+            Case cTCPServer2.IRCJobTypes.EndOfSessionMarker
+                ' GUID,location,d,M,yyyy,sessionNo,tillNo,newSessionNo,selected,sessionsFromTill
+                arr = SplitData(szData, ChrW(31), 10)
+                If arr(0).Length = 0 OrElse DayAt(arr, 2) = Date.MinValue Then
+                    SendReply("0" & ControlChars.Lf & "Invalid Session")
+                Else
+                    SetKeyedLine("EndOfSession", ChrW(31), 0, szData)
+                    SendReply("1")
+                End If
+            Case cTCPServer2.IRCJobTypes.RemoteSetWebOrderStatus
+                ' ecrNo,status,customerID,orderNo: the order's latest status.
+                If cUtilities.StringToLong(SplitData(szData, Chr(4), 4)(3)) <= 0 Then
+                    SendReply("0" & ControlChars.Lf & "Invalid Order")
+                Else
+                    SetKeyedLine("WebOrderStatus", Chr(4), 3, szData)
+                    SendReply("1")
+                End If
+            Case cTCPServer2.IRCJobTypes.SetTableEnabledDisabled
+                ' tableNo,enabled (True/False): the table's latest state.
+                If cUtilities.StringToLong(SplitData(szData, ","c, 2)(0)) <= 0 Then
+                    SendReply("0" & ControlChars.Lf & "Invalid Table")
+                Else
+                    SetKeyedLine("TableEnabled", ","c, 0, szData)
+                    SendReply("1")
+                End If
+
+            Case cTCPServer2.IRCJobTypes.GetDateAndTime
+                Dim dtNow As Date = Now
+                SendReply(dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & CInt(dtNow.DayOfWeek))
+            Case cTCPServer2.IRCJobTypes.SetDateAndTime
+                ' H,m,s,d,M,yyyy
+                arr = SplitData(szData, ","c, 6)
+                Dim dtNew As Date = cUtilities.MakeDate(cUtilities.StringToInt(arr(3)), cUtilities.StringToInt(arr(4)), cUtilities.StringToInt(arr(5)), cUtilities.StringToInt(arr(0)), cUtilities.StringToInt(arr(1)), cUtilities.StringToInt(arr(2)))
+                If dtNew.Year > 1900 Then
+                    Dim objClock As New DeviceDateTime
+                    objClock.SetDeviceTime(m_szAppPath, dtNew, "cTCPSession.SetDateAndTime")
+                    SendReply("1")
+                Else
+                    SendReply("0" & ControlChars.Lf & "Invalid Date")
+                End If
+
+            Case cTCPServer2.IRCJobTypes.GetSalesTotals, cTCPServer2.IRCJobTypes.GetReport, cTCPServer2.IRCJobTypes.BackOfficeGetSalesData, cTCPServer2.IRCJobTypes.BackOfficeClearSalesData, cTCPServer2.IRCJobTypes.CompleteReportData
+                DoReportJob(eJob, szData)
+            Case Else
+                Return False
+        End Select
+        Return True
     End Function
+
+#Region "Time and attendance"
+
+    ''' <summary>
+    ''' TALogonLogoff (clerkID,mode,hoursTolerance,job,yyyy,M,d,H,m,s), TAStatus (clerkID,
+    ''' hoursTolerance) and TaLogoffByID (databaseID,d,M,yyyy,H,min) on the TimeAttendance table.
+    ''' The answer is the clerk's record; m_szStatus says what was done.
+    ''' </summary>
+    Private Function DoTimeAttendance(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal arr() As String) As cTimeAttendanceRec
+        SyncLock m_objTableLock
+            Dim arrRecs As New List(Of cTimeAttendanceRec)
+            For Each szLine As String In LoadTable("TimeAttendance")
+                Dim objRec As New cTimeAttendanceRec
+                objRec.DecodeReplyString(szLine)
+                arrRecs.Add(objRec)
+            Next
+            Dim lID As Long = cUtilities.StringToLong(arr(0))
+            Dim objOpen As cTimeAttendanceRec
+            Dim objResult As New cTimeAttendanceRec
+
+            If eJob = cTCPServer2.IRCJobTypes.TaLogoffByID Then
+                objOpen = arrRecs.Find(Function(r) r.m_lDataBaseID = lID AndAlso r.m_bLoggedOn)
+                If objOpen Is Nothing Then
+                    objResult.m_lDataBaseID = lID
+                    objResult.m_szStatus = "Not Logged On"
+                Else
+                    TALogOff(objOpen, cUtilities.MakeDate(cUtilities.StringToInt(arr(1)), cUtilities.StringToInt(arr(2)), cUtilities.StringToInt(arr(3)), cUtilities.StringToInt(arr(4)), cUtilities.StringToInt(arr(5)), 0))
+                    objResult = objOpen
+                End If
+            Else
+                Dim dtNow As Date = Now
+                Dim dTolerance As Double = cUtilities.StringToDouble(arr(1))
+                Dim eMode As cTCPClient2.eTALogonType = cTCPClient2.eTALogonType.UNKNOWN
+                If eJob = cTCPServer2.IRCJobTypes.TALogonLogoff Then
+                    eMode = CType(cUtilities.StringToInt(arr(1)), cTCPClient2.eTALogonType)
+                    dTolerance = cUtilities.StringToDouble(arr(2))
+                    dtNow = cUtilities.MakeDate(cUtilities.StringToInt(arr(6)), cUtilities.StringToInt(arr(5)), cUtilities.StringToInt(arr(4)), cUtilities.StringToInt(arr(7)), cUtilities.StringToInt(arr(8)), cUtilities.StringToInt(arr(9)))
+                End If
+                objResult.m_lClerkID = lID
+                objResult.m_szStatus = "Not Logged On"
+                objOpen = arrRecs.Find(Function(r) r.m_lClerkID = lID AndAlso r.m_bLoggedOn)
+                ' A shift open longer than the tolerance was never closed: it ends at the tolerance.
+                If objOpen IsNot Nothing AndAlso dTolerance > 0 AndAlso (dtNow - objOpen.m_dtLogOn).TotalHours > dTolerance Then
+                    TALogOff(objOpen, objOpen.m_dtLogOn.AddHours(dTolerance))
+                    objOpen = Nothing
+                End If
+                If objOpen IsNot Nothing Then objResult = objOpen
+                Select Case eMode
+                    Case cTCPClient2.eTALogonType.UNKNOWN
+                        ' TAStatus: the record as it stands.
+                    Case cTCPClient2.eTALogonType.LogOn
+                        If objOpen Is Nothing Then objResult = TALogOn(arrRecs, lID, arr(3), dtNow) Else objResult.m_szStatus = "Already Logged On"
+                    Case cTCPClient2.eTALogonType.LogOff
+                        If objOpen IsNot Nothing Then TALogOff(objOpen, dtNow)
+                    Case Else
+                        If objOpen Is Nothing Then objResult = TALogOn(arrRecs, lID, arr(3), dtNow) Else TALogOff(objOpen, dtNow)
+                End Select
+            End If
+            SaveTable("TimeAttendance", arrRecs.ConvertAll(Function(r) r.ReplyString))
+            Return objResult
+        End SyncLock
+    End Function
+
+    Private Function TALogOn(ByVal arrRecs As List(Of cTimeAttendanceRec), ByVal lClerkID As Long, ByVal szJob As String, ByVal dtNow As Date) As cTimeAttendanceRec
+        Dim objRec As New cTimeAttendanceRec
+        objRec.m_lDataBaseID = arrRecs.Select(Function(r) r.m_lDataBaseID).DefaultIfEmpty(0).Max + 1
+        objRec.m_lClerkID = lClerkID
+        objRec.m_lJob = cUtilities.StringToLong(szJob)
+        objRec.m_dtLogOn = dtNow
+        objRec.m_bLoggedOn = True
+        objRec.m_szStatus = "Logged On"
+        arrRecs.Add(objRec)
+        Return objRec
+    End Function
+
+    Private Sub TALogOff(ByVal objRec As cTimeAttendanceRec, ByVal dtOff As Date)
+        objRec.m_dtLogOff = dtOff
+        objRec.m_bLoggedOn = False
+        objRec.m_dHours = Math.Round((dtOff - objRec.m_dtLogOn).TotalHours, 2)
+        objRec.m_szStatus = "Logged Off"
+    End Sub
+
+#End Region
+
+#Region "Reservations"
+
+    Private Function LoadReservations() As List(Of cReservationRec)
+        Return LoadTable("Reservations").ConvertAll(Function(s)
+                                                        Dim objRec As New cReservationRec
+                                                        objRec.DecodeString(s)
+                                                        Return objRec
+                                                    End Function)
+    End Function
+
+    ''' <summary>
+    ''' True when the reservation is of table arr(0) (0: any) and status arr(1) (eNone: any).
+    ''' </summary>
+    Private Function IsReservationOf(ByVal objRec As cReservationRec, ByVal arr() As String) As Boolean
+        Dim lTable As Long = cUtilities.StringToLong(arr(0))
+        Dim eStatus As cReservationRec.eStatus = CType(cUtilities.StringToInt(arr(1)), cReservationRec.eStatus)
+        Return (lTable = 0 OrElse objRec.m_lTableNo = lTable) AndAlso (eStatus = cReservationRec.eStatus.eNone OrElse objRec.m_eStatus = eStatus)
+    End Function
+
+    ''' <summary>
+    ''' UpdateReservationByID (a record: ID 0 adds it under a new ID, any other ID replaces that
+    ''' reservation), DeleteReservationByID (an ID) and RemoveReservationType (tableNo,status).
+    ''' </summary>
+    Private Function DoReservation(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String) As String
+        SyncLock m_objTableLock
+            Dim arrRecs As List(Of cReservationRec) = LoadReservations()
+            Dim objRec As New cReservationRec
+            Select Case eJob
+                Case cTCPServer2.IRCJobTypes.UpdateReservationByID
+                    objRec.DecodeString(szData)
+                    If objRec.m_lDataBaseID = 0 Then
+                        objRec.m_lDataBaseID = arrRecs.Select(Function(r) r.m_lDataBaseID).DefaultIfEmpty(0).Max + 1
+                        arrRecs.Add(objRec)
+                    Else
+                        Dim i As Integer = arrRecs.FindIndex(Function(r) r.m_lDataBaseID = objRec.m_lDataBaseID)
+                        If i < 0 Then Return "0" & ControlChars.Lf & "Reservation Not Found"
+                        arrRecs(i) = objRec
+                    End If
+                Case cTCPServer2.IRCJobTypes.DeleteReservationByID
+                    If arrRecs.RemoveAll(Function(r) r.m_lDataBaseID = cUtilities.StringToLong(szData)) = 0 Then Return "0" & ControlChars.Lf & "Reservation Not Found"
+                Case Else
+                    Dim arr() As String = SplitData(szData, ChrW(31), 2)
+                    arrRecs.RemoveAll(Function(r) IsReservationOf(r, arr))
+            End Select
+            SaveTable("Reservations", arrRecs.ConvertAll(Function(r) r.ReplyString))
+        End SyncLock
+        Return "1"
+    End Function
+
+#End Region
+
+#Region "Reports"
+
+    Private Function LoadSales() As List(Of cSalesFigures)
+        SyncLock m_objTableLock
+            Return cSalesFigures.Load(m_szAppPath)
+        End SyncLock
+    End Function
+
+    Private Sub RemoveSales(ByVal objMatch As Predicate(Of cSalesFigures))
+        SyncLock m_objTableLock
+            Dim arrSales As List(Of cSalesFigures) = cSalesFigures.Load(m_szAppPath)
+            arrSales.RemoveAll(objMatch)
+            cSalesFigures.Save(m_szAppPath, arrSales)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The reports named in szNames (cReportTotals.eNumReports names or numbers, separated or
+    ''' ended by Chr(3)); Nothing when one is unknown or none is named.
+    ''' </summary>
+    Private Function ReportsNamed(ByVal szNames As String) As List(Of cReportTotals.eNumReports)
+        Dim arrReports As New List(Of cReportTotals.eNumReports)
+        For Each szName As String In szNames.Split(Chr(3))
+            If szName.Length = 0 Then Continue For
+            Dim eReport As cReportTotals.eNumReports
+            If Not [Enum].TryParse(szName, True, eReport) OrElse Not [Enum].IsDefined(GetType(cReportTotals.eNumReports), eReport) OrElse eReport = cReportTotals.eNumReports.eNone Then Return Nothing
+            arrReports.Add(eReport)
+        Next
+        If arrReports.Count = 0 Then Return Nothing
+        Return arrReports
+    End Function
+
+    ''' <summary>
+    ''' The sales-figure jobs. GetSalesTotals: ecr,report,offset,subOffset,subOffset2,totalField,d,M,yyyy
+    ''' (Chr(4) after each). GetReport: ecr,d,M,yyyy,names (Chr(4) between). BackOfficeGetSalesData:
+    ''' report,d,M,yyyy. BackOfficeClearSalesData: report. CompleteReportData: ecr,names (Chr(4)
+    ''' between); a completed report starts the till's figures of those reports afresh.
+    ''' </summary>
+    Private Sub DoReportJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String)
+        Dim arr() As String
+        Dim arrReports As List(Of cReportTotals.eNumReports)
+        Dim dtDay As Date
+        Select Case eJob
+            Case cTCPServer2.IRCJobTypes.GetSalesTotals
+                arr = SplitData(szData, Chr(4), 9)
+                dtDay = DayAt(arr, 6)
+                If dtDay = Date.MinValue Then
+                    SendReply("0" & ControlChars.Lf & "Invalid Date")
+                    Exit Sub
+                End If
+                Dim objResult As New cSalesHistory.GetSalesResult
+                For Each objSale As cSalesFigures In LoadSales()
+                    If objSale.m_iEcrNo = cUtilities.StringToInt(arr(0)) AndAlso objSale.m_dtDate.Date = dtDay AndAlso objSale.m_eReport = cUtilities.StringToInt(arr(1)) AndAlso
+                       objSale.m_lOffset = cUtilities.StringToLong(arr(2)) AndAlso objSale.m_lSubOffset = cUtilities.StringToLong(arr(3)) AndAlso
+                       objSale.m_lSubOffset2 = cUtilities.StringToLong(arr(4)) AndAlso objSale.m_iTotalField = cUtilities.StringToInt(arr(5)) Then
+                        objResult.m_dQty += objSale.m_dQty
+                        objResult.m_dValue += objSale.m_dValue
+                        objResult.m_lCount += 1
+                    End If
+                Next
+                SendReply("1" & ControlChars.Lf & objResult.TcpSendString(Chr(4)))
+
+            Case cTCPServer2.IRCJobTypes.GetReport, cTCPServer2.IRCJobTypes.BackOfficeGetSalesData
+                Dim bBackOffice As Boolean = eJob = cTCPServer2.IRCJobTypes.BackOfficeGetSalesData
+                arr = If(bBackOffice, SplitData(szData, ","c, 4), SplitData(szData, Chr(4), 5))
+                Dim iEcr As Integer = cUtilities.StringToInt(arr(0))
+                arrReports = ReportsNamed(If(bBackOffice, arr(0), arr(4)))
+                dtDay = DayAt(arr, 1)
+                If arrReports Is Nothing OrElse dtDay = Date.MinValue Then
+                    SendReply("0" & ControlChars.Lf & "Unknown Report Or Date")
+                    Exit Sub
+                End If
+                Dim arrSales As List(Of cSalesFigures) = LoadSales().FindAll(Function(s) s.m_dtDate.Date = dtDay AndAlso arrReports.Contains(s.m_eReport))
+                Dim objText As New Text.StringBuilder
+                If bBackOffice Then
+                    ' Every till's sales lines of the report, as the sales file has them.
+                    For Each objSale As cSalesFigures In arrSales
+                        objText.AppendLine(objSale.Line)
+                    Next
+                Else
+                    ' Each report: a heading, a line per offset (offset,subOffset,subOffset2,
+                    ' totalField,qty,value) and the total.
+                    For Each eReport As cReportTotals.eNumReports In arrReports
+                        objText.AppendLine(eReport.ToString.Substring(1) & " Ecr " & iEcr & " " & dtDay.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
+                        Dim arrLines = From s In arrSales Where s.m_iEcrNo = iEcr AndAlso s.m_eReport = eReport
+                                       Group By s.m_lOffset, s.m_lSubOffset, s.m_lSubOffset2, s.m_iTotalField Into dQty = Sum(s.m_dQty), dValue = Sum(s.m_dValue)
+                        For Each objLine In arrLines
+                            objText.AppendLine(objLine.m_lOffset & "," & objLine.m_lSubOffset & "," & objLine.m_lSubOffset2 & "," & objLine.m_iTotalField & "," & Number(objLine.dQty) & "," & Number(objLine.dValue))
+                        Next
+                        objText.AppendLine("Total," & Number(arrLines.Sum(Function(l) l.dQty)) & "," & Number(arrLines.Sum(Function(l) l.dValue)))
+                    Next
+                End If
+                Dim szFile As String = m_szAppPath & "Report-" & m_szSessionGUID & ".tmp"
+                File.WriteAllText(szFile, objText.ToString)
+                SendFileToClient(szFile, If(bBackOffice, "Sales-" & arr(0), "Report") & ".txt")
+                cUtilities.DeleteFile(szFile)
+
+            Case cTCPServer2.IRCJobTypes.BackOfficeClearSalesData
+                arrReports = ReportsNamed(szData)
+                If arrReports Is Nothing Then
+                    SendReply("0" & ControlChars.Lf & "Unknown Report")
+                Else
+                    RemoveSales(Function(s) arrReports.Contains(s.m_eReport))
+                    SendReply("1")
+                End If
+            Case Else
+                arr = SplitData(szData, Chr(4), 2)
+                arrReports = ReportsNamed(arr(1))
+                If arrReports Is Nothing Then
+                    SendReply("0" & ControlChars.Lf & "Unknown Report")
+                Else
+                    RemoveSales(Function(s) s.m_iEcrNo = cUtilities.StringToInt(arr(0)) AndAlso arrReports.Contains(s.m_eReport))
+                    SendReply("1")
+                End If
+        End Select
+    End Sub
+
+#End Region
+
+#Region "Helpers"
+
+    ''' <summary>
+    ''' The fields of szData split at chSeparator, at least iFields of them (missing ones are "").
+    ''' </summary>
+    Private Shared Function SplitData(ByVal szData As String, ByVal chSeparator As Char, ByVal iFields As Integer) As String()
+        Dim arr() As String = cUtilities.StringtoString(szData).Split(chSeparator)
+        If arr.Length < iFields Then
+            Dim iFrom As Integer = arr.Length
+            ReDim Preserve arr(iFields - 1)
+            For i As Integer = iFrom To iFields - 1
+                arr(i) = String.Empty
+            Next
+        End If
+        Return arr
+    End Function
+
+    ''' <summary>
+    ''' The date of the fields d,M,yyyy from arr(iDay) on; Date.MinValue when they make no date.
+    ''' </summary>
+    Private Shared Function DayAt(ByVal arr() As String, ByVal iDay As Integer) As Date
+        Return cUtilities.MakeDate(cUtilities.StringToInt(arr(iDay)), cUtilities.StringToInt(arr(iDay + 1)), cUtilities.StringToInt(arr(iDay + 2)), 0, 0, 0)
+    End Function
+
+    Private Shared Function Number(ByVal dValue As Double) As String
+        Return dValue.ToString(CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' The text Base64 carries (cUtilities.ToBase64String); Nothing when it is not Base64.
+    ''' </summary>
+    Private Shared Function FromBase64(ByVal szData As String) As String
+        Try
+            Return Text.Encoding.UTF8.GetString(Convert.FromBase64String(szData))
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Tables with no record class of their own (Control, EndOfSession, WebOrderStatus,
+    ''' TableEnabled) keep the line they were sent, one a key: field iKey of the line split at
+    ''' chSeparator. KeyedLine is the key's line ("" when none); SetKeyedLine replaces or adds it.
+    ''' </summary>
+    Private Function KeyedLine(ByVal szTable As String, ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szKey As String) As String
+        Return cUtilities.StringtoString(LoadTable(szTable).Find(Function(s) SplitData(s, chSeparator, iKey + 1)(iKey) = szKey))
+    End Function
+
+    Private Sub SetKeyedLine(ByVal szTable As String, ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szLine As String)
+        SyncLock m_objTableLock
+            Dim arrLines As List(Of String) = LoadTable(szTable)
+            Dim szKey As String = SplitData(szLine, chSeparator, iKey + 1)(iKey)
+            Dim i As Integer = arrLines.FindIndex(Function(s) SplitData(s, chSeparator, iKey + 1)(iKey) = szKey)
+            If i < 0 Then arrLines.Add(szLine) Else arrLines(i) = szLine
+            SaveTable(szTable, arrLines)
+        End SyncLock
+    End Sub
+
+#End Region
+
 End Class

@@ -124,6 +124,7 @@ Public Class cReportTotals
         eClerkSales = 4
         eHourlySales = 5
         eMediaTotals = 6
+        eCashDeclaration = 7
     End Enum
 End Class
 
