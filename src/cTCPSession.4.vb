@@ -173,7 +173,14 @@ Partial Public Class cTCPSession
                     Case cTCPClient2.eTALogonType.UNKNOWN
                         ' TAStatus: the record as it stands.
                     Case cTCPClient2.eTALogonType.LogOn
-                        If objOpen Is Nothing Then objResult = TALogOn(arrRecs, lID, arr(3), dtNow) Else objResult.m_szStatus = "Already Logged On"
+                        If objOpen Is Nothing Then
+                            objResult = TALogOn(arrRecs, lID, arr(3), dtNow)
+                        Else
+                            ' A copy, so the table keeps the record's own status.
+                            objResult = New cTimeAttendanceRec
+                            objResult.DecodeReplyString(objOpen.ReplyString)
+                            objResult.m_szStatus = "Already Logged On"
+                        End If
                     Case cTCPClient2.eTALogonType.LogOff
                         If objOpen IsNot Nothing Then TALogOff(objOpen, dtNow)
                     Case Else
