@@ -417,17 +417,6 @@ Partial Public Class cTCPSession
         Return m_szAppPath & "TrackMaster\" & szName & ".Bin"
     End Function
 
-    ''' <summary>
-    ''' The fields of szData, at least iFields of them (the missing ones empty).
-    ''' </summary>
-    Private Shared Function SplitData(ByVal szData As String, ByVal chSeparator As Char, ByVal iFields As Integer) As String()
-        Dim arrFields As New List(Of String)(szData.Split(chSeparator))
-        Do While arrFields.Count < iFields
-            arrFields.Add(String.Empty)
-        Loop
-        Return arrFields.ToArray
-    End Function
-
     Private Shared Function TrackType(ByVal szValue As String) As cTransaction.eTrackType
         Return CType(cUtilities.StringToInt(szValue), cTransaction.eTrackType)
     End Function

@@ -386,21 +386,6 @@ Partial Public Class cTCPSession
 #Region "Helpers"
 
     ''' <summary>
-    ''' The fields of szData split at chSeparator, at least iFields of them (missing ones are "").
-    ''' </summary>
-    Private Shared Function SplitData(ByVal szData As String, ByVal chSeparator As Char, ByVal iFields As Integer) As String()
-        Dim arr() As String = cUtilities.StringtoString(szData).Split(chSeparator)
-        If arr.Length < iFields Then
-            Dim iFrom As Integer = arr.Length
-            ReDim Preserve arr(iFields - 1)
-            For i As Integer = iFrom To iFields - 1
-                arr(i) = String.Empty
-            Next
-        End If
-        Return arr
-    End Function
-
-    ''' <summary>
     ''' The date of the fields d,M,yyyy from arr(iDay) on; Date.MinValue when they make no date.
     ''' </summary>
     Private Shared Function DayAt(ByVal arr() As String, ByVal iDay As Integer) As Date

@@ -223,7 +223,8 @@ Partial Public Class cTCPSession
             If m_bAbortSessions Then Return False
             Try
                 If m_objSocket.Available > 0 Then Return True
-                If m_objSocket.Poll(50000, SelectMode.SelectRead) AndAlso m_objSocket.Available = 0 Then Return False
+                ' Readable with nothing to peek at means the peer closed.
+                If m_objSocket.Poll(50000, SelectMode.SelectRead) AndAlso m_objSocket.Receive(New Byte(0) {}, 1, SocketFlags.Peek) = 0 Then Return False
             Catch ex As Exception
                 Return False
             End Try
@@ -319,6 +320,17 @@ Partial Public Class cTCPSession
         Catch ex As Exception
             Return False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The fields of szData, at least iFields of them (the missing ones empty).
+    ''' </summary>
+    Private Shared Function SplitData(ByVal szData As String, ByVal chSeparator As Char, ByVal iFields As Integer) As String()
+        Dim arrFields As New List(Of String)(szData.Split(chSeparator))
+        Do While arrFields.Count < iFields
+            arrFields.Add(String.Empty)
+        Loop
+        Return arrFields.ToArray
     End Function
 
 #End Region
