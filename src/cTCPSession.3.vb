@@ -17,37 +17,37 @@ Partial Public Class cTCPSession
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.SendFile
                 ' name,length,sub-folder,only if missing
-                ReceiveUpload(AppSubFolder(FileField(arrFields, 2)), arrFields(0), cUtilities.StringToLong(FileField(arrFields, 1)), cUtilities.StringToBool(FileField(arrFields, 3)))
+                ReceiveUpload(AppSubFolder(DataField(arrFields, 2)), arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), cUtilities.StringToBool(DataField(arrFields, 3)))
             Case cTCPServer2.IRCJobTypes.SendProgram
-                ReceiveUpload(m_szAppPath & "Programs\", arrFields(0), cUtilities.StringToLong(FileField(arrFields, 1)), False)
+                ReceiveUpload(m_szAppPath & "Programs\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), False)
             Case cTCPServer2.IRCJobTypes.SendClerkMsgFile
                 ' name,length,sub-folder,only if missing,clerk,has read,from stock system: a clerk's
                 ' messages are found by clerk and name alone (DeleteClerkMessages), so they all live
                 ' in the clerk's folder.
-                ReceiveUpload(m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(FileField(arrFields, 4)) & "\", arrFields(0), cUtilities.StringToLong(FileField(arrFields, 1)), cUtilities.StringToBool(FileField(arrFields, 3)))
+                ReceiveUpload(m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(DataField(arrFields, 4)) & "\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), cUtilities.StringToBool(DataField(arrFields, 3)))
             Case cTCPServer2.IRCJobTypes.SendTheme
-                ReceiveUpload(m_szAppPath & "Themes\", arrFields(0), cUtilities.StringToLong(FileField(arrFields, 1)), False)
+                ReceiveUpload(m_szAppPath & "Themes\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), False)
             Case cTCPServer2.IRCJobTypes.SendImage
                 ' type,name,length
                 szFolder = ImageFolder(cUtilities.StringToInt(arrFields(0)), szMask)
                 If szFolder.Length = 0 Then
                     SendReply("0" & ControlChars.Lf & "Unknown Image Type " & arrFields(0))
                 Else
-                    ReceiveUpload(szFolder, FileField(arrFields, 1), cUtilities.StringToLong(FileField(arrFields, 2)), False)
+                    ReceiveUpload(szFolder, DataField(arrFields, 1), cUtilities.StringToLong(DataField(arrFields, 2)), False)
                 End If
             Case cTCPServer2.IRCJobTypes.HandheldWriteSales
                 ' name<STX>length<STX>d<STX>M<STX>yyyy<STX>send to back office
                 arrFields = szData.Split(Chr(2))
-                Dim dtBusDate As Date = cUtilities.MakeDate(cUtilities.StringToInt(FileField(arrFields, 2)), cUtilities.StringToInt(FileField(arrFields, 3)), cUtilities.StringToInt(FileField(arrFields, 4)), 0, 0, 0)
-                szFolder = If(cUtilities.StringToBool(FileField(arrFields, 5)), "PendingSales\", "HandHeldSales\")
-                ReceiveUpload(m_szAppPath & szFolder & dtBusDate.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "\", arrFields(0), cUtilities.StringToLong(FileField(arrFields, 1)), False)
+                Dim dtBusDate As Date = cUtilities.MakeDate(cUtilities.StringToInt(DataField(arrFields, 2)), cUtilities.StringToInt(DataField(arrFields, 3)), cUtilities.StringToInt(DataField(arrFields, 4)), 0, 0, 0)
+                szFolder = If(cUtilities.StringToBool(DataField(arrFields, 5)), "PendingSales\", "HandHeldSales\")
+                ReceiveUpload(m_szAppPath & szFolder & dtBusDate.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), False)
             Case cTCPServer2.IRCJobTypes.PendingSalesFilesCount
                 Dim lCount As Long = 0
                 If Directory.Exists(m_szAppPath & "PendingSales") Then lCount = Directory.GetFiles(m_szAppPath & "PendingSales", "*", SearchOption.AllDirectories).Length
                 SendReply(CStr(lCount))
             Case cTCPServer2.IRCJobTypes.DeleteFile
                 ' name,sub-folder; done when the file is not there afterwards
-                Dim szFile As String = AppSubFolder(FileField(arrFields, 1)) & arrFields(0)
+                Dim szFile As String = AppSubFolder(DataField(arrFields, 1)) & arrFields(0)
                 If Not IsInsideAppFolder(szFile) Then
                     SendReply("0" & ControlChars.Lf & "Invalid File Name: " & arrFields(0))
                 Else
@@ -60,19 +60,19 @@ Partial Public Class cTCPSession
                 For Each szMessage As String In szData.Split(Chr(31))
                     If szMessage.Length = 0 Then Continue For
                     arrFields = szMessage.Split(","c)
-                    Dim szFile As String = m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(arrFields(0)) & "\" & FileField(arrFields, 1)
+                    Dim szFile As String = m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(arrFields(0)) & "\" & DataField(arrFields, 1)
                     If IsInsideAppFolder(szFile) Then cUtilities.DeleteFile(szFile)
-                    If Not IsInsideAppFolder(szFile) OrElse cUtilities.FileExists(szFile) Then szReply = "0" & ControlChars.Lf & "Cannot Delete " & FileField(arrFields, 1)
+                    If Not IsInsideAppFolder(szFile) OrElse cUtilities.FileExists(szFile) Then szReply = "0" & ControlChars.Lf & "Cannot Delete " & DataField(arrFields, 1)
                 Next
                 SendReply(szReply)
             Case cTCPServer2.IRCJobTypes.GetFile
                 ' name<STX>folder from the app folder
                 arrFields = szData.Split(Chr(2))
-                SendAppFile(AppSubFolder(FileField(arrFields, 1)) & arrFields(0), arrFields(0))
+                SendAppFile(AppSubFolder(DataField(arrFields, 1)) & arrFields(0), arrFields(0))
             Case cTCPServer2.IRCJobTypes.ListFiles
                 ' folder<STX>mask: the names, <STX>-separated
                 arrFields = szData.Split(Chr(2))
-                SendReply(String.Join(Chr(2), ListAppFiles(AppSubFolder(arrFields(0)), FileField(arrFields, 1))))
+                SendReply(String.Join(Chr(2), ListAppFiles(AppSubFolder(arrFields(0)), DataField(arrFields, 1))))
             Case cTCPServer2.IRCJobTypes.GetImagesList
                 szFolder = ImageFolder(cUtilities.StringToInt(szData), szMask)
                 SendReply(String.Join(ControlChars.Lf, ListAppFiles(szFolder, szMask)))
@@ -82,7 +82,7 @@ Partial Public Class cTCPSession
                 If szFolder.Length = 0 Then
                     SendReply("0" & ControlChars.Lf & "Unknown Image Type " & arrFields(0))
                 Else
-                    SendAppFile(szFolder & FileField(arrFields, 1), FileField(arrFields, 1))
+                    SendAppFile(szFolder & DataField(arrFields, 1), DataField(arrFields, 1))
                 End If
             Case cTCPServer2.IRCJobTypes.DeleteALLImages
                 szFolder = ImageFolder(cUtilities.StringToInt(szData), szMask)
@@ -108,11 +108,6 @@ Partial Public Class cTCPSession
                 Return False
         End Select
         Return True
-    End Function
-
-    Private Shared Function FileField(ByVal arrFields() As String, ByVal iIndex As Integer) As String
-        If iIndex < arrFields.Length Then Return arrFields(iIndex)
-        Return String.Empty
     End Function
 
     ''' <summary>
@@ -253,18 +248,18 @@ Partial Public Class cTCPSession
     ''' </summary>
     Private Sub SaveReceipt(ByVal arrFields() As String)
         Dim objRec As New cReceiptHistoryRec
-        objRec.m_lClerkID = cUtilities.StringToLong(FileField(arrFields, 0))
-        objRec.m_lTransNo = cUtilities.StringToLong(FileField(arrFields, 1))
-        objRec.m_lTransPos = cUtilities.StringToLong(FileField(arrFields, 2))
-        objRec.m_eTrackType = CType(cUtilities.StringToInt(FileField(arrFields, 3)), cTransaction.eTrackType)
-        objRec.m_lTrackOffset = cUtilities.StringToLong(FileField(arrFields, 4))
-        objRec.m_dSaleTotal = cUtilities.StringToDouble(FileField(arrFields, 5))
-        objRec.m_dtDate = cUtilities.MakeDate(cUtilities.StringToInt(FileField(arrFields, 6)), cUtilities.StringToInt(FileField(arrFields, 7)), cUtilities.StringToInt(FileField(arrFields, 8)), cUtilities.StringToInt(FileField(arrFields, 9)), cUtilities.StringToInt(FileField(arrFields, 10)), 0)
-        objRec.m_szTrackName = FileField(arrFields, 11)
-        objRec.m_szTransGUID = FileField(arrFields, 12)
-        objRec.m_lFileLen = cUtilities.StringToLong(FileField(arrFields, 13))
-        objRec.m_lMainMediaNo = cUtilities.StringToLong(FileField(arrFields, 14))
-        objRec.m_dDiscount = cUtilities.StringToDouble(FileField(arrFields, 15))
+        objRec.m_lClerkID = cUtilities.StringToLong(DataField(arrFields, 0))
+        objRec.m_lTransNo = cUtilities.StringToLong(DataField(arrFields, 1))
+        objRec.m_lTransPos = cUtilities.StringToLong(DataField(arrFields, 2))
+        objRec.m_eTrackType = CType(cUtilities.StringToInt(DataField(arrFields, 3)), cTransaction.eTrackType)
+        objRec.m_lTrackOffset = cUtilities.StringToLong(DataField(arrFields, 4))
+        objRec.m_dSaleTotal = cUtilities.StringToDouble(DataField(arrFields, 5))
+        objRec.m_dtDate = cUtilities.MakeDate(cUtilities.StringToInt(DataField(arrFields, 6)), cUtilities.StringToInt(DataField(arrFields, 7)), cUtilities.StringToInt(DataField(arrFields, 8)), cUtilities.StringToInt(DataField(arrFields, 9)), cUtilities.StringToInt(DataField(arrFields, 10)), 0)
+        objRec.m_szTrackName = DataField(arrFields, 11)
+        objRec.m_szTransGUID = DataField(arrFields, 12)
+        objRec.m_lFileLen = cUtilities.StringToLong(DataField(arrFields, 13))
+        objRec.m_lMainMediaNo = cUtilities.StringToLong(DataField(arrFields, 14))
+        objRec.m_dDiscount = cUtilities.StringToDouble(DataField(arrFields, 15))
         objRec.m_iTerminalNo = m_iFromEcr
         objRec.m_szFileName = objRec.m_szTransGUID & "_" & objRec.m_lTransPos & ".rcp"
 
@@ -304,16 +299,16 @@ Partial Public Class cTCPSession
         Dim dtTo As Date = Date.MaxValue
         Dim tsFrom As TimeSpan = TimeSpan.Zero
         Dim tsTo As TimeSpan = TimeSpan.MaxValue
-        Date.TryParse(FileField(arrFields, 0), dtFrom)
-        If Not Date.TryParse(FileField(arrFields, 1), dtTo) Then dtTo = Date.MaxValue
-        TimeSpan.TryParse(FileField(arrFields, 2), tsFrom)
-        If Not TimeSpan.TryParse(FileField(arrFields, 3), tsTo) Then tsTo = TimeSpan.MaxValue
-        Dim lTerminal As Long = cUtilities.StringToLong(FileField(arrFields, 4))
-        Dim lClerk As Long = cUtilities.StringToLong(FileField(arrFields, 5))
-        Dim lTrackType As Long = cUtilities.StringToLong(FileField(arrFields, 6))
-        Dim lTrackOffset As Long = cUtilities.StringToLong(FileField(arrFields, 7))
-        Dim lMedia As Long = cUtilities.StringToLong(FileField(arrFields, 8))
-        Dim bAdjustedOnly As Boolean = cUtilities.StringToBool(FileField(arrFields, 9))
+        Date.TryParse(DataField(arrFields, 0), dtFrom)
+        If Not Date.TryParse(DataField(arrFields, 1), dtTo) Then dtTo = Date.MaxValue
+        TimeSpan.TryParse(DataField(arrFields, 2), tsFrom)
+        If Not TimeSpan.TryParse(DataField(arrFields, 3), tsTo) Then tsTo = TimeSpan.MaxValue
+        Dim lTerminal As Long = cUtilities.StringToLong(DataField(arrFields, 4))
+        Dim lClerk As Long = cUtilities.StringToLong(DataField(arrFields, 5))
+        Dim lTrackType As Long = cUtilities.StringToLong(DataField(arrFields, 6))
+        Dim lTrackOffset As Long = cUtilities.StringToLong(DataField(arrFields, 7))
+        Dim lMedia As Long = cUtilities.StringToLong(DataField(arrFields, 8))
+        Dim bAdjustedOnly As Boolean = cUtilities.StringToBool(DataField(arrFields, 9))
 
         Dim arrReply As New List(Of String)
         For Each szRecord As String In LoadTable("ReceiptHistory")

@@ -43,10 +43,10 @@ Partial Public Class cTCPSession
 
             Case cTCPServer2.IRCJobTypes.GetSteltronicOrders
                 ' Offset, line type, status and order number; a 0 or empty filter takes every order.
-                Dim lOffset As Long = cUtilities.StringToLong(OrderField(arrFields, 0))
-                Dim iLineType As Integer = cUtilities.StringToInt(OrderField(arrFields, 1))
-                Dim iStatus As Integer = cUtilities.StringToInt(OrderField(arrFields, 2))
-                Dim szOrderNo As String = OrderField(arrFields, 3)
+                Dim lOffset As Long = cUtilities.StringToLong(DataField(arrFields, 0))
+                Dim iLineType As Integer = cUtilities.StringToInt(DataField(arrFields, 1))
+                Dim iStatus As Integer = cUtilities.StringToInt(DataField(arrFields, 2))
+                Dim szOrderNo As String = DataField(arrFields, 3)
                 SendReply(OrderRecords("SteltronicOrders", Function(s)
                                                                Dim objOrder As New cSteltronicOrdersHead.cSteltronicOrdersHeadRec
                                                                objOrder.DecodeTrackInfoReply(s)
@@ -92,7 +92,7 @@ Partial Public Class cTCPSession
                     If i >= 0 Then
                         Dim objEntry As New cWaitingList.cWaitingListRec
                         objEntry.DecodeTrackInfoReply(arrRecords(i))
-                        objEntry.m_eSMSStatus = CType(cUtilities.StringToInt(OrderField(arrFields, 1)), cWaitingList.cWaitingListRec.eSMSStatus)
+                        objEntry.m_eSMSStatus = CType(cUtilities.StringToInt(DataField(arrFields, 1)), cWaitingList.cWaitingListRec.eSMSStatus)
                         arrRecords(i) = objEntry.TrackInfoReply
                         SaveTable("WaitingList", arrRecords)
                         bFound = True
@@ -147,7 +147,7 @@ Partial Public Class cTCPSession
                 SendReply("1")
 
             Case cTCPServer2.IRCJobTypes.GetRandomCodes
-                SendReply(GetRandomCodes(cUtilities.StringToInt(arrFields(0)), cUtilities.StringToLong(OrderField(arrFields, 1)), cUtilities.StringToLong(OrderField(arrFields, 2)), OrderField(arrFields, 3)))
+                SendReply(GetRandomCodes(cUtilities.StringToInt(arrFields(0)), cUtilities.StringToLong(DataField(arrFields, 1)), cUtilities.StringToLong(DataField(arrFields, 2)), DataField(arrFields, 3)))
             Case cTCPServer2.IRCJobTypes.ResetRandomCodes
                 Dim iRemoved As Integer
                 SyncLock m_objTableLock
@@ -194,16 +194,11 @@ Partial Public Class cTCPSession
         Return True
     End Function
 
-    Private Shared Function OrderField(ByVal arrFields() As String, ByVal iIndex As Integer) As String
-        If iIndex < arrFields.Length Then Return arrFields(iIndex)
-        Return String.Empty
-    End Function
-
     ''' <summary>
     ''' The date sent as day, month, year from field iFirst on.
     ''' </summary>
     Private Shared Function OrderDate(ByVal arrFields() As String, ByVal iFirst As Integer) As Date
-        Return cUtilities.MakeDate(cUtilities.StringToInt(OrderField(arrFields, iFirst)), cUtilities.StringToInt(OrderField(arrFields, iFirst + 1)), cUtilities.StringToInt(OrderField(arrFields, iFirst + 2)), 0, 0, 0)
+        Return cUtilities.MakeDate(cUtilities.StringToInt(DataField(arrFields, iFirst)), cUtilities.StringToInt(DataField(arrFields, iFirst + 1)), cUtilities.StringToInt(DataField(arrFields, iFirst + 2)), 0, 0, 0)
     End Function
 
     ''' <summary>
@@ -252,7 +247,7 @@ Partial Public Class cTCPSession
             Dim arrUsed As New List(Of Long)
             For Each szRecord As String In arrRecords
                 Dim arrCode() As String = szRecord.Split(ChrW(31))
-                Dim lCode As Long = cUtilities.StringToLong(OrderField(arrCode, 1))
+                Dim lCode As Long = cUtilities.StringToLong(DataField(arrCode, 1))
                 If arrCode(0) = szType AndAlso lCode >= lMin AndAlso lCode <= lMax Then arrUsed.Add(lCode)
             Next
             arrUsed.Sort()
