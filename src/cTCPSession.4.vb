@@ -413,17 +413,14 @@ Partial Public Class cTCPSession
     ''' chSeparator. KeyedLine is the key's line ("" when none); SetKeyedLine replaces or adds it.
     ''' </summary>
     Private Function KeyedLine(ByVal szTable As String, ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szKey As String) As String
-        Return cUtilities.StringtoString(LoadTable(szTable).Find(Function(s) SplitData(s, chSeparator, iKey + 1)(iKey) = szKey))
+        Dim arrLines As List(Of String) = LoadTable(szTable)
+        Dim i As Integer = FindRecord(arrLines, chSeparator, iKey, szKey)
+        If i < 0 Then Return String.Empty
+        Return arrLines(i)
     End Function
 
     Private Sub SetKeyedLine(ByVal szTable As String, ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szLine As String)
-        SyncLock m_objTableLock
-            Dim arrLines As List(Of String) = LoadTable(szTable)
-            Dim szKey As String = SplitData(szLine, chSeparator, iKey + 1)(iKey)
-            Dim i As Integer = arrLines.FindIndex(Function(s) SplitData(s, chSeparator, iKey + 1)(iKey) = szKey)
-            If i < 0 Then arrLines.Add(szLine) Else arrLines(i) = szLine
-            SaveTable(szTable, arrLines)
-        End SyncLock
+        PutRecord(szTable, chSeparator, iKey, SplitData(szLine, chSeparator, iKey + 1)(iKey), szLine, True)
     End Sub
 
 #End Region

@@ -17,7 +17,7 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.UpdateKioskOrder
                 Dim objOrder As New cKioskOrders.cKioskOrdersRec
                 objOrder.DecodeTrackInfoReply(szData)
-                If PutOrderRecord("KioskOrders", objOrder.m_szKioskOrderRef, objOrder.TrackInfoReply) Then
+                If PutRecord("KioskOrders", ChrW(31), 0, objOrder.m_szKioskOrderRef, objOrder.TrackInfoReply) Then
                     RaiseEvent OnKioskOrderUpdated(Me, New cTCPServer2.KioskOrderUpdatedEventArgs(m_iFromEcr, objOrder.m_szKioskOrderRef, objOrder.m_szKioskID, objOrder.m_iStatus))
                     SendReply("1")
                 Else
@@ -28,7 +28,7 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.UpdateInStoreOrder
                 Dim objOrder As New cInstoreOrders.cInStoreOrdersRec
                 objOrder.DecodeTrackInfoReply(szData)
-                If PutOrderRecord("InStoreOrders", objOrder.m_szOrderRef, objOrder.TrackInfoReply) Then
+                If PutRecord("InStoreOrders", ChrW(31), 0, objOrder.m_szOrderRef, objOrder.TrackInfoReply) Then
                     SendReply("1")
                 Else
                     SendReply("0" & ControlChars.Lf & "Order Not Found: " & objOrder.m_szOrderRef)
@@ -65,7 +65,7 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.UpdatePlayLinkRecord
                 Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec
                 objBooking.DecodeTrackInfoReply(szData)
-                If PutOrderRecord("PlayLinkBookings", CStr(objBooking.m_lDataBaseID), objBooking.TrackInfoReply) Then
+                If PutRecord("PlayLinkBookings", ChrW(31), 0, CStr(objBooking.m_lDataBaseID), objBooking.TrackInfoReply) Then
                     SendReply("1")
                 Else
                     SendReply("0" & ControlChars.Lf & "Booking Not Found: " & objBooking.m_lDataBaseID)
@@ -82,13 +82,13 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.UpdateWaitingList
                 Dim objEntry As New cWaitingList.cWaitingListRec
                 objEntry.DecodeTrackInfoReply(szData)
-                PutOrderRecord("WaitingList", objEntry.m_szGUID, objEntry.TrackInfoReply, True)
+                PutRecord("WaitingList", ChrW(31), 0, objEntry.m_szGUID, objEntry.TrackInfoReply, True)
                 SendReply("0")
             Case cTCPServer2.IRCJobTypes.UpdateSMSStatus
                 Dim bFound As Boolean = False
                 SyncLock m_objTableLock
                     Dim arrRecords As List(Of String) = LoadTable("WaitingList")
-                    Dim i As Integer = FindOrderRecord(arrRecords, arrFields(0))
+                    Dim i As Integer = FindRecord(arrRecords, ChrW(31), 0, arrFields(0))
                     If i >= 0 Then
                         Dim objEntry As New cWaitingList.cWaitingListRec
                         objEntry.DecodeTrackInfoReply(arrRecords(i))
@@ -100,7 +100,7 @@ Partial Public Class cTCPSession
                 End SyncLock
                 SendReply(If(bFound, "0", "1"))
             Case cTCPServer2.IRCJobTypes.RemoveWaitingList
-                SendReply(If(PutOrderRecord("WaitingList", szData, Nothing), "1", "0"))
+                SendReply(If(PutRecord("WaitingList", ChrW(31), 0, szData, Nothing), "1", "0"))
 
             Case cTCPServer2.IRCJobTypes.SetAdvancedPLUStockQty, cTCPServer2.IRCJobTypes.DeductStockQtyAdvanced
                 Dim objData As New cTCPClient2.cSetAdvancedPLUStockQtyData
@@ -167,31 +167,6 @@ Partial Public Class cTCPSession
     ''' </summary>
     Private Function OrderRecords(ByVal szTable As String, ByVal fnKeep As Func(Of String, Boolean)) As String
         Return String.Join(ControlChars.Lf, LoadTable(szTable).FindAll(Function(s) s.Length > 0 AndAlso fnKeep(s)))
-    End Function
-
-    Private Function FindOrderRecord(ByVal arrRecords As List(Of String), ByVal szKey As String) As Integer
-        Return arrRecords.FindIndex(Function(s) s.Split(ChrW(31))(0) = szKey)
-    End Function
-
-    ''' <summary>
-    ''' Puts szRecord in place of the record of szTable keyed szKey (Nothing removes it); with bAdd
-    ''' a key not found is added. False when the key was not found.
-    ''' </summary>
-    Private Function PutOrderRecord(ByVal szTable As String, ByVal szKey As String, ByVal szRecord As String, Optional ByVal bAdd As Boolean = False) As Boolean
-        SyncLock m_objTableLock
-            Dim arrRecords As List(Of String) = LoadTable(szTable)
-            Dim i As Integer = FindOrderRecord(arrRecords, szKey)
-            If i < 0 AndAlso Not bAdd Then Return False
-            If i < 0 Then
-                arrRecords.Add(szRecord)
-            ElseIf szRecord Is Nothing Then
-                arrRecords.RemoveAt(i)
-            Else
-                arrRecords(i) = szRecord
-            End If
-            SaveTable(szTable, arrRecords)
-        End SyncLock
-        Return True
     End Function
 
     ''' <summary>

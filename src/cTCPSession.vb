@@ -362,6 +362,35 @@ Partial Public Class cTCPSession
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' The index of the record whose field iKey (fields split at chSeparator) is szKey; -1 when
+    ''' there is none.
+    ''' </summary>
+    Private Shared Function FindRecord(ByVal arrRecords As List(Of String), ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szKey As String) As Integer
+        Return arrRecords.FindIndex(Function(s) SplitData(s, chSeparator, iKey + 1)(iKey) = szKey)
+    End Function
+
+    ''' <summary>
+    ''' Puts szRecord in place of the record of szTable keyed szKey (Nothing removes it); with bAdd
+    ''' a key not found is added. False when the key was not found.
+    ''' </summary>
+    Private Function PutRecord(ByVal szTable As String, ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szKey As String, ByVal szRecord As String, Optional ByVal bAdd As Boolean = False) As Boolean
+        SyncLock m_objTableLock
+            Dim arrRecords As List(Of String) = LoadTable(szTable)
+            Dim i As Integer = FindRecord(arrRecords, chSeparator, iKey, szKey)
+            If i < 0 AndAlso Not bAdd Then Return False
+            If i < 0 Then
+                arrRecords.Add(szRecord)
+            ElseIf szRecord Is Nothing Then
+                arrRecords.RemoveAt(i)
+            Else
+                arrRecords(i) = szRecord
+            End If
+            SaveTable(szTable, arrRecords)
+        End SyncLock
+        Return True
+    End Function
+
 #End Region
 
 End Class
