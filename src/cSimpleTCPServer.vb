@@ -167,10 +167,11 @@ Public Class cSimpleTCPServer
                         End If
                     End SyncLock
 
-                    ' Exceptions from starting a session are swallowed so that one bad client
-                    ' cannot end the accept loop.
+                    ' Exceptions from starting a session or from OnConnect handlers are swallowed
+                    ' so that one bad client cannot end the accept loop.
                     Try
                         objSession.Start(m_bLoopUntilDisconnect, m_bEndMarker, m_bStartMarker, m_eEncodingMethod)
+                        RaiseEvent OnConnect(Me, New TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, objSession.ClientIP, "Client Connected: " & objSession.ClientIP, False, Nothing))
                     Catch ex As Exception
                     End Try
 

@@ -373,7 +373,7 @@ Dim objReadResult As New cReadResult
 
     End While
 
-    If bStartMarker <> -1 Then
+    If bStartMarker > 0 Then
 
         If objReadResult.m_szData.StartsWith(Chr(bStartMarker)) Then
             objReadResult.m_szData = Mid(objReadResult.m_szData, 2)
@@ -876,6 +876,7 @@ Dim bSuccess As Boolean = False
 
         End If
     Else
+        m_szHostName = String.Empty
         szIP = szIPorHost
     End If
 

@@ -710,6 +710,7 @@ Partial Public Class cTCPServer2
         'Handle the Call when the working folder changes
         RaiseEvent OnWorkingFolderChanged(sender, e)
         m_szAppPath = e.Message
+        cUtilities.AppPath = m_szAppPath
         DisplayInfo()
 
     End Sub

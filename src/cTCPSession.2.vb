@@ -53,6 +53,8 @@ Partial Public Class cTCPSession
                         szReply = "4"
                     End If
                     If objRec IsNot Nothing Then szReply = TakeTrack(objTable, arrRecs, objRec, cUtilities.StringToLong(arrFields(1)), arrFile)
+                    ' A new track that is not handed over is not kept.
+                    If bNew AndAlso szReply IsNot Nothing Then cUtilities.DeleteFile(TrackPath(objRec.m_szFileName))
                 End SyncLock
                 If szReply IsNot Nothing Then
                     SendReply(szReply)
@@ -260,8 +262,12 @@ Partial Public Class cTCPSession
 
             Case cTCPServer2.IRCJobTypes.RemoveBackupTrack
                 Dim szFile As String = m_szAppPath & "TrackMasterBackup\" & szData & ".Bin"
-                If IsInsideAppFolder(szFile) Then cUtilities.DeleteFile(szFile) Else szReply = "Invalid File Name"
-                Reply(szReply)
+                ' "1" only when the backup was there and is now gone.
+                If IsInsideAppFolder(szFile) AndAlso cUtilities.FileExists(szFile) Then
+                    cUtilities.DeleteFile(szFile)
+                    If Not cUtilities.FileExists(szFile) Then szReply = "1"
+                End If
+                SendReply(If(szReply, "0"))
 
             Case cTCPServer2.IRCJobTypes.GetBackupTracks
                 ' location (0: all)
@@ -527,13 +533,25 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' A download with a reply of its own layout: szReply, the client's go-ahead, then the bytes.
+    ''' A download with a reply of its own layout: szReply, the client's go-ahead, then the bytes
+    ''' (an empty file is answered with an empty packet). A till that gives up on the download
+    ''' sends its next job or DISCONNECT instead of the go-ahead: that job is done, or the session
+    ''' ends, and nothing is sent.
     ''' </summary>
     Private Function SendTrackBytes(ByVal szReply As String, ByVal arrFile() As Byte) As Boolean
         If Not SendReply(szReply) Then Return False
         Dim objGoAhead As cTCPDataBuffer2 = ReadPacket(READ_TIMEOUT_SECONDS)
-        If objGoAhead Is Nothing OrElse objGoAhead.PacketType <> cTCPServer2.PacketTypes.NORMAL Then Return False
-        Return SendBytes(arrFile, arrFile.Length)
+        If objGoAhead Is Nothing Then Return False
+        Select Case objGoAhead.PacketType
+            Case cTCPServer2.PacketTypes.NORMAL
+                If arrFile.Length = 0 Then Return SendReply(String.Empty)
+                Return SendBytes(arrFile, arrFile.Length)
+            Case cTCPServer2.PacketTypes.INITJOB
+                DoJob(objGoAhead)
+            Case cTCPServer2.PacketTypes.DISCONNECT
+                m_bAbortSessions = True
+        End Select
+        Return False
     End Function
 
     ''' <summary>

@@ -204,16 +204,18 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' GetProgramData: the request names files of the app folder (names or masks, comma-separated).
-    ''' They are packed into one file (BinaryWriter: the count, then per file its name, its length
-    ''' and its bytes), which is streamed and then removed.
+    ''' GetProgramData: the request names files of the app folder (names or masks, comma-separated,
+    ''' a mask may name a sub-folder). They are packed into one file (BinaryWriter: the count, then
+    ''' per file its name, its length and its bytes), which is streamed and then removed.
     ''' </summary>
     Private Sub SendProgramData(ByVal arrMasks() As String)
         Dim arrFiles As New List(Of String)
         For Each szMask As String In arrMasks
-            If szMask.Length > 0 Then
-                For Each szName As String In ListAppFiles(m_szAppPath, szMask)
-                    If Not arrFiles.Contains(szName) Then arrFiles.Add(szName)
+            Dim arrFound() As String = Nothing
+            If szMask.Length > 0 Then arrFound = cUtilities.GetFilesEx(m_szAppPath, szMask)
+            If arrFound IsNot Nothing Then
+                For Each szFile As String In arrFound
+                    If Not arrFiles.Contains(szFile) Then arrFiles.Add(szFile)
                 Next
             End If
         Next
@@ -226,9 +228,9 @@ Partial Public Class cTCPSession
         Try
             Using objWriter As New BinaryWriter(File.Create(szPack))
                 objWriter.Write(arrFiles.Count)
-                For Each szName As String In arrFiles
-                    Dim arrBytes() As Byte = File.ReadAllBytes(m_szAppPath & szName)
-                    objWriter.Write(szName)
+                For Each szFile As String In arrFiles
+                    Dim arrBytes() As Byte = File.ReadAllBytes(szFile)
+                    objWriter.Write(Path.GetFileName(szFile))
                     objWriter.Write(CLng(arrBytes.Length))
                     objWriter.Write(arrBytes)
                 Next

@@ -100,7 +100,8 @@ Partial Public Class cTCPSession
                 End SyncLock
                 SendReply(If(bFound, "0", "1"))
             Case cTCPServer2.IRCJobTypes.RemoveWaitingList
-                SendReply(If(PutRecord("WaitingList", ChrW(31), 0, szData, Nothing), "1", "0"))
+                PutRecord("WaitingList", ChrW(31), 0, szData, Nothing)
+                SendReply("1")
 
             Case cTCPServer2.IRCJobTypes.SetAdvancedPLUStockQty, cTCPServer2.IRCJobTypes.DeductStockQtyAdvanced
                 Dim objData As New cTCPClient2.cSetAdvancedPLUStockQtyData

@@ -33,15 +33,22 @@ Partial Public Class cTCPSession
                 ' port,baud,False,buffer,handshake,delay,...: only the port matters to the printer.
                 Dim szPort As String = szData.Split(","c)(0)
                 If eJob = cTCPServer2.IRCJobTypes.OpenUSBPort Then szPort = "USB" & szPort
-                ClosePrinterPort()
                 Dim szError As String = String.Empty
                 Dim iPaperStatus As Integer
                 Dim eResult As cPrinters.eOpenPort = cPrinters.OpenPort(m_szAppPath, szPort, m_szSessionGUID, szError, iPaperStatus)
-                If eResult = cPrinters.eOpenPort.eOpenOK Then m_szPrinterPort = szPort
+                ' The port held so far is let go only once the new one is open.
+                If eResult = cPrinters.eOpenPort.eOpenOK Then
+                    If String.Compare(szPort, m_szPrinterPort, True) <> 0 Then ClosePrinterPort()
+                    m_szPrinterPort = szPort
+                End If
                 SendReply(CInt(eResult) & ControlChars.Lf & szError & ControlChars.Lf & iPaperStatus)
             Case cTCPServer2.IRCJobTypes.CloseComPort, cTCPServer2.IRCJobTypes.CloseUSBPort, cTCPServer2.IRCJobTypes.CloseLPTPort, cTCPServer2.IRCJobTypes.CloseOPOSPort, cTCPServer2.IRCJobTypes.CloseWindowsPort
-                ClosePrinterPort()
-                SendReply("1")
+                If m_szPrinterPort.Length = 0 Then
+                    SendReply("0")
+                Else
+                    ClosePrinterPort()
+                    SendReply("1")
+                End If
             Case cTCPServer2.IRCJobTypes.ResetKVMonitor
                 ' d,M,yyyy: the kitchen screen clears what it was sent that day.
                 Dim arrDate() As String = (szData & ",,").Split(","c)

@@ -159,19 +159,20 @@ Partial Public Class cTCPSession
         Dim szData As String = String.Join(ControlChars.Lf, arrLines, 5, Math.Max(iDataLines, 0))
 
         Dim bDone As Boolean
+        Dim eJob As cTCPServer2.IRCJobTypes = CType(iJob, cTCPServer2.IRCJobTypes)
         If arrLines(0) = "INKVJOB" Then
             bDone = DoKVJob(CType(iJob, cTCPServer2.IRCKV2JobTypes), szData)
+            eJob = cTCPServer2.IRCJobTypes.PosLinkKV
         Else
-            Dim eJob As cTCPServer2.IRCJobTypes = CType(iJob, cTCPServer2.IRCJobTypes)
             bDone = DoLinkJob(eJob, szData) OrElse DoTrackJob(eJob, szData) OrElse DoFileJob(eJob, szData) OrElse DoAdminJob(eJob, szData) OrElse DoOrderJob(eJob, szData) OrElse DoDeviceJob(eJob, szData)
         End If
         If Not bDone Then SendReply("0" & ControlChars.Lf & "Unknown Job " & iJob)
 
-        SendStatus(CType(iJob, cTCPServer2.IRCJobTypes), arrLines(0) & " " & iJob & " From " & m_iFromEcr & " " & m_szFromDescription)
+        SendStatus(eJob, arrLines(0) & " " & iJob & " From " & m_iFromEcr & " " & m_szFromDescription)
         If m_bEnableOnPacketEvent Then
             Dim arrBuffers As New ArrayList
             arrBuffers.Add(objPacket)
-            RaiseEvent OnPacketsRecieved(Me, New cTCPServer2.TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, m_iFromEcr, m_szFromDescription, Me, arrBuffers, m_szClientIP, CType(iJob, cTCPServer2.IRCJobTypes), False, m_szSessionGUID, m_objClient))
+            RaiseEvent OnPacketsRecieved(Me, New cTCPServer2.TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, m_iFromEcr, m_szFromDescription, Me, arrBuffers, m_szClientIP, eJob, False, m_szSessionGUID, m_objClient))
         End If
     End Sub
 
@@ -290,8 +291,8 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' A download: replies "1", szReplyName and the size, waits for the client's go-ahead packet,
-    ''' then sends exactly the file's bytes (an empty file is answered with an empty packet).
+    ''' A download (SendTrackBytes): replies "1", szReplyName and the size, then, on the client's
+    ''' go-ahead, exactly the file's bytes.
     ''' </summary>
     Private Function SendFileToClient(ByVal szFileName As String, ByVal szReplyName As String) As Boolean
         Dim arrFile() As Byte
@@ -301,11 +302,7 @@ Partial Public Class cTCPSession
             SendReply("0" & ControlChars.Lf & "Cannot Open File: " & Path.GetFileName(szFileName))
             Return False
         End Try
-        If Not SendReply("1" & ControlChars.Lf & szReplyName & ControlChars.Lf & arrFile.Length) Then Return False
-        Dim objGoAhead As cTCPDataBuffer2 = ReadPacket(READ_TIMEOUT_SECONDS)
-        If objGoAhead Is Nothing OrElse objGoAhead.PacketType <> cTCPServer2.PacketTypes.NORMAL Then Return False
-        If arrFile.Length = 0 Then Return SendReply(String.Empty)
-        Return SendBytes(arrFile, arrFile.Length)
+        Return SendTrackBytes("1" & ControlChars.Lf & szReplyName & ControlChars.Lf & arrFile.Length, arrFile)
     End Function
 
     ''' <summary>

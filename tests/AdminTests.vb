@@ -111,8 +111,12 @@ Public Class AdminTests
             Assert.Equal("Server=.;Database=Epos", File.ReadAllText(objMaster.AppPath & "DbConfig.txt"))
             Assert.Equal(objMaster.AppPath & "DbConfig.txt", szRecache)
             Dim szNew As String = TestMaster.NewFolder
+            File.WriteAllText(Path.Combine(objMaster.AppPath, "TrackMaster", "t.Bin"), "x")
+            objMaster.StatusLines.Clear()
             Assert.True(objMaster.Till.SetWorkingFolder(szNew))
             Assert.Equal(szNew, szFolder)
+            ' The status lines count the new folder's tracks.
+            Assert.Contains("Master Tracks                   = 0", objMaster.StatusLines)
             ' The next session works in the new folder.
             Assert.True(objMaster.Till.UpdateDbConfig("x"))
             Assert.True(File.Exists(szNew & "DbConfig.txt"))

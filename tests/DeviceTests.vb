@@ -83,6 +83,8 @@ Public Class DeviceTests
                 Assert.Equal("Line " & i, File.ReadAllText(Path.Combine(objMaster.AppPath, "Printers", arrNames(i) & ".prn")))
             Next
             Assert.Equal("0", objTill.SendAndReply(Encoding.Default.GetBytes("x"), 5)(0))
+            ' No port is held, so there is none to close.
+            Assert.False(objTill.CloseComPort)
         End Using
     End Sub
 
@@ -114,6 +116,11 @@ Public Class DeviceTests
             Assert.Equal("Invalid Port LPT9", objOpen.m_szError)
             Assert.Equal("0", objTill.SendAndReply(Encoding.Default.GetBytes("x"), 5)(0))
             Assert.False(Directory.Exists(objMaster.AppPath & "Printers"))
+            ' A refused open keeps the port the session already holds.
+            Assert.Equal(cTCPClient2.eComPortStatus.eOpenOK, objTill.OpenLPTPort("LPT1", 0, 3, cPrinters.eHandShake.eNone, 0, True, False).m_eResult)
+            Assert.Equal(cTCPClient2.eComPortStatus.eInvalidPortNumber, objTill.OpenLPTPort("LPT9", 0, 3, cPrinters.eHandShake.eNone, 0, True, False).m_eResult)
+            Assert.Equal("1", objTill.SendAndReply(Encoding.Default.GetBytes("x"), 5)(0))
+            Assert.Equal(cTCPClient2.eComPortStatus.eNotAvailable, objMaster.Till.OpenLPTPort("LPT1", 0, 3, cPrinters.eHandShake.eNone, 0, True, False).m_eResult)
         End Using
     End Sub
 

@@ -41,6 +41,8 @@ Public Class FileTests
             Dim szLocal As String = Path.Combine(objMaster.TillPath, "got.txt")
             Assert.True(objTill.GetFile("b.txt", "Data", szLocal))
             Assert.Equal("beta", File.ReadAllText(szLocal))
+            ' A download the till gives up on does not swallow its next job.
+            Assert.False(objTill.GetFile("b.txt", "Data", Path.Combine(objMaster.TillPath, "none", "got.txt")))
             Assert.True(objTill.DeleteFile("a.txt", Nothing, "Data"))
             Assert.Equal(New Object() {"b.txt"}, objTill.ListFiles("Data", "*.txt").ToArray)
         End Using
@@ -95,7 +97,7 @@ Public Class FileTests
             MakeFile("plu", objMaster.AppPath, "Plu.Bin")
             MakeFile("", objMaster.AppPath, "Dept.Bin")
             Dim szPack As String = Path.Combine(objMaster.TillPath, "data.pak")
-            Assert.Equal(szPack, objTill.GetProgram(1, "*.Bin,Plu.Bin,IRC.txt", 10, szPack))
+            Assert.Equal(szPack, objTill.GetProgram(1, "*.Bin,Plu.Bin,IRC.txt,Programs\*.exe", 10, szPack))
             Dim arrFiles As New Dictionary(Of String, String)
             Using objReader As New BinaryReader(File.OpenRead(szPack))
                 For i As Integer = 1 To objReader.ReadInt32
@@ -103,7 +105,8 @@ Public Class FileTests
                     arrFiles(szName) = Text.Encoding.Default.GetString(objReader.ReadBytes(CInt(objReader.ReadInt64)))
                 Next
             End Using
-            Assert.Equal(3, arrFiles.Count)
+            Assert.Equal(4, arrFiles.Count)
+            Assert.Equal("program", arrFiles("Pos.exe"))
             Assert.Equal("plu", arrFiles("Plu.Bin"))
             Assert.Equal("", arrFiles("Dept.Bin"))
             Assert.Equal(File.ReadAllText(Path.Combine(objMaster.AppPath, "IRC.txt")), arrFiles("IRC.txt"))

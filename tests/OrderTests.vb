@@ -122,8 +122,9 @@ Public Class OrderTests
             Assert.Equal("Ann", objList.m_arrRecords.Single.m_szName)
             Assert.Equal(cWaitingList.cWaitingListRec.eSMSStatus.eSent, objList.m_arrRecords(0).m_eSMSStatus)
 
+            ' A party that is not (or no longer) on the list is off it.
             objTill.RemoveWaitingList("G3", objResult)
-            Assert.False(objResult.m_bDeleted)
+            Assert.True(objResult.m_bDeleted)
             objTill.RemoveWaitingList("G1", objResult)
             Assert.True(objResult.m_bDeleted)
             objResult = Nothing
@@ -159,6 +160,12 @@ Public Class OrderTests
             Dim objOpening As cTCPClient2.cGetAdvancedPLUOpeningBalances = objTill.GetAdvancedPLUOpeningBalances(Date.Today)
             Assert.Equal(100, objOpening.m_arrItems.Single.m_lPLUNo)
             Assert.Equal(20.0, objOpening.m_arrItems(0).m_dOpeningBalance)
+            ' A count dated before the PLU's day sets only that day's opening balance.
+            Dim objLate As New StockData
+            objLate.AddItem(StockData.ePLUItemType.eReset, Date.Today.AddHours(-4), 100, 30, 0, 0)
+            objTill.SetAdvancedPLUStockQty(objLate)
+            objQty = objTill.GetAdvancedPLUStockQty(100, Date.Today)
+            Assert.Equal({30.0, 3.0, 2.0, 25.0}, {objQty.m_dPrevBalance, objQty.m_dTotalSold, objQty.m_dTotalWasted, CDbl(objQty.TotalBalance)})
 
             WriteTable(m, "WastageBook", New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 1, .m_lPLUNo = 100, .m_dQty = 2}.TrackInfoReply,
                        New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 2, .m_lPLUNo = 101}.TrackInfoReply)

@@ -39,9 +39,10 @@ Public Class ServerTests
             AddHandler objMaster.Server.OnDisconnect, Sub(s, e) bDisconnected.Set()
             Dim objTill As cTCPClient2 = objMaster.Till
             objTill.IsTrackMaster()
+            objTill.SendTransItemsToKV("T1 2x Soup")
             objTill.Disconnect()
             Assert.True(bDisconnected.WaitOne(5000))
-            Assert.Equal({cTCPServer2.IRCJobTypes.IsMasterTerminal}, arrJobs.ToArray)
+            Assert.Equal({cTCPServer2.IRCJobTypes.IsMasterTerminal, cTCPServer2.IRCJobTypes.PosLinkKV}, arrJobs.ToArray)
         End Using
     End Sub
 

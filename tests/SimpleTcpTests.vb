@@ -31,6 +31,7 @@ Public Class SimpleTcpTests
                      End Sub
         AddHandler objServer.Status, Sub(s, e) objAdd("Status", e)
         AddHandler objServer.OnSessionStart, Sub(s, e) objAdd("Start", e)
+        AddHandler objServer.OnConnect, Sub(s, e) objAdd("Connect", e)
         AddHandler objServer.OnDisconnect, Sub(s, e) objAdd("End", e)
         AddHandler objServer.OnPacketsRecieved, Sub(s, e)
                                                     e.ReplyData = "got " & e.Message & Chr(4) & "2.5" & vbCr
@@ -72,6 +73,7 @@ Public Class SimpleTcpTests
         End Using
         WaitFor(Function() Count(arrEvents, "End:") = 2)
         Assert.Contains("Packet:" & ChrW(&HE9), arrEvents)
+        Assert.Equal(2, Count(arrEvents, "Connect:"))
 
         objServer.StopServer()
         Assert.False(objServer.IsListening)

@@ -58,6 +58,9 @@ Public Class SocketTests
             objRead = objSock.Read(2, 3, "", 2)
             Assert.False(objRead.m_bPacketComplete)
             Assert.Equal("", objRead.DataString)
+            ' No start marker (0): the data is kept whole.
+            objPeer.Send(Encoding.Default.GetBytes("plain" & vbLf))
+            Assert.Equal("plain", objSock.Read(2, 10, "", 0).DataString)
         End Using
 
         Assert.True(objSock.ReConnect)
@@ -65,6 +68,10 @@ Public Class SocketTests
             objSock.Send("again")
             Assert.Equal("again", Receive(objPeer, 5))
         End Using
+        ' After a connect by IP, ReConnect goes back to that IP, not to the host named before.
+        Assert.False(objSock.Connect("nosuchhost.invalid", PortOf(objListener)))
+        Assert.True(objSock.Connect("127.0.0.1", PortOf(objListener)))
+        Assert.True(objSock.ReConnect)
         objSock.Close()
         objListener.Stop()
     End Sub

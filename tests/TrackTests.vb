@@ -128,6 +128,9 @@ Public Class TrackTests
             Dim objRec As cTrackMasterRec = FirstRec(objMain.GetMasterTracksList)
             Assert.Equal("Window", objRec.m_szDescription)
             Assert.Equal(0, objRec.m_iLockedOnEcr)
+            ' A new track locked to another clerk is not handed over, and not kept.
+            Assert.Equal("Track Locked To Clerk 22", objBar.OpenTrack(1, Clerk(5), TABLE, 8, 0, False, False, False, False, True, "", "Table 8", 22, False, Nothing, 0).szError)
+            Assert.Equal(1L, objBar.TrackCount(False, False))
         End Using
     End Sub
 
@@ -230,6 +233,7 @@ Public Class TrackTests
             Assert.Equal(objTrans.TransactionGUID, FirstRec(objTill.GetBackupTracks(4).m_CollTracks).m_szTransGUID)
             Assert.Null(objTill.GetBackupTracks(5).m_CollTracks)
             Assert.True(objTill.RemoveBackupTrack("b1"))
+            Assert.False(objTill.RemoveBackupTrack("b1"))
             Assert.Equal(0L, objTill.TrackCount(False, True))
         End Using
     End Sub

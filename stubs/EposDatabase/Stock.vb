@@ -165,8 +165,9 @@ Public Class cPluStockQtyBalance
         ''' Applies one stock change to the PLU's balance and stores it. By item type: 1 adjustment
         ''' adds dQty (negative to take off); 2 wastage and 3 sale take dQty off (a negative sale is
         ''' a refund); 4 reset sets the stock on hand to dQty (a stock count: the day starts again
-        ''' from it); 5 stock arrived adds dQty as made and records it as the last production. A
-        ''' change dated on a later day first carries the balance into that day. Returns the new
+        ''' from it; a count dated before the PLU's day only sets that day's opening balance); 5
+        ''' stock arrived adds dQty as made and records it as the last production. A change dated
+        ''' on a later day first carries the balance into that day. Returns the new
         ''' balance with its stored notify state, or a record with m_bError set.
         ''' </summary>
         Public Shared Function SaveChange(ByVal szAppPath As String, ByVal eType As Integer, ByVal dtDateTime As Date, ByVal lPLUNo As Long, ByVal dQty As Double, ByVal lReasonCode As Long, ByVal lStockBufferQty As Long) As cBalanceRec
@@ -189,12 +190,15 @@ Public Class cPluStockQtyBalance
                 End If
 
                 If eType = TYPE_RESET Then
-                    objRec.m_dtBusDate = dtDateTime.Date
+                    ' A count dated before the PLU's day sets only that day's opening balance.
+                    If dtDateTime.Date >= objRec.m_dtBusDate Then
+                        objRec.m_dtBusDate = dtDateTime.Date
+                        objRec.m_dMade = 0
+                        objRec.m_dAdjustments = 0
+                        objRec.m_dSold = 0
+                        objRec.m_dWasted = 0
+                    End If
                     objRec.m_dPrevBalance = dQty
-                    objRec.m_dMade = 0
-                    objRec.m_dAdjustments = 0
-                    objRec.m_dSold = 0
-                    objRec.m_dWasted = 0
                 Else
                     objRec.RollToDay(dtDateTime.Date)
                     Select Case eType
