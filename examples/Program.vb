@@ -9,7 +9,7 @@ Module Program
         Dim iPort As Integer = If(args.Length > 1, CInt(args(1)), 16000)
 
         Dim objServer As New cTCPServer2
-        AddHandler objServer.Status, Sub(sender, e) Console.WriteLine("Master: " & e.Message)
+        AddHandler objServer.Status, AddressOf Master_Status
         If Not objServer.StartServer(szAppPath, iPort, cTCPServer2.eNumServerType.eEposServer, True, ThreadPriority.Normal, False) Then
             Console.WriteLine("Cannot start the master on port " & iPort)
             Exit Sub
@@ -23,5 +23,9 @@ Module Program
             Console.WriteLine("Till 2 cannot connect")
         End If
         objServer.StopServer(True)
+    End Sub
+
+    Private Sub Master_Status(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
+        Console.WriteLine("Master: " & e.Message)
     End Sub
 End Module

@@ -45,20 +45,4 @@ Public Module cGlobal
         objIRC.Close()
         Return objEcr
     End Function
-
-    ''' <summary>
-    ''' The address a server of this till listens on: this till's IP in the settings file of
-    ''' szAppPath, or every local address when there is no such file or IP.
-    ''' </summary>
-    Public Function ListenAddress(ByVal szAppPath As String) As Net.IPAddress
-        Dim iThisEcr As Integer = 0
-        Dim objAddress As Net.IPAddress = Nothing
-        Try
-            cIRCFile.ReadRows(szAppPath, iThisEcr)
-            Dim objEcr As cECRRec = FindTerminal(szAppPath, iThisEcr, Nothing)
-            If objEcr IsNot Nothing AndAlso Net.IPAddress.TryParse(objEcr.IPAddress, objAddress) Then Return objAddress
-        Catch ex As Exception
-        End Try
-        Return Net.IPAddress.Any
-    End Function
 End Module

@@ -71,7 +71,7 @@ Public Class cSimpleTCPServer
         ' when it was first created.
         If (m_Listener Is Nothing = True) Then
             Try
-                m_Listener = New TcpListener(cGlobal.ListenAddress(szAppPath), m_iPort)
+                m_Listener = New TcpListener(IPAddress.Any, m_iPort)
             Catch ex As Exception
                 m_Listener = Nothing
             End Try

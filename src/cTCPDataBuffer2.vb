@@ -97,10 +97,14 @@ Public Class cTCPDataBuffer2
     Public ReadOnly Property ErrorMessage As String
         Get
             Select Case m_eStatus
-                Case enumStatusTypes.TIMEOUT : Return "Timed Out Waiting For Reply"
-                Case enumStatusTypes.NOTCONNECTED : Return "Not Connected"
-                Case enumStatusTypes.EXCEPTION : Return "Error Reading Data"
-                Case enumStatusTypes.FAILEDTOSEND : Return "Failed To Send Data"
+                Case enumStatusTypes.TIMEOUT
+                    Return "Timed Out Waiting For Reply"
+                Case enumStatusTypes.NOTCONNECTED
+                    Return "Not Connected"
+                Case enumStatusTypes.EXCEPTION
+                    Return "Error Reading Data"
+                Case enumStatusTypes.FAILEDTOSEND
+                    Return "Failed To Send Data"
             End Select
             Return String.Empty
         End Get

@@ -469,11 +469,11 @@ Partial Public Class cTCPServer2
         End If
 
         m_iPort = iPort
-        ' An existing listener is reused. A new one binds this till's address from the settings (all local addresses without one). If creation fails,
+        ' An existing listener is reused. A new one binds all local addresses. If creation fails,
         ' the method returns False without raising a status event.
         If m_Listener Is Nothing Then
             Try
-                m_Listener = New TcpListener(cGlobal.ListenAddress(m_szAppPath), m_iPort)
+                m_Listener = New TcpListener(IPAddress.Any, m_iPort)
             Catch ex As Exception
                 m_Listener = Nothing
             End Try

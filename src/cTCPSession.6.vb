@@ -9,8 +9,7 @@ Partial Public Class cTCPSession
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.GetRoomInfo
                 ' 26 fields ending with Chr(31); the hotel system is asked about field 4, the room.
-                Dim arrFields() As String = szData.Split(ChrW(31))
-                Dim objRoom As cExternalDeviceRoomComms.cRoomResult = New cExternalDeviceRoomComms(m_szAppPath).GetRoomInfo(If(arrFields.Length > 4, arrFields(4), String.Empty))
+                Dim objRoom As cExternalDeviceRoomComms.cRoomResult = New cExternalDeviceRoomComms(m_szAppPath).GetRoomInfo(SplitData(szData, ChrW(31), 5)(4))
                 Dim objRoomInfo As New cTCPClient2.cRoomInfoResult
                 objRoomInfo.m_szRoomNo = objRoom.m_szRoomNo
                 objRoomInfo.m_lBookingNo = objRoom.m_lBookingNo
@@ -51,8 +50,7 @@ Partial Public Class cTCPSession
                 End If
             Case cTCPServer2.IRCJobTypes.ResetKVMonitor
                 ' d,M,yyyy: the kitchen screen clears what it was sent that day.
-                Dim arrDate() As String = (szData & ",,").Split(","c)
-                Dim dtDay As Date = cUtilities.MakeDate(cUtilities.StringToInt(arrDate(0)), cUtilities.StringToInt(arrDate(1)), cUtilities.StringToInt(arrDate(2)), 0, 0, 0)
+                Dim dtDay As Date = DayAt(SplitData(szData, ","c, 3), 0)
                 If dtDay = Date.MinValue Then
                     SendReply("0" & ControlChars.Lf & "Invalid Date")
                 Else
@@ -68,7 +66,11 @@ Partial Public Class cTCPSession
     Private Function DoKVJob(ByVal eJob As cTCPServer2.IRCKV2JobTypes, ByVal szData As String) As Boolean
         Select Case eJob
             Case cTCPServer2.IRCKV2JobTypes.SendTransItemsToKV
-                If cKitchenVideoScreen.AddItems(m_szAppPath, szData) Then SendReply("1") Else SendReply("0" & ControlChars.Lf & "Kitchen Screen Not Available")
+                If cKitchenVideoScreen.AddItems(m_szAppPath, szData) Then
+                    SendReply("1")
+                Else
+                    SendReply("0" & ControlChars.Lf & "Kitchen Screen Not Available")
+                End If
             Case Else
                 Return False
         End Select

@@ -37,7 +37,6 @@ Partial Public Class cTCPSession
     ' The header of the job being answered.
     Private m_iFromEcr As Integer
     Private m_szFromDescription As String = String.Empty
-    Private m_iFromVLan As Integer
 
     Public Event Status(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
     Public Event OnDisconnect(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
@@ -94,22 +93,17 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' With bWaitForEnd the session runs on the caller's thread until it ends; otherwise it runs
-    ''' on a thread of its own.
+    ''' The session runs on a thread of its own (cTCPServer2 starts every session with
+    ''' bWaitForEnd False).
     ''' </summary>
     Public Sub Start(ByVal bWaitForEnd As Boolean)
-        If bWaitForEnd Then
-            Run()
-        Else
-            Dim objThread As New Thread(AddressOf Run)
-            objThread.Name = "TCP Session " & m_szSessionGUID
-            objThread.IsBackground = True
-            objThread.Start()
-        End If
+        Dim objThread As New Thread(AddressOf Run)
+        objThread.Name = "TCP Session " & m_szSessionGUID
+        objThread.IsBackground = True
+        objThread.Start()
     End Sub
 
     Private Sub Run()
-        Dim bWasTimeOut As Boolean = False
         Try
             Do
                 Dim objPacket As cTCPDataBuffer2 = ReadPacket(0)
@@ -134,7 +128,7 @@ Partial Public Class cTCPSession
             m_objClient.Close()
         Catch ex As Exception
         End Try
-        RaiseEvent OnDisconnect(Me, New cTCPServer2.TCPServerEventArgs(Me, Thread.CurrentThread.ManagedThreadId, bWasTimeOut, m_szClientIP, m_szSessionGUID))
+        RaiseEvent OnDisconnect(Me, New cTCPServer2.TCPServerEventArgs(Me, Thread.CurrentThread.ManagedThreadId, False, m_szClientIP, m_szSessionGUID))
     End Sub
 
     Private Sub SendStatus(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szMessage As String)
@@ -151,7 +145,6 @@ Partial Public Class cTCPSession
         End If
         m_iFromEcr = cUtilities.StringToInt(arrLines(1))
         m_szFromDescription = arrLines(2)
-        m_iFromVLan = cUtilities.StringToInt(arrLines(3))
         Dim iJob As Integer = cUtilities.StringToInt(arrLines(4))
         ' The data is every line after the job number; InitJob ends it with a line feed of its own.
         Dim iDataLines As Integer = arrLines.Length - 5
@@ -182,10 +175,18 @@ Partial Public Class cTCPSession
     Private Function DoLinkJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String) As Boolean
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.IsMasterTerminal
-                If m_objThisEcr IsNot Nothing AndAlso m_objThisEcr.IsMaster Then SendReply("1") Else SendReply("0")
+                If m_objThisEcr IsNot Nothing AndAlso m_objThisEcr.IsMaster Then
+                    SendReply("1")
+                Else
+                    SendReply("0")
+                End If
             Case cTCPServer2.IRCJobTypes.InitThisTerminal
                 Dim szError As String = String.Empty
-                If cGlobal.InitThisEcr(m_szAppPath, szError) Then SendReply("1") Else SendReply("0" & ControlChars.Lf & szError)
+                If cGlobal.InitThisEcr(m_szAppPath, szError) Then
+                    SendReply("1")
+                Else
+                    SendReply("0" & ControlChars.Lf & szError)
+                End If
             Case Else
                 Return False
         End Select
@@ -364,7 +365,10 @@ Partial Public Class cTCPSession
     ''' there is none.
     ''' </summary>
     Private Shared Function FindRecord(ByVal arrRecords As List(Of String), ByVal chSeparator As Char, ByVal iKey As Integer, ByVal szKey As String) As Integer
-        Return arrRecords.FindIndex(Function(s) SplitData(s, chSeparator, iKey + 1)(iKey) = szKey)
+        For i As Integer = 0 To arrRecords.Count - 1
+            If SplitData(arrRecords(i), chSeparator, iKey + 1)(iKey) = szKey Then Return i
+        Next
+        Return -1
     End Function
 
     ''' <summary>

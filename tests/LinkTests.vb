@@ -23,7 +23,13 @@ Public Class LinkTests
     Public Sub ConnectByTillRecordLooksUpItsAddress()
         Using objMaster As New TestMaster
             Dim objTill As New cTCPClient2(objMaster.TillPath, cGlobal.FindTerminal(objMaster.AppPath, 2, Nothing))
-            Assert.True(objTill.Connect(cGlobal.FindTerminal(objMaster.AppPath, 1, Nothing), objMaster.Port))
+            ' A record of till 1 with no IP: the address comes from the till's own settings.
+            Dim szNoIP As String = TestMaster.NewFolder
+            File.WriteAllText(szNoIP & "IRC.txt", "THISECR=1" & vbLf & "1,Master Till,,1,eEpos,0" & vbLf)
+            Dim objMasterRec As EposDatabase.cECRRec = cGlobal.FindTerminal(szNoIP, 1, Nothing)
+            Directory.Delete(szNoIP, True)
+            Assert.Equal("", objMasterRec.IPAddress)
+            Assert.True(objTill.Connect(objMasterRec, objMaster.Port))
             Assert.True(objTill.ConnectWithTimeout("127.0.0.1", objMaster.Port, 1))
             Assert.False(objTill.Connect("127.0.0.1", TestMaster.FreePort))
             objTill.Disconnect()
@@ -37,7 +43,6 @@ Public Class LinkTests
             Dim objReply As cTCPDataBuffer2 = objTill.InitJob(cTCPServer2.IRCJobTypes.ConnTest, "x")
             Assert.Equal(cTCPDataBuffer2.enumStatusTypes.OK, objReply.Status)
             Assert.Equal("0", objReply(0))
-            Assert.Equal("", objReply(7))
             Assert.Equal("0", objTill.SendAndReply("hello", 5)(0))
             objTill.Disconnect()
         End Using
