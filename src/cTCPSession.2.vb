@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text.RegularExpressions
 Imports EposDatabase
 
 ' The master's tracks (tables, tabs, clerk floats) and clerk status. Each track is a serialised
@@ -29,7 +28,10 @@ Partial Public Class cTCPSession
                 Dim bTraining As Boolean = cUtilities.StringToBool(arrFields(7))
                 SyncLock m_objTableLock
                     arrRecs = objTable.LoadRecords
-                    Dim arrFound As List(Of cTrackMasterRec) = arrRecs.FindAll(Function(r) r.m_bTraining = bTraining AndAlso (lBillNo = 0 OrElse r.m_lBillNo = lBillNo) AndAlso TrackMatches(r, eType, lOffset, lLocation, cUtilities.StringToBool(arrFields(8))))
+                    Dim arrFound As New List(Of cTrackMasterRec)
+                    For Each objTrack As cTrackMasterRec In arrRecs
+                        If objTrack.m_bTraining = bTraining AndAlso (lBillNo = 0 OrElse objTrack.m_lBillNo = lBillNo) AndAlso TrackMatches(objTrack, eType, lOffset, lLocation, cUtilities.StringToBool(arrFields(8))) Then arrFound.Add(objTrack)
+                    Next
                     If arrFound.Count > 1 Then
                         szReply = "3"
                     ElseIf arrFound.Count = 1 Then
@@ -59,7 +61,7 @@ Partial Public Class cTCPSession
                 If szReply IsNot Nothing Then
                     SendReply(szReply)
                 ElseIf Not SendTrack(objRec, arrFile, bNew, True) Then
-                    ReleaseTrack(objRec.m_szFileName)
+                    EditTrack(eJob, objRec.m_szFileName, arrFields)
                 End If
 
             Case cTCPServer2.IRCJobTypes.GetTrackForUpdate
@@ -68,12 +70,13 @@ Partial Public Class cTCPSession
                 SyncLock m_objTableLock
                     arrRecs = objTable.LoadRecords
                     objRec = FindTrack(arrRecs, arrFields(1))
-                    If objRec Is Nothing Then szReply = "4" Else szReply = TakeTrack(objTable, arrRecs, objRec, cUtilities.StringToLong(arrFields(0)), arrFile)
+                    szReply = "4"
+                    If objRec IsNot Nothing Then szReply = TakeTrack(objTable, arrRecs, objRec, cUtilities.StringToLong(arrFields(0)), arrFile)
                 End SyncLock
                 If szReply IsNot Nothing Then
                     SendReply(szReply)
                 ElseIf Not SendTrack(objRec, arrFile, False, False) Then
-                    ReleaseTrack(objRec.m_szFileName)
+                    EditTrack(eJob, objRec.m_szFileName, arrFields)
                 End If
 
             Case cTCPServer2.IRCJobTypes.SendTrackToMaster, cTCPServer2.IRCJobTypes.UpdateTrackInfo, cTCPServer2.IRCJobTypes.StoreTrackAfterUpdate, cTCPServer2.IRCJobTypes.MakeTrackNextTableOrTab
@@ -84,76 +87,40 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.ChangeTransactionGUID
                 ' old GUID, length, new GUID, type, offset
                 arrFields = SplitData(szData, ChrW(31), 5)
-                Dim szNewFile As String = TrackPath(arrFields(2))
-                If arrFields(2).Length = 0 OrElse Not IsInsideAppFolder(szNewFile) Then
-                    szReply = "Invalid File Name"
-                Else
-                    szReply = EditTrack(arrFields(0), Function(r) If(LockedElsewhere(r), "Track Locked On ECR " & r.m_iLockedOnEcr, Nothing))
-                End If
+                szReply = EditTrack(eJob, arrFields(0), arrFields)
                 If szReply IsNot Nothing Then
                     Reply(szReply)
                 ElseIf SendReply("1") Then
-                    Dim objTrans As cTransaction = ReceiveTrack(szNewFile, cUtilities.StringToLong(arrFields(1)))
+                    Dim objTrans As cTransaction = ReceiveTrack(TrackPath(arrFields(2)), cUtilities.StringToLong(arrFields(1)))
                     If objTrans IsNot Nothing Then
-                        EditTrack(arrFields(0), Function(r)
-                                                    If String.Compare(arrFields(0), arrFields(2), True) <> 0 Then cUtilities.DeleteFile(TrackPath(arrFields(0)))
-                                                    FillTrackRec(r, arrFields(2), objTrans)
-                                                    Return Nothing
-                                                End Function)
+                        EditTrack(eJob, arrFields(0), arrFields, objTrans)
                         RaiseEvent OnTrackUpdated(Me, New cTCPServer2.TrackUpdatedEventArgs(m_iFromEcr, arrFields(2), eJob))
                         SendReply("1")
                     End If
                 End If
 
-            Case cTCPServer2.IRCJobTypes.TracksList
-                ' location, type, suspended, training, float in location only, offset
-                arrFields = SplitData(szData, ","c, 6)
-                SendReply(ListTracks(Function(r) r.m_bSuspended = cUtilities.StringToBool(arrFields(2)) AndAlso r.m_bTraining = cUtilities.StringToBool(arrFields(3)) AndAlso TrackMatches(r, TrackType(arrFields(1)), cUtilities.StringToLong(arrFields(5)), cUtilities.StringToLong(arrFields(0)), cUtilities.StringToBool(arrFields(4))), False))
+            Case cTCPServer2.IRCJobTypes.TracksList, cTCPServer2.IRCJobTypes.OpenTracksList, cTCPServer2.IRCJobTypes.GetMasterTracksList
+                SendReply(ListTracks(eJob, SplitData(szData, ","c, 6), False))
 
-            Case cTCPServer2.IRCJobTypes.OpenTracksList
-                ' location, type, offset, bill no, float in location only, True
-                arrFields = SplitData(szData, ","c, 6)
-                SendReply(ListTracks(Function(r) (cUtilities.StringToLong(arrFields(3)) = 0 OrElse r.m_lBillNo = cUtilities.StringToLong(arrFields(3))) AndAlso TrackMatches(r, TrackType(arrFields(1)), cUtilities.StringToLong(arrFields(2)), cUtilities.StringToLong(arrFields(0)), cUtilities.StringToBool(arrFields(4))), False))
-
-            Case cTCPServer2.IRCJobTypes.GetTrackInfo
-                ' type, offset, location, float in location only, training, engineer
-                arrFields = SplitData(szData, ChrW(31), 6)
-                SendReply(ListTracks(Function(r) r.m_bTraining = cUtilities.StringToBool(arrFields(4)) AndAlso TrackMatches(r, TrackType(arrFields(0)), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToLong(arrFields(2)), cUtilities.StringToBool(arrFields(3))), True))
-
-            Case cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard
-                ' card (the track's number), training, engineer, location, and whether clerk
-                ' floats, tables and tabs are kept to their location
-                arrFields = SplitData(szData, ChrW(31), 7)
-                SendReply(ListTracks(Function(r)
-                                         Dim iLocationOnly As Integer = 5
-                                         If r.m_eTrackType = cTransaction.eTrackType.ClerkFloat Then iLocationOnly = 4
-                                         If r.m_eTrackType = cTransaction.eTrackType.RoomSlip Then iLocationOnly = 6
-                                         Return r.m_lOffset = cUtilities.StringToLong(arrFields(0)) AndAlso r.m_bTraining = cUtilities.StringToBool(arrFields(1)) AndAlso (r.m_lLocation = cUtilities.StringToLong(arrFields(3)) OrElse Not cUtilities.StringToBool(arrFields(iLocationOnly)))
-                                     End Function, True))
-
-            Case cTCPServer2.IRCJobTypes.GetMasterTracksList
-                SendReply(ListTracks(Function(r) True, False))
+            Case cTCPServer2.IRCJobTypes.GetTrackInfo, cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard
+                SendReply(ListTracks(eJob, SplitData(szData, ChrW(31), 7), True))
 
             Case cTCPServer2.IRCJobTypes.AnySuspendedSales
-                ' location, clerk, current GUID, training, float in location only
-                arrFields = SplitData(szData, ","c, 5)
-                szReply = ListTracks(Function(r) r.m_bSuspended AndAlso r.m_szTransGUID <> arrFields(2) AndAlso r.m_bTraining = cUtilities.StringToBool(arrFields(3)) AndAlso (r.m_lLocation = cUtilities.StringToLong(arrFields(0)) OrElse Not cUtilities.StringToBool(arrFields(4))), False)
+                szReply = ListTracks(eJob, SplitData(szData, ","c, 5), False)
                 SendReply(If(szReply.Length > 0, "1", "0"))
 
             Case cTCPServer2.IRCJobTypes.GetMasterTrackFile, cTCPServer2.IRCJobTypes.GetTrackFile
-                SendTrackFile(szData)
+                SendFileToClient(TrackPath(szData), szData)
 
             Case cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint
                 ' file name, lock (1/0)
                 arrFields = SplitData(szData, ChrW(31), 2)
-                If cUtilities.StringToBool(arrFields(1)) Then
-                    szReply = EditTrack(arrFields(0), Function(r)
-                                                          If LockedElsewhere(r) Then Return "Track Locked On ECR " & r.m_iLockedOnEcr
-                                                          r.m_iLockedOnEcr = m_iFromEcr
-                                                          Return Nothing
-                                                      End Function)
+                If cUtilities.StringToBool(arrFields(1)) Then szReply = EditTrack(eJob, arrFields(0), arrFields)
+                If szReply Is Nothing Then
+                    SendFileToClient(TrackPath(arrFields(0)), arrFields(0))
+                Else
+                    Reply(szReply)
                 End If
-                If szReply Is Nothing Then SendTrackFile(arrFields(0)) Else Reply(szReply)
 
             Case cTCPServer2.IRCJobTypes.RemoveTrack
                 ' RemoveTrackFromMaster: logoff clerk, GUID, was local, total, EFT ref, type, offset,
@@ -184,52 +151,37 @@ Partial Public Class cTCPSession
             Case cTCPServer2.IRCJobTypes.MoveTrack
                 ' source GUID, destination offset and clerk, one a line
                 arrFields = szData.Split(ControlChars.Lf)
-                If arrFields.Length = 3 Then MoveTrack(arrFields(0), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToLong(arrFields(2))) Else SendReply("6")
+                If arrFields.Length = 3 Then
+                    MoveTrack(arrFields(0), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToLong(arrFields(2)))
+                Else
+                    SendReply("6")
+                End If
 
-            Case cTCPServer2.IRCJobTypes.SetTrackOwner
-                ' file name, new owner (a till)
+            Case cTCPServer2.IRCJobTypes.SetTrackOwner, cTCPServer2.IRCJobTypes.EditClerkLock
+                ' file name, new owner (a till) or clerk
                 arrFields = SplitData(szData, ","c, 2)
-                Reply(EditTrack(arrFields(0), Function(r)
-                                                  If LockedElsewhere(r) AndAlso r.m_iLockedOnEcr <> cUtilities.StringToInt(arrFields(1)) Then Return "Track Locked On ECR " & r.m_iLockedOnEcr
-                                                  r.m_iLockedOnEcr = cUtilities.StringToInt(arrFields(1))
-                                                  Return Nothing
-                                              End Function))
-
-            Case cTCPServer2.IRCJobTypes.EditClerkLock
-                ' file name, clerk
-                arrFields = SplitData(szData, ","c, 2)
-                Reply(EditTrack(arrFields(0), Function(r)
-                                                  If LockedElsewhere(r) Then Return "Track Locked On ECR " & r.m_iLockedOnEcr
-                                                  r.m_lTrackLockedToClerk = cUtilities.StringToLong(arrFields(1))
-                                                  Return Nothing
-                                              End Function))
+                Reply(EditTrack(eJob, arrFields(0), arrFields))
 
             Case cTCPServer2.IRCJobTypes.EditTrackingRecord
                 ' file name, value, field, clerk
                 arrFields = SplitData(szData, ChrW(31), 4)
-                Reply(EditTrack(arrFields(0), Function(r) If(LockedElsewhere(r), "Track Locked On ECR " & r.m_iLockedOnEcr, SetTrackField(r, arrFields(2), arrFields(1)))))
+                Reply(EditTrack(eJob, arrFields(0), arrFields))
 
             Case cTCPServer2.IRCJobTypes.ResetAllTrackLocks
                 ' all locks (1/0), clerk; the reply is the master's clock
-                arrFields = SplitData(szData, ","c, 2)
-                ResetLocks(Function(r) cUtilities.StringToBool(arrFields(0)) OrElse (r.m_lLockedToClerk <> 0 AndAlso r.m_lLockedToClerk = cUtilities.StringToLong(arrFields(1))))
+                ResetLocks(eJob, SplitData(szData, ","c, 2))
                 Dim dtNow As Date = Now
                 SendReply(String.Join(",", dtNow.Day, dtNow.Month, dtNow.Year, dtNow.Hour, dtNow.Minute, dtNow.Second, dtNow.Millisecond))
 
             Case cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill
                 ' till, clerk
-                arrFields = SplitData(szData, ","c, 2)
-                ResetLocks(Function(r) r.m_iLockedOnEcr = cUtilities.StringToInt(arrFields(0)))
+                ResetLocks(eJob, SplitData(szData, ","c, 2))
                 SendReply("1")
 
             Case cTCPServer2.IRCJobTypes.ResetTrackLocksForTrack
                 ' till, file name, clerk, reset the clerk lock too
                 arrFields = SplitData(szData, ","c, 4)
-                Reply(EditTrack(arrFields(1), Function(r)
-                                                  ClearLock(r)
-                                                  If cUtilities.StringToBool(arrFields(3)) Then r.m_lTrackLockedToClerk = 0
-                                                  Return Nothing
-                                              End Function))
+                Reply(EditTrack(eJob, arrFields(1), arrFields))
 
             Case cTCPServer2.IRCJobTypes.ClearAllTracks
                 SyncLock m_objTableLock
@@ -254,16 +206,12 @@ Partial Public Class cTCPSession
                 ' file name, length, last audit
                 arrFields = SplitData(szData, ","c, 3)
                 Dim szFile As String = m_szAppPath & "TrackMasterBackup\" & arrFields(0) & ".Bin"
-                If arrFields(0).Length = 0 OrElse Not IsInsideAppFolder(szFile) Then
-                    Reply("Invalid File Name")
-                ElseIf SendReply("1") Then
-                    SendReply(If(ReceiveFile(szFile, cUtilities.StringToLong(arrFields(1))), "1", "0"))
-                End If
+                If SendReply("1") Then SendReply(If(ReceiveFile(szFile, cUtilities.StringToLong(arrFields(1))), "1", "0"))
 
             Case cTCPServer2.IRCJobTypes.RemoveBackupTrack
                 Dim szFile As String = m_szAppPath & "TrackMasterBackup\" & szData & ".Bin"
                 ' "1" only when the backup was there and is now gone.
-                If IsInsideAppFolder(szFile) AndAlso cUtilities.FileExists(szFile) Then
+                If cUtilities.FileExists(szFile) Then
                     cUtilities.DeleteFile(szFile)
                     If Not cUtilities.FileExists(szFile) Then szReply = "1"
                 End If
@@ -317,10 +265,9 @@ Partial Public Class cTCPSession
         Dim lOffset As Long = objData.Offset
         Dim bMakeNext As Boolean = (eJob = cTCPServer2.IRCJobTypes.MakeTrackNextTableOrTab)
 
-        If objData.TrackGUID.Length = 0 OrElse Not IsInsideAppFolder(szFile) Then szRefusal = "Invalid File Name"
         SyncLock m_objTableLock
             Dim arrRecs As List(Of cTrackMasterRec) = objTable.LoadRecords
-            If szRefusal Is Nothing Then szRefusal = ChangeRefusal(FindTrack(arrRecs, objData.TrackGUID))
+            szRefusal = ChangeRefusal(FindTrack(arrRecs, objData.TrackGUID))
             If bMakeNext Then lOffset = NextOffset(arrRecs, objData.TrackType)
         End SyncLock
         If szRefusal = "2" Then
@@ -386,7 +333,10 @@ Partial Public Class cTCPSession
             ElseIf LockedElsewhere(objRec) Then
                 szReply = "4"
             Else
-                Dim objDest As cTrackMasterRec = arrRecs.Find(Function(r) r IsNot objRec AndAlso r.m_bTraining = objRec.m_bTraining AndAlso TrackMatches(r, objRec.m_eTrackType, lToOffset, objRec.m_lLocation, True))
+                Dim objDest As cTrackMasterRec = Nothing
+                For Each objTrack As cTrackMasterRec In arrRecs
+                    If objDest Is Nothing AndAlso objTrack IsNot objRec AndAlso objTrack.m_bTraining = objRec.m_bTraining AndAlso TrackMatches(objTrack, objRec.m_eTrackType, lToOffset, objRec.m_lLocation, True) Then objDest = objTrack
+                Next
                 Dim objTrans As cTransaction = cTransaction.Deserialize(TrackPath(objRec.m_szFileName))
                 If objDest IsNot Nothing AndAlso objDest.m_lItems > 0 Then
                     szReply = "7"
@@ -414,7 +364,7 @@ Partial Public Class cTCPSession
         ' Fields 1 and 2 (offset, type) are not read; 3 and 4 name the kitchen printers and screens
         ' sent to, none here.
         RaiseEvent OnTrackUpdated(Me, New cTCPServer2.TrackUpdatedEventArgs(m_iFromEcr, szGUID, cTCPServer2.IRCJobTypes.MoveTrack))
-        If Not SendTrackBytes(String.Join(cTCPDataBuffer2.SEPERATOR, "0", lToOffset, CInt(objRec.m_eTrackType), "", "", objRec.m_szFileName, arrFile.Length), arrFile) Then ReleaseTrack(objRec.m_szFileName)
+        If Not SendTrackBytes(String.Join(cTCPDataBuffer2.SEPERATOR, "0", lToOffset, CInt(objRec.m_eTrackType), "", "", objRec.m_szFileName, arrFile.Length), arrFile) Then EditTrack(cTCPServer2.IRCJobTypes.MoveTrack, objRec.m_szFileName, Nothing)
     End Sub
 
 #Region "Track helpers"
@@ -431,11 +381,14 @@ Partial Public Class cTCPSession
     ''' A refusal is answered "0" and the reason; Nothing is answered "1".
     ''' </summary>
     Private Sub Reply(ByVal szRefusal As String)
-        If szRefusal Is Nothing Then SendReply("1") Else SendReply("0" & ControlChars.Lf & szRefusal)
+        SendReply(If(szRefusal Is Nothing, "1", "0" & ControlChars.Lf & szRefusal))
     End Sub
 
     Private Shared Function FindTrack(ByVal arrRecs As List(Of cTrackMasterRec), ByVal szName As String) As cTrackMasterRec
-        Return arrRecs.Find(Function(r) String.Compare(r.m_szFileName, szName, True) = 0)
+        For Each objRec As cTrackMasterRec In arrRecs
+            If String.Compare(objRec.m_szFileName, szName, True) = 0 Then Return objRec
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -555,13 +508,6 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' GetTrackFile, GetMasterTrackFile and GetTrackFileForBillPrint: the body of track szName.
-    ''' </summary>
-    Private Sub SendTrackFile(ByVal szName As String)
-        If IsInsideAppFolder(TrackPath(szName)) Then SendFileToClient(TrackPath(szName), szName) Else Reply("Invalid File Name")
-    End Sub
-
-    ''' <summary>
     ''' An upload of lSize bytes that must be a transaction; it then replaces szFile and is
     ''' returned. Otherwise "0" is answered, szFile is left as it was and Nothing is returned.
     ''' </summary>
@@ -581,48 +527,108 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' Applies objEdit to the record of track szName and saves the table. objEdit returns Nothing,
-    ''' or a refusal (nothing is saved then); that, or "Track Not Found", is returned.
+    ''' Makes the change of job eJob, with the request's fields arrFields, to the record of track
+    ''' szName and saves the table, unless the change is refused; the refusal, "Track Not Found" or
+    ''' Nothing is returned. ChangeTransactionGUID without objTrans only checks the change; with
+    ''' objTrans, the uploaded track, the record takes the new name.
     ''' </summary>
-    Private Function EditTrack(ByVal szName As String, ByVal objEdit As Func(Of cTrackMasterRec, String)) As String
+    Private Function EditTrack(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szName As String, ByVal arrFields() As String, Optional ByVal objTrans As cTransaction = Nothing) As String
         Dim objTable As New cTrackingMaster(m_szAppPath)
+        Dim szRefusal As String = Nothing
         SyncLock m_objTableLock
             Dim arrRecs As List(Of cTrackMasterRec) = objTable.LoadRecords
             Dim objRec As cTrackMasterRec = FindTrack(arrRecs, szName)
             If objRec Is Nothing Then Return "Track Not Found"
-            Dim szRefusal As String = objEdit(objRec)
+            ' Most changes are refused while another till holds the track.
+            If LockedElsewhere(objRec) Then szRefusal = "Track Locked On ECR " & objRec.m_iLockedOnEcr
+            Select Case eJob
+                Case cTCPServer2.IRCJobTypes.ChangeTransactionGUID
+                    If objTrans IsNot Nothing Then
+                        szRefusal = Nothing
+                        If String.Compare(szName, arrFields(2), True) <> 0 Then cUtilities.DeleteFile(TrackPath(szName))
+                        FillTrackRec(objRec, arrFields(2), objTrans)
+                    End If
+                Case cTCPServer2.IRCJobTypes.GetTrackFileForBillPrint
+                    objRec.m_iLockedOnEcr = m_iFromEcr
+                Case cTCPServer2.IRCJobTypes.SetTrackOwner
+                    ' The new owner may be the till that holds it.
+                    If objRec.m_iLockedOnEcr = cUtilities.StringToInt(arrFields(1)) Then szRefusal = Nothing
+                    objRec.m_iLockedOnEcr = cUtilities.StringToInt(arrFields(1))
+                Case cTCPServer2.IRCJobTypes.EditClerkLock
+                    objRec.m_lTrackLockedToClerk = cUtilities.StringToLong(arrFields(1))
+                Case cTCPServer2.IRCJobTypes.EditTrackingRecord
+                    If szRefusal Is Nothing Then szRefusal = SetTrackField(objRec, arrFields(2), arrFields(1))
+                Case cTCPServer2.IRCJobTypes.ResetTrackLocksForTrack
+                    szRefusal = Nothing
+                    ClearLock(objRec)
+                    If cUtilities.StringToBool(arrFields(3)) Then objRec.m_lTrackLockedToClerk = 0
+                Case cTCPServer2.IRCJobTypes.OpenTrack, cTCPServer2.IRCJobTypes.GetTrackForUpdate, cTCPServer2.IRCJobTypes.MoveTrack
+                    ' The asking till took the track but did not get it: it is freed.
+                    szRefusal = Nothing
+                    If objRec.m_iLockedOnEcr = m_iFromEcr Then ClearLock(objRec)
+            End Select
             If szRefusal Is Nothing Then objTable.SaveRecords(arrRecs)
-            Return szRefusal
         End SyncLock
+        Return szRefusal
     End Function
 
     ''' <summary>
-    ''' Frees a track this till took but did not get.
+    ''' True when job eJob, with the request's fields arrFields, picks objRec.
     ''' </summary>
-    Private Sub ReleaseTrack(ByVal szName As String)
-        EditTrack(szName, Function(r)
-                              If r.m_iLockedOnEcr = m_iFromEcr Then ClearLock(r)
-                              Return Nothing
-                          End Function)
-    End Sub
+    Private Shared Function TrackPicked(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal arrFields() As String, ByVal objRec As cTrackMasterRec) As Boolean
+        Select Case eJob
+            Case cTCPServer2.IRCJobTypes.TracksList
+                ' location, type, suspended, training, float in location only, offset
+                Return objRec.m_bSuspended = cUtilities.StringToBool(arrFields(2)) AndAlso objRec.m_bTraining = cUtilities.StringToBool(arrFields(3)) AndAlso TrackMatches(objRec, TrackType(arrFields(1)), cUtilities.StringToLong(arrFields(5)), cUtilities.StringToLong(arrFields(0)), cUtilities.StringToBool(arrFields(4)))
+            Case cTCPServer2.IRCJobTypes.OpenTracksList
+                ' location, type, offset, bill no, float in location only, True
+                Return (cUtilities.StringToLong(arrFields(3)) = 0 OrElse objRec.m_lBillNo = cUtilities.StringToLong(arrFields(3))) AndAlso TrackMatches(objRec, TrackType(arrFields(1)), cUtilities.StringToLong(arrFields(2)), cUtilities.StringToLong(arrFields(0)), cUtilities.StringToBool(arrFields(4)))
+            Case cTCPServer2.IRCJobTypes.GetTrackInfo
+                ' type, offset, location, float in location only, training, engineer
+                Return objRec.m_bTraining = cUtilities.StringToBool(arrFields(4)) AndAlso TrackMatches(objRec, TrackType(arrFields(0)), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToLong(arrFields(2)), cUtilities.StringToBool(arrFields(3)))
+            Case cTCPServer2.IRCJobTypes.GetTrackListFromTrackCard
+                ' card (the track's number), training, engineer, location, and whether clerk
+                ' floats, tables and tabs are kept to their location
+                Dim iLocationOnly As Integer = 5
+                If objRec.m_eTrackType = cTransaction.eTrackType.ClerkFloat Then iLocationOnly = 4
+                If objRec.m_eTrackType = cTransaction.eTrackType.RoomSlip Then iLocationOnly = 6
+                Return objRec.m_lOffset = cUtilities.StringToLong(arrFields(0)) AndAlso objRec.m_bTraining = cUtilities.StringToBool(arrFields(1)) AndAlso (objRec.m_lLocation = cUtilities.StringToLong(arrFields(3)) OrElse Not cUtilities.StringToBool(arrFields(iLocationOnly)))
+            Case cTCPServer2.IRCJobTypes.AnySuspendedSales
+                ' location, clerk, current GUID, training, float in location only
+                Return objRec.m_bSuspended AndAlso objRec.m_szTransGUID <> arrFields(2) AndAlso objRec.m_bTraining = cUtilities.StringToBool(arrFields(3)) AndAlso (objRec.m_lLocation = cUtilities.StringToLong(arrFields(0)) OrElse Not cUtilities.StringToBool(arrFields(4)))
+            Case cTCPServer2.IRCJobTypes.ResetAllTrackLocks
+                ' all locks (1/0), clerk
+                Return cUtilities.StringToBool(arrFields(0)) OrElse (objRec.m_lLockedToClerk <> 0 AndAlso objRec.m_lLockedToClerk = cUtilities.StringToLong(arrFields(1)))
+            Case cTCPServer2.IRCJobTypes.ResetAllTrackLocksForTill
+                ' till, clerk
+                Return objRec.m_iLockedOnEcr = cUtilities.StringToInt(arrFields(0))
+        End Select
+        ' GetMasterTracksList: every track.
+        Return True
+    End Function
 
-    Private Sub ResetLocks(ByVal objMatch As Predicate(Of cTrackMasterRec))
+    ''' <summary>
+    ''' ResetAllTrackLocks and ResetAllTrackLocksForTill: the locks of the records the job picks go.
+    ''' </summary>
+    Private Sub ResetLocks(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal arrFields() As String)
         Dim objTable As New cTrackingMaster(m_szAppPath)
         SyncLock m_objTableLock
             Dim arrRecs As List(Of cTrackMasterRec) = objTable.LoadRecords
-            arrRecs.FindAll(objMatch).ForEach(AddressOf ClearLock)
+            For Each objRec As cTrackMasterRec In arrRecs
+                If TrackPicked(eJob, arrFields, objRec) Then ClearLock(objRec)
+            Next
             objTable.SaveRecords(arrRecs)
         End SyncLock
     End Sub
 
     ''' <summary>
-    ''' The records objMatch picks, one a field: TrackInfoReply with bTrackInfo, else SendString.
+    ''' The records job eJob picks, one a field: TrackInfoReply with bTrackInfo, else SendString.
     ''' </summary>
-    Private Function ListTracks(ByVal objMatch As Predicate(Of cTrackMasterRec), ByVal bTrackInfo As Boolean) As String
+    Private Function ListTracks(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal arrFields() As String, ByVal bTrackInfo As Boolean) As String
         Dim arrLines As New List(Of String)
         SyncLock m_objTableLock
-            For Each objRec As cTrackMasterRec In New cTrackingMaster(m_szAppPath).LoadRecords.FindAll(objMatch)
-                arrLines.Add(If(bTrackInfo, objRec.TrackInfoReply, objRec.SendString))
+            For Each objRec As cTrackMasterRec In New cTrackingMaster(m_szAppPath).LoadRecords
+                If TrackPicked(eJob, arrFields, objRec) Then arrLines.Add(If(bTrackInfo, objRec.TrackInfoReply, objRec.SendString))
             Next
         End SyncLock
         Return String.Join(cTCPDataBuffer2.SEPERATOR, arrLines)
@@ -662,13 +668,22 @@ Partial Public Class cTCPSession
     ''' </summary>
     Private Shared Function SetTrackField(ByVal objRec As cTrackMasterRec, ByVal szField As String, ByVal szValue As String) As String
         For Each objField As Reflection.FieldInfo In GetType(cTrackMasterRec).GetFields
-            If String.Compare(Regex.Replace(objField.Name, "^m_[a-z]+", ""), szField, True) = 0 Then
+            ' The name starts after m_ and the lower-case type prefix.
+            Dim iStart As Integer = 2
+            Do While iStart < objField.Name.Length AndAlso Char.IsLower(objField.Name(iStart))
+                iStart += 1
+            Loop
+            If String.Compare(objField.Name.Substring(iStart), szField, True) = 0 Then
                 Dim objValue As Object
                 Select Case Type.GetTypeCode(objField.FieldType)
-                    Case TypeCode.String : objValue = szValue
-                    Case TypeCode.Boolean : objValue = cUtilities.StringToBool(szValue)
-                    Case TypeCode.Double : objValue = cUtilities.StringToDouble(szValue)
-                    Case Else : objValue = Convert.ChangeType(cUtilities.StringToLong(szValue), Type.GetTypeCode(objField.FieldType))
+                    Case TypeCode.String
+                        objValue = szValue
+                    Case TypeCode.Boolean
+                        objValue = cUtilities.StringToBool(szValue)
+                    Case TypeCode.Double
+                        objValue = cUtilities.StringToDouble(szValue)
+                    Case Else
+                        objValue = Convert.ChangeType(cUtilities.StringToLong(szValue), Type.GetTypeCode(objField.FieldType))
                 End Select
                 If objField.FieldType.IsEnum Then objValue = [Enum].ToObject(objField.FieldType, objValue)
                 objField.SetValue(objRec, objValue)

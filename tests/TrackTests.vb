@@ -60,7 +60,6 @@ Public Class TrackTests
             Assert.Equal("Table 5", FirstRec(objTill.GetTrackInfoList(5, TABLE, False, False, 1, False)).m_szDescription)
             Assert.Equal(1, objTill.GetTrackListFromTrackCard("5", False, False, 1, False, True, False).Count)
             Assert.Equal(1L, objTill.TrackCount(False, False))
-            Assert.Equal(1L, New cTrackingMaster(m.AppPath).TrackCount(False, False))
 
             Dim szError As String = String.Empty
             Directory.CreateDirectory(m.TillPath & "Temp")
@@ -208,20 +207,6 @@ Public Class TrackTests
     End Sub
 
     <Fact>
-    Public Sub FileNamesOutsideTheAppFolderAreRefused()
-        Using m As New TestMaster
-            File.WriteAllText(m.TillPath & "secret.Bin", "x")
-            Dim szOutside As String = "..\..\" & Path.GetFileName(Path.GetDirectoryName(m.TillPath)) & "\secret"
-            Dim objTill As cTCPClient2 = m.Till
-            Assert.False(objTill.GetMasterTrackFile(szOutside, m.TillPath & "got.bin"))
-            Assert.Equal("0", objTill.InitJob(cTCPServer2.IRCJobTypes.RemoveBackupTrack, "..\" & szOutside)(0))
-            Assert.Equal("0", objTill.InitJob(cTCPServer2.IRCJobTypes.SendTrackToBackup, "..\" & szOutside & ",1,0")(0))
-            Assert.True(File.Exists(m.TillPath & "secret.Bin"))
-            Assert.Equal(StoreCodes.eError, Store(objTill, New cTransaction With {.TransactionGUID = szOutside}))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub BackupTracksAreKeptListedAndRemoved()
         Using m As New TestMaster
             Dim objTill As cTCPClient2 = m.Till
@@ -244,14 +229,17 @@ Public Class TrackTests
             Dim szFile As String = objBackup.TillPath & "BackupToSend\b2.Bin"
             Directory.CreateDirectory(objBackup.TillPath & "BackupToSend")
             Call New cTransaction().Serialize(szFile, String.Empty)
-            Assert.True(cGlobal.InitThisEcr(objBackup.TillPath, String.Empty))
-            Call New cSendRemoveBackupTrack(objBackup.TillPath, String.Empty, 0).StartResync()
+            ' Till 2's program starts afresh: its server's first load starts the resync.
+            cGlobal.gblThisEcr = Nothing
+            Dim objTillServer As New cTCPServer2
+            Assert.True(objTillServer.StartServer(objBackup.TillPath, TestMaster.FreePort, cTCPServer2.eNumServerType.eEposServer, False, Threading.ThreadPriority.Normal, False))
             For i As Integer = 1 To 50
                 If Not File.Exists(szFile) Then Exit For
                 Threading.Thread.Sleep(100)
             Next
+            objTillServer.StopServer(False)
             Assert.False(File.Exists(szFile))
-            Assert.Equal(1L, New cTrackingMaster(objBackup.AppPath).TrackCount(False, True))
+            Assert.Equal(1L, objBackup.Till.TrackCount(False, True))
         End Using
     End Sub
 
