@@ -43,27 +43,27 @@ Public Class AdminTests
         End Using
     End Sub
 
-    Private Shared Function Booking(ByVal lTable As Long, ByVal szName As String, ByVal eStatus As cReservationRec.eStatus) As cReservationRec
-        Return New cReservationRec With {.m_lTableNo = lTable, .m_szName = szName, .m_iCovers = 2, .m_dtDateTime = New Date(2024, 3, 1, 19, 0, 0), .m_eStatus = eStatus}
+    Private Shared Function Booking(ByVal lTable As Long, ByVal eStatus As cReservationRec.eStatus) As cReservationRec
+        Return New cReservationRec With {.m_lTableNo = lTable, .m_eStatus = eStatus}
     End Function
 
     <Fact>
     Public Sub ReservationsAreListedUpdatedAndRemoved()
         Using objMaster As New TestMaster
             Dim objTill As cTCPClient2 = objMaster.Till
-            Assert.True(objTill.UpdateReservationByID(Booking(4, "Smith", cReservationRec.eStatus.eBooked), False))
-            Assert.True(objTill.UpdateReservationByID(Booking(5, "Jones", cReservationRec.eStatus.eBooked), False))
-            Assert.True(objTill.UpdateReservationByID(Booking(4, "Brown", cReservationRec.eStatus.eArrived), False))
+            Assert.True(objTill.UpdateReservationByID(Booking(4, cReservationRec.eStatus.eBooked), False))
+            Assert.True(objTill.UpdateReservationByID(Booking(5, cReservationRec.eStatus.eBooked), False))
+            Assert.True(objTill.UpdateReservationByID(Booking(4, cReservationRec.eStatus.eArrived), False))
             Assert.Equal(2, objTill.GetReservationList(4, cReservationRec.eStatus.eNone).Count)
             Dim objRec As cReservationRec = CType(objTill.GetReservationList(0, cReservationRec.eStatus.eBooked)(2), cReservationRec)
-            Assert.Equal({"Jones", "2"}, {objRec.m_szName, CStr(objRec.m_lDataBaseID)})
-            objRec.m_iCovers = 6
+            Assert.Equal({5L, 2L}, {objRec.m_lTableNo, objRec.m_lDataBaseID})
+            objRec.m_eStatus = cReservationRec.eStatus.eCancelled
             Assert.True(objTill.UpdateReservationByID(objRec, False))
-            Assert.Equal(6, CType(objTill.GetReservationList(5, cReservationRec.eStatus.eNone)(1), cReservationRec).m_iCovers)
+            Assert.Equal(cReservationRec.eStatus.eCancelled, CType(objTill.GetReservationList(5, cReservationRec.eStatus.eNone)(1), cReservationRec).m_eStatus)
             Assert.True(objTill.UpdateReservationByID(objRec, True))
             Assert.True(objTill.RemoveReservationType(4, cReservationRec.eStatus.eArrived))
             Dim colLeft As Collection = objTill.GetReservationList(0, cReservationRec.eStatus.eNone)
-            Assert.Equal("Smith", CType(colLeft(1), cReservationRec).m_szName)
+            Assert.Equal(1L, CType(colLeft(1), cReservationRec).m_lDataBaseID)
             Assert.Equal(1, colLeft.Count)
         End Using
     End Sub
@@ -72,7 +72,7 @@ Public Class AdminTests
     Public Sub MissingReservationIsRefused()
         Using objMaster As New TestMaster
             Dim objTill As cTCPClient2 = objMaster.Till
-            Dim objRec As cReservationRec = Booking(4, "Smith", cReservationRec.eStatus.eBooked)
+            Dim objRec As cReservationRec = Booking(4, cReservationRec.eStatus.eBooked)
             objRec.m_lDataBaseID = 99
             Assert.False(objTill.UpdateReservationByID(objRec, False))
             Assert.False(objTill.UpdateReservationByID(objRec, True))

@@ -17,7 +17,7 @@ Public Class DeviceTests
     End Function
 
     Private Shared Function Post(ByVal objTill As cTCPClient2, ByVal szRoom As String, ByVal iGuestNo As Integer, ByVal szFolio As String) As cTCPClient2.cPostToRoomResult
-        Dim objPost As New cPostToRoomData With {.m_szRoomNo = szRoom, .m_iGuestNo = iGuestNo, .m_szFolio = szFolio, .m_dAmount = 12.5, .m_szDescription = "Dinner"}
+        Dim objPost As New cPostToRoomData With {.m_szRoomNo = szRoom, .m_iGuestNo = iGuestNo, .m_szFolio = szFolio, .m_dAmount = 12.5}
         Return objTill.PostToRoom(objPost, New cRoomSiteIdsDetailRec)
     End Function
 
@@ -41,7 +41,7 @@ Public Class DeviceTests
             Assert.False(objPosted.m_bError)
             Assert.Equal("1", objPosted.m_szReference)
             Assert.Equal("2", Post(objTill, "101", 1, "").m_szReference)
-            Assert.Contains(vbTab & "101" & vbTab & "1" & vbTab & "F1001" & vbTab & "12.5" & vbTab, File.ReadAllLines(objMaster.AppPath & "RoomPostings.txt")(1))
+            Assert.EndsWith(vbTab & "101" & vbTab & "1" & vbTab & "F1001" & vbTab & "12.5", File.ReadAllLines(objMaster.AppPath & "RoomPostings.txt")(1))
         End Using
     End Sub
 

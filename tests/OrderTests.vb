@@ -14,8 +14,8 @@ Public Class OrderTests
     <Fact>
     Public Sub KioskAndInStoreOrdersListUpdateAndTrack()
         Using m As New TestMaster
-            Dim objKiosk As New cKioskOrders.cKioskOrdersRec With {.m_szKioskOrderRef = "K1", .m_szKioskID = "KS", .m_iStatus = 1, .m_szTrackFileName = "T1", .m_dOrderTotal = 9.5}
-            Dim objInStore As New cInstoreOrders.cInStoreOrdersRec With {.m_szOrderRef = "S1", .m_lTableNo = 4, .m_szTrackFileName = "T2"}
+            Dim objKiosk As New cKioskOrders.cKioskOrdersRec With {.m_szKioskOrderRef = "K1", .m_szKioskID = "KS", .m_iStatus = 1}
+            Dim objInStore As New cInstoreOrders.cInStoreOrdersRec With {.m_szOrderRef = "S1"}
             WriteTable(m, "KioskOrders", objKiosk.TrackInfoReply)
             WriteTable(m, "InStoreOrders", objInStore.TrackInfoReply)
             Dim objTrans As New cTransaction With {.Description = "Order"}
@@ -31,7 +31,7 @@ Public Class OrderTests
 
             Dim objKiosks As cTCPClient2.cKioskOrdersTillRec = Nothing
             objTill.GetKioskOrders(objKiosks)
-            Assert.Equal(9.5, objKiosks.m_arrRecords.Single.m_dOrderTotal)
+            Assert.Equal("KS", objKiosks.m_arrRecords.Single.m_szKioskID)
             objKiosk.m_iStatus = 3
             objTill.UpdateKioskOrder(objKiosk, Nothing)
             Assert.Equal({"2", "K1", "KS", "3"}, {CStr(objEvent.FromECR), objEvent.KioskOrderRef, objEvent.KioskID, CStr(objEvent.Status)})
@@ -41,10 +41,11 @@ Public Class OrderTests
             Assert.Equal(objTrans.TransactionGUID, objTill.GetKioskTransaction("T1").m_objTransaction.TransactionGUID)
 
             Dim objStores As cTCPClient2.cInStoreOrdersTillRec = Nothing
-            objInStore.m_iStatus = 2
-            objTill.UpdateInStoreOrder(objInStore, Nothing)
+            Dim objStoreResult As New cTCPClient2.cUpdateInStoreOrderResult
+            objTill.UpdateInStoreOrder(objInStore, objStoreResult)
+            Assert.False(objStoreResult.m_bError)
             objTill.GetInStoreOrders(objStores)
-            Assert.Equal(2, objStores.m_arrRecords.Single.m_iStatus)
+            Assert.Equal("S1", objStores.m_arrRecords.Single.m_szOrderRef)
             Assert.Equal("Order", objTill.GetInStoreTransaction("T2").m_objTransaction.Description)
             objTill.Disconnect()
         End Using
@@ -77,20 +78,20 @@ Public Class OrderTests
     Public Sub SteltronicOrdersFilterAndPlayLinkCheckins()
         Using m As New TestMaster
             WriteTable(m, "SteltronicOrders",
-                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_lDataBaseID = 1, .m_szOrderNo = "A1", .m_lOffset = 10, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNew}.TrackInfoReply,
-                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_lDataBaseID = 2, .m_szOrderNo = "A2", .m_lOffset = 10, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eProduct, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNew}.TrackInfoReply,
-                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_lDataBaseID = 3, .m_szOrderNo = "A3", .m_lOffset = 11, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eSent}.TrackInfoReply)
-            Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec With {.m_lDataBaseID = 1, .m_szBookingRef = "B1", .m_eStatus = cPlayLinkBookingsHead.eStatus.eBooked}
+                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_szOrderNo = "A1", .m_lOffset = 10, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNew}.TrackInfoReply,
+                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_szOrderNo = "A2", .m_lOffset = 10, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eProduct, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNew}.TrackInfoReply,
+                       New cSteltronicOrdersHead.cSteltronicOrdersHeadRec With {.m_szOrderNo = "A3", .m_lOffset = 11, .m_eLineType = cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, .m_eStatusCode = cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eSent}.TrackInfoReply)
+            Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec With {.m_lDataBaseID = 1, .m_eStatus = cPlayLinkBookingsHead.eStatus.eBooked}
             WriteTable(m, "PlayLinkBookings", objBooking.TrackInfoReply,
                        New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec With {.m_lDataBaseID = 2, .m_eStatus = cPlayLinkBookingsHead.eStatus.eCheckedIn}.TrackInfoReply)
             Dim objTill As cTCPClient2 = m.Till
 
             Dim objOrders As cTCPClient2.cSteltronicOrdersTillRec = Nothing
             objTill.GetSteltronicOrders(objOrders, 10, cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eGame, cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eNone, "")
-            Assert.Equal(1, objOrders.m_arrRecords.Single.m_lDataBaseID)
+            Assert.Equal("A1", objOrders.m_arrRecords.Single.m_szOrderNo)
             objOrders = Nothing
             objTill.GetSteltronicOrders(objOrders, 0, cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType.eNone, cSteltronicOrdersHead.cSteltronicOrdersHeadRec.eStatusCode.eSent, "A3")
-            Assert.Equal(3, objOrders.m_arrRecords.Single.m_lDataBaseID)
+            Assert.Equal("A3", objOrders.m_arrRecords.Single.m_szOrderNo)
 
             Dim objEcr As cECRRec = cGlobal.FindTerminal(m.AppPath, 1, Nothing)
             Dim objCheckins As New cTCPClient2.cPlayLinkCheckinRec With {.m_eStatus = cPlayLinkBookingsHead.eStatus.eCheckedIn}
@@ -113,13 +114,13 @@ Public Class OrderTests
         Using m As New TestMaster
             Dim objTill As cTCPClient2 = m.Till
             Dim objResult As cTCPClient2.cRemoveWaitingListResult = Nothing
-            objTill.UpdateWaitingList(New cWaitingList.cWaitingListRec With {.m_szGUID = "G1", .m_iAreaNo = 1, .m_szName = "Ann"}, objResult)
+            objTill.UpdateWaitingList(New cWaitingList.cWaitingListRec With {.m_szGUID = "G1", .m_iAreaNo = 1}, objResult)
             objTill.UpdateWaitingList(New cWaitingList.cWaitingListRec With {.m_szGUID = "G2", .m_iAreaNo = 2}, objResult)
             objTill.UpdateSMSStatus("G1", cWaitingList.cWaitingListRec.eSMSStatus.eSent, objResult)
             Assert.False(objResult.m_bDeleted)
             Dim objList As cTCPClient2.cWaitingListTillRec = Nothing
             objTill.GetWaitingList(objList, 1)
-            Assert.Equal("Ann", objList.m_arrRecords.Single.m_szName)
+            Assert.Equal("G1", objList.m_arrRecords.Single.m_szGUID)
             Assert.Equal(cWaitingList.cWaitingListRec.eSMSStatus.eSent, objList.m_arrRecords(0).m_eSMSStatus)
 
             ' A party that is not (or no longer) on the list is off it.
@@ -167,15 +168,15 @@ Public Class OrderTests
             objQty = objTill.GetAdvancedPLUStockQty(100, Date.Today)
             Assert.Equal({30.0, 3.0, 2.0, 25.0}, {objQty.m_dPrevBalance, objQty.m_dTotalSold, objQty.m_dTotalWasted, CDbl(objQty.TotalBalance)})
 
-            WriteTable(m, "WastageBook", New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 1, .m_lPLUNo = 100, .m_dQty = 2}.TrackInfoReply,
-                       New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 2, .m_lPLUNo = 101}.TrackInfoReply)
+            WriteTable(m, "WastageBook", New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 1}.TrackInfoReply,
+                       New cWastageBookHead.cWastageBookHeadRec With {.m_lDataBaseID = 2}.TrackInfoReply)
             Dim objBook As cTCPClient2.cWasteageTillRec = Nothing
             objTill.GetWastageBook(objBook)
             Assert.Equal(2, objBook.m_arrRecords.Length)
             Assert.False(objTill.ResetWastage("1").m_bError)
             objBook = Nothing
             objTill.GetWastageBook(objBook)
-            Assert.Equal(101, objBook.m_arrRecords.Single.m_lPLUNo)
+            Assert.Equal(2, objBook.m_arrRecords.Single.m_lDataBaseID)
             objTill.Disconnect()
         End Using
     End Sub

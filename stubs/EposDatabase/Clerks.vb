@@ -67,15 +67,15 @@ Public Class cTimeAttendanceRec
     End Property
 
     Public Sub DecodeReplyString(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arr, 0))
-        m_lClerkID = cUtilities.StringToLong(cRecordText.RecField(arr, 1))
-        m_bLoggedOn = cUtilities.StringToBool(cRecordText.RecField(arr, 2))
-        m_dtLogOn = cRecordText.RecToDate(cRecordText.RecField(arr, 3))
-        m_dtLogOff = cRecordText.RecToDate(cRecordText.RecField(arr, 4))
-        m_dHours = cUtilities.StringToDouble(cRecordText.RecField(arr, 5))
-        m_lJob = cUtilities.StringToLong(cRecordText.RecField(arr, 6))
-        m_szStatus = cUtilities.StringtoString(cRecordText.RecField(arr, 7))
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arrFields, 0))
+        m_lClerkID = cUtilities.StringToLong(cRecordText.RecField(arrFields, 1))
+        m_bLoggedOn = cUtilities.StringToBool(cRecordText.RecField(arrFields, 2))
+        m_dtLogOn = cRecordText.RecToDate(cRecordText.RecField(arrFields, 3))
+        m_dtLogOff = cRecordText.RecToDate(cRecordText.RecField(arrFields, 4))
+        m_dHours = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 5))
+        m_lJob = cUtilities.StringToLong(cRecordText.RecField(arrFields, 6))
+        m_szStatus = cUtilities.StringtoString(cRecordText.RecField(arrFields, 7))
     End Sub
 
 End Class

@@ -13,29 +13,21 @@ Public Class cKioskOrders
         Public m_szKioskOrderRef As String = String.Empty
         Public m_szKioskID As String = String.Empty
         Public m_iStatus As Integer
-        Public m_szTrackFileName As String = String.Empty
-        Public m_dOrderTotal As Double
-        Public m_dtOrderDate As Date
 
         ''' <summary>
-        ''' 6 fields separated by Chr(31): order ref, kiosk ID, status, track file name, order
-        ''' total, order date-time.
+        ''' 3 fields separated by Chr(31): order ref, kiosk ID, status.
         ''' </summary>
         Public ReadOnly Property TrackInfoReply() As String
             Get
-                Return cRecordText.RecJoin(ChrW(31), m_szKioskOrderRef, m_szKioskID, m_iStatus, m_szTrackFileName,
-                                           m_dOrderTotal, m_dtOrderDate)
+                Return cRecordText.RecJoin(ChrW(31), m_szKioskOrderRef, m_szKioskID, m_iStatus)
             End Get
         End Property
 
         Public Sub DecodeTrackInfoReply(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-            m_szKioskOrderRef = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-            m_szKioskID = cUtilities.StringtoString(cRecordText.RecField(arr, 1))
-            m_iStatus = cUtilities.StringToInt(cRecordText.RecField(arr, 2))
-            m_szTrackFileName = cUtilities.StringtoString(cRecordText.RecField(arr, 3))
-            m_dOrderTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 4))
-            m_dtOrderDate = cRecordText.RecToDate(cRecordText.RecField(arr, 5))
+            Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+            m_szKioskOrderRef = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+            m_szKioskID = cUtilities.StringtoString(cRecordText.RecField(arrFields, 1))
+            m_iStatus = cUtilities.StringToInt(cRecordText.RecField(arrFields, 2))
         End Sub
 
     End Class
@@ -51,33 +43,19 @@ Public Class cInstoreOrders
     Public Class cInStoreOrdersRec
 
         Public m_szOrderRef As String = String.Empty
-        Public m_lTableNo As Long
-        Public m_szCustomerName As String = String.Empty
-        Public m_iStatus As Integer
-        Public m_szTrackFileName As String = String.Empty
-        Public m_dOrderTotal As Double
-        Public m_dtOrderDate As Date
 
         ''' <summary>
-        ''' 7 fields separated by Chr(31): order ref, table, customer name, status, track file
-        ''' name, order total, order date-time.
+        ''' 1 field: order ref.
         ''' </summary>
         Public ReadOnly Property TrackInfoReply() As String
             Get
-                Return cRecordText.RecJoin(ChrW(31), m_szOrderRef, m_lTableNo, m_szCustomerName, m_iStatus,
-                                           m_szTrackFileName, m_dOrderTotal, m_dtOrderDate)
+                Return cRecordText.RecJoin(ChrW(31), m_szOrderRef)
             End Get
         End Property
 
         Public Sub DecodeTrackInfoReply(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-            m_szOrderRef = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-            m_lTableNo = cUtilities.StringToLong(cRecordText.RecField(arr, 1))
-            m_szCustomerName = cUtilities.StringtoString(cRecordText.RecField(arr, 2))
-            m_iStatus = cUtilities.StringToInt(cRecordText.RecField(arr, 3))
-            m_szTrackFileName = cUtilities.StringtoString(cRecordText.RecField(arr, 4))
-            m_dOrderTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 5))
-            m_dtOrderDate = cRecordText.RecToDate(cRecordText.RecField(arr, 6))
+            Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+            m_szOrderRef = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
         End Sub
 
     End Class
@@ -101,32 +79,22 @@ Public Class cWaitingList
 
         Public m_szGUID As String = String.Empty
         Public m_iAreaNo As Integer
-        Public m_szName As String = String.Empty
-        Public m_szPhoneNo As String = String.Empty
-        Public m_iCovers As Integer
-        Public m_dtDateAdded As Date
         Public m_eSMSStatus As eSMSStatus
 
         ''' <summary>
-        ''' 7 fields separated by Chr(31): GUID, area, name, phone number, covers, date-time added,
-        ''' SMS status.
+        ''' 3 fields separated by Chr(31): GUID, area, SMS status.
         ''' </summary>
         Public ReadOnly Property TrackInfoReply() As String
             Get
-                Return cRecordText.RecJoin(ChrW(31), m_szGUID, m_iAreaNo, m_szName, m_szPhoneNo, m_iCovers,
-                                           m_dtDateAdded, m_eSMSStatus)
+                Return cRecordText.RecJoin(ChrW(31), m_szGUID, m_iAreaNo, m_eSMSStatus)
             End Get
         End Property
 
         Public Sub DecodeTrackInfoReply(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-            m_szGUID = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-            m_iAreaNo = cUtilities.StringToInt(cRecordText.RecField(arr, 1))
-            m_szName = cUtilities.StringtoString(cRecordText.RecField(arr, 2))
-            m_szPhoneNo = cUtilities.StringtoString(cRecordText.RecField(arr, 3))
-            m_iCovers = cUtilities.StringToInt(cRecordText.RecField(arr, 4))
-            m_dtDateAdded = cRecordText.RecToDate(cRecordText.RecField(arr, 5))
-            m_eSMSStatus = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 6)), eSMSStatus)
+            Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+            m_szGUID = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+            m_iAreaNo = cUtilities.StringToInt(cRecordText.RecField(arrFields, 1))
+            m_eSMSStatus = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 2)), eSMSStatus)
         End Sub
 
     End Class
@@ -149,34 +117,26 @@ Public Class cSteltronicOrdersHead
             eCancelled = 4
         End Enum
 
-        Public m_lDataBaseID As Long
         Public m_szOrderNo As String = String.Empty
         Public m_lOffset As Long
         Public m_eLineType As cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType
         Public m_eStatusCode As eStatusCode
-        Public m_dOrderTotal As Double
-        Public m_dtOrderDate As Date
 
         ''' <summary>
-        ''' 7 fields separated by Chr(31): database ID, order number, offset, line type, status
-        ''' code, order total, order date-time.
+        ''' 4 fields separated by Chr(31): order number, offset, line type, status code.
         ''' </summary>
         Public ReadOnly Property TrackInfoReply() As String
             Get
-                Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID, m_szOrderNo, m_lOffset, m_eLineType, m_eStatusCode,
-                                           m_dOrderTotal, m_dtOrderDate)
+                Return cRecordText.RecJoin(ChrW(31), m_szOrderNo, m_lOffset, m_eLineType, m_eStatusCode)
             End Get
         End Property
 
         Public Sub DecodeTrackInfoReply(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-            m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arr, 0))
-            m_szOrderNo = cUtilities.StringtoString(cRecordText.RecField(arr, 1))
-            m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 2))
-            m_eLineType = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 3)), cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType)
-            m_eStatusCode = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 4)), eStatusCode)
-            m_dOrderTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 5))
-            m_dtOrderDate = cRecordText.RecToDate(cRecordText.RecField(arr, 6))
+            Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+            m_szOrderNo = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+            m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 1))
+            m_eLineType = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 2)), cSteltronicOrdersDet.cSteltronicOrdersDetRec.eLineType)
+            m_eStatusCode = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 3)), eStatusCode)
         End Sub
 
     End Class
@@ -214,22 +174,16 @@ Public Class cPlayLinkBookingsHead
     Public Class cPlayLinkBookingsHeadRec
 
         Public m_lDataBaseID As Long
-        Public m_szBookingRef As String = String.Empty
-        Public m_szCustomerName As String = String.Empty
-        Public m_iGuests As Integer
-        Public m_dtBookingDate As Date
         Public m_eStatus As eStatus
         ''' <summary>Set by the client to the till the booking was listed by; not encoded.</summary>
         Public m_objOnEcr As cECRRec
 
         ''' <summary>
-        ''' 6 fields separated by Chr(31): database ID, booking ref, customer name, guests, booking
-        ''' date-time, status.
+        ''' 2 fields separated by Chr(31): database ID, status.
         ''' </summary>
         Public ReadOnly Property TrackInfoReply() As String
             Get
-                Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID, m_szBookingRef, m_szCustomerName, m_iGuests,
-                                           m_dtBookingDate, m_eStatus)
+                Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID, m_eStatus)
             End Get
         End Property
 
@@ -240,13 +194,9 @@ Public Class cPlayLinkBookingsHead
         End Property
 
         Public Sub DecodeTrackInfoReply(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-            m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arr, 0))
-            m_szBookingRef = cUtilities.StringtoString(cRecordText.RecField(arr, 1))
-            m_szCustomerName = cUtilities.StringtoString(cRecordText.RecField(arr, 2))
-            m_iGuests = cUtilities.StringToInt(cRecordText.RecField(arr, 3))
-            m_dtBookingDate = cRecordText.RecToDate(cRecordText.RecField(arr, 4))
-            m_eStatus = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 5)), eStatus)
+            Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+            m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arrFields, 0))
+            m_eStatus = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 1)), eStatus)
         End Sub
 
     End Class

@@ -75,9 +75,9 @@ Public Class cPrinters
         iPaperStatus = 0
         If Not File.Exists(szAppPath & "Printers.txt") Then Return False
         For Each szLine As String In File.ReadAllLines(szAppPath & "Printers.txt")
-            Dim arr() As String = szLine.Split(","c)
-            If arr(0).Trim.Length > 0 AndAlso String.Equals(arr(0).Trim, szPortName.Trim, StringComparison.OrdinalIgnoreCase) Then
-                If arr.Length > 1 Then iPaperStatus = cUtilities.StringToInt(arr(1))
+            Dim arrFields() As String = szLine.Split(","c)
+            If arrFields(0).Trim.Length > 0 AndAlso String.Equals(arrFields(0).Trim, szPortName.Trim, StringComparison.OrdinalIgnoreCase) Then
+                iPaperStatus = cUtilities.StringToInt(cRecordText.RecField(arrFields, 1))
                 Return True
             End If
         Next

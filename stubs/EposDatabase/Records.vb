@@ -39,22 +39,22 @@ Public Class cReceiptHistoryRec
     End Property
 
     Public Sub DecodeString(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-        m_lTransPos = cUtilities.StringToLong(cRecordText.RecField(arr, 1))
-        m_lTransNo = cUtilities.StringToLong(cRecordText.RecField(arr, 2))
-        m_iTerminalNo = cUtilities.StringToInt(cRecordText.RecField(arr, 3))
-        m_lClerkID = cUtilities.StringToLong(cRecordText.RecField(arr, 4))
-        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 5)), cTransaction.eTrackType)
-        m_lTrackOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 6))
-        m_dSaleTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 7))
-        m_dDiscount = cUtilities.StringToDouble(cRecordText.RecField(arr, 8))
-        m_lMainMediaNo = cUtilities.StringToLong(cRecordText.RecField(arr, 9))
-        m_dtDate = cRecordText.RecToDate(cRecordText.RecField(arr, 10))
-        m_szTrackName = cUtilities.StringtoString(cRecordText.RecField(arr, 11))
-        m_szFileName = cUtilities.StringtoString(cRecordText.RecField(arr, 12))
-        m_lFileLen = cUtilities.StringToLong(cRecordText.RecField(arr, 13))
-        m_bAdjusted = cUtilities.StringToBool(cRecordText.RecField(arr, 14))
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+        m_lTransPos = cUtilities.StringToLong(cRecordText.RecField(arrFields, 1))
+        m_lTransNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 2))
+        m_iTerminalNo = cUtilities.StringToInt(cRecordText.RecField(arrFields, 3))
+        m_lClerkID = cUtilities.StringToLong(cRecordText.RecField(arrFields, 4))
+        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 5)), cTransaction.eTrackType)
+        m_lTrackOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 6))
+        m_dSaleTotal = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 7))
+        m_dDiscount = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 8))
+        m_lMainMediaNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 9))
+        m_dtDate = cRecordText.RecToDate(cRecordText.RecField(arrFields, 10))
+        m_szTrackName = cUtilities.StringtoString(cRecordText.RecField(arrFields, 11))
+        m_szFileName = cUtilities.StringtoString(cRecordText.RecField(arrFields, 12))
+        m_lFileLen = cUtilities.StringToLong(cRecordText.RecField(arrFields, 13))
+        m_bAdjusted = cUtilities.StringToBool(cRecordText.RecField(arrFields, 14))
     End Sub
 
 End Class
@@ -74,28 +74,22 @@ Public Class cReservationRec
 
     Public m_lDataBaseID As Long
     Public m_lTableNo As Long
-    Public m_szName As String = String.Empty
-    Public m_iCovers As Integer
-    Public m_dtDateTime As Date
     Public m_eStatus As eStatus
 
     ''' <summary>
-    ''' 6 fields separated by Chr(31): database ID, table, name, covers, date-time, status.
+    ''' 3 fields separated by Chr(31): database ID, table, status.
     ''' </summary>
     Public ReadOnly Property ReplyString() As String
         Get
-            Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID, m_lTableNo, m_szName, m_iCovers, m_dtDateTime, m_eStatus)
+            Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID, m_lTableNo, m_eStatus)
         End Get
     End Property
 
     Public Sub DecodeString(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arr, 0))
-        m_lTableNo = cUtilities.StringToLong(cRecordText.RecField(arr, 1))
-        m_szName = cUtilities.StringtoString(cRecordText.RecField(arr, 2))
-        m_iCovers = cUtilities.StringToInt(cRecordText.RecField(arr, 3))
-        m_dtDateTime = cRecordText.RecToDate(cRecordText.RecField(arr, 4))
-        m_eStatus = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 5)), eStatus)
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arrFields, 0))
+        m_lTableNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 1))
+        m_eStatus = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 2)), eStatus)
     End Sub
 
 End Class
@@ -151,10 +145,10 @@ Public Class cSalesHistory
         End Function
 
         Public Sub DecodeTcpSendString(ByVal chSeparator As Char, ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, chSeparator)
-            m_dQty = cUtilities.StringToDouble(cRecordText.RecField(arr, 0))
-            m_dValue = cUtilities.StringToDouble(cRecordText.RecField(arr, 1))
-            m_lCount = cUtilities.StringToLong(cRecordText.RecField(arr, 2))
+            Dim arrFields() As String = cRecordText.RecSplit(szData, chSeparator)
+            m_dQty = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 0))
+            m_dValue = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 1))
+            m_lCount = cUtilities.StringToLong(cRecordText.RecField(arrFields, 2))
         End Sub
 
     End Class
@@ -295,19 +289,5 @@ Public Class cRecordset
             Return m_iPosition >= m_arrRows.Count
         End Get
     End Property
-
-    Public ReadOnly Property RecordCount() As Integer
-        Get
-            Return m_arrRows.Count
-        End Get
-    End Property
-
-    Public Sub MoveFirst()
-        m_iPosition = 0
-    End Sub
-
-    Public Sub MoveNext()
-        If m_iPosition < m_arrRows.Count Then m_iPosition += 1
-    End Sub
 
 End Class

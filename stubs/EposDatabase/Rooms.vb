@@ -165,32 +165,22 @@ Public Class cPostToRoomData
     Public m_iGuestNo As Integer
     Public m_szFolio As String = String.Empty
     Public m_dAmount As Double
-    Public m_szTransGUID As String = String.Empty
-    Public m_lClerkID As Long
-    Public m_iEcrNo As Integer
-    Public m_szDescription As String = String.Empty
 
     ''' <summary>
-    ''' 8 fields separated by Chr(31): room number, guest number, folio, amount, transaction GUID,
-    ''' clerk ID, ECR, description.
+    ''' 4 fields separated by Chr(31): room number, guest number, folio, amount.
     ''' </summary>
     Public ReadOnly Property DataString() As String
         Get
-            Return cRecordText.RecJoin(ChrW(31), m_szRoomNo, m_iGuestNo, m_szFolio, m_dAmount, m_szTransGUID, m_lClerkID,
-                                       m_iEcrNo, m_szDescription)
+            Return cRecordText.RecJoin(ChrW(31), m_szRoomNo, m_iGuestNo, m_szFolio, m_dAmount)
         End Get
     End Property
 
     Public Sub DecodeDataString(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_szRoomNo = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-        m_iGuestNo = cUtilities.StringToInt(cRecordText.RecField(arr, 1))
-        m_szFolio = cUtilities.StringtoString(cRecordText.RecField(arr, 2))
-        m_dAmount = cUtilities.StringToDouble(cRecordText.RecField(arr, 3))
-        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arr, 4))
-        m_lClerkID = cUtilities.StringToLong(cRecordText.RecField(arr, 5))
-        m_iEcrNo = cUtilities.StringToInt(cRecordText.RecField(arr, 6))
-        m_szDescription = cUtilities.StringtoString(cRecordText.RecField(arr, 7))
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_szRoomNo = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+        m_iGuestNo = cUtilities.StringToInt(cRecordText.RecField(arrFields, 1))
+        m_szFolio = cUtilities.StringtoString(cRecordText.RecField(arrFields, 2))
+        m_dAmount = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 3))
     End Sub
 
 End Class
@@ -202,8 +192,7 @@ End Class
 ''' their lines. A posting names the guest by folio, or by guest number, or neither when the room has
 ''' one guest; otherwise it is refused with the room's folio list ("?" and then each folio, in
 ''' 16-character fields). Each posting taken is added to RoomPostings.txt in the app folder, one a
-''' line, tab-separated: reference (the line number), date-time, room, guest number, folio, amount,
-''' transaction GUID, clerk, ECR, description.
+''' line, tab-separated: reference (the line number), date-time, room, guest number, folio, amount.
 ''' </summary>
 Public Class cExternalDeviceRoomComms
 
@@ -222,15 +211,15 @@ Public Class cExternalDeviceRoomComms
         objResult.m_szRoomNo = cUtilities.StringtoString(szRoomNo).Trim
         If File.Exists(m_szAppPath & "Rooms.txt") Then
             For Each szLine As String In File.ReadAllLines(m_szAppPath & "Rooms.txt")
-                Dim arr() As String = szLine.Split(New Char() {","c}, 6)
-                If arr.Length = 6 AndAlso Not szLine.StartsWith("#") AndAlso String.Equals(arr(0).Trim, objResult.m_szRoomNo, StringComparison.OrdinalIgnoreCase) Then
-                    objResult.m_lBookingNo = cUtilities.StringToLong(arr(1))
+                Dim arrFields() As String = szLine.Split(New Char() {","c}, 6)
+                If arrFields.Length = 6 AndAlso Not szLine.StartsWith("#") AndAlso String.Equals(arrFields(0).Trim, objResult.m_szRoomNo, StringComparison.OrdinalIgnoreCase) Then
+                    objResult.m_lBookingNo = cUtilities.StringToLong(arrFields(1))
                     Dim objGuest As New cRoomResult.cRoomGuest
                     objGuest.m_iGuestNo = objResult.m_arrGuests.Count + 1
-                    objGuest.m_szFolio = arr(2).Trim
-                    objGuest.m_bCanCharge = cUtilities.StringToBool(arr(3))
-                    objGuest.m_dCreditLimit = cUtilities.StringToDouble(arr(4))
-                    objGuest.m_szGuestName = arr(5).Trim
+                    objGuest.m_szFolio = arrFields(2).Trim
+                    objGuest.m_bCanCharge = cUtilities.StringToBool(arrFields(3))
+                    objGuest.m_dCreditLimit = cUtilities.StringToDouble(arrFields(4))
+                    objGuest.m_szGuestName = arrFields(5).Trim
                     objResult.m_arrGuests.Add(objGuest)
                 End If
             Next
@@ -272,8 +261,7 @@ Public Class cExternalDeviceRoomComms
             SyncLock m_objPostingsLock
                 Dim szFile As String = m_szAppPath & "RoomPostings.txt"
                 objResult.m_szReference = CStr(If(File.Exists(szFile), File.ReadAllLines(szFile).Length, 0) + 1)
-                File.AppendAllText(szFile, cRecordText.RecJoin(ControlChars.Tab, objResult.m_szReference, Now, objRoom.m_szRoomNo, objGuest.m_iGuestNo, objGuest.m_szFolio, objPost.m_dAmount,
-                                                               objPost.m_szTransGUID, objPost.m_lClerkID, objPost.m_iEcrNo, objPost.m_szDescription) & Environment.NewLine)
+                File.AppendAllText(szFile, cRecordText.RecJoin(ControlChars.Tab, objResult.m_szReference, Now, objRoom.m_szRoomNo, objGuest.m_iGuestNo, objGuest.m_szFolio, objPost.m_dAmount) & Environment.NewLine)
             End SyncLock
         End If
         Return objResult
@@ -332,13 +320,13 @@ Public Class cExternalDeviceRoomComms
 
             Public Sub DecodeSendString(ByVal szData As String)
                 Dim szLine As String = If(szData, String.Empty).TrimEnd(ChrW(10), ChrW(13))
-                Dim arr() As String = cRecordText.RecSplit(szLine, FIELD_SEP)
+                Dim arrFields() As String = cRecordText.RecSplit(szLine, FIELD_SEP)
                 ' Field 0 is the "D" that marks a guest line.
-                m_iGuestNo = cUtilities.StringToInt(cRecordText.RecField(arr, 1))
-                m_szFolio = cUtilities.StringtoString(cRecordText.RecField(arr, 2))
-                m_szGuestName = cUtilities.StringtoString(cRecordText.RecField(arr, 3))
-                m_bCanCharge = cUtilities.StringToBool(cRecordText.RecField(arr, 4))
-                m_dCreditLimit = cUtilities.StringToDouble(cRecordText.RecField(arr, 5))
+                m_iGuestNo = cUtilities.StringToInt(cRecordText.RecField(arrFields, 1))
+                m_szFolio = cUtilities.StringtoString(cRecordText.RecField(arrFields, 2))
+                m_szGuestName = cUtilities.StringtoString(cRecordText.RecField(arrFields, 3))
+                m_bCanCharge = cUtilities.StringToBool(cRecordText.RecField(arrFields, 4))
+                m_dCreditLimit = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 5))
             End Sub
 
         End Class

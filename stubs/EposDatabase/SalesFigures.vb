@@ -32,23 +32,27 @@ Public Class cSalesFigures
         If Not File.Exists(szAppPath & FILENAME) Then Return arrSales
         For Each szLine As String In File.ReadAllLines(szAppPath & FILENAME)
             If szLine.Trim.Length = 0 Then Continue For
-            Dim arr() As String = cRecordText.RecSplit(szLine, ","c)
+            Dim arrFields() As String = cRecordText.RecSplit(szLine, ","c)
             Dim objSale As New cSalesFigures
-            objSale.m_iEcrNo = cUtilities.StringToInt(cRecordText.RecField(arr, 0))
-            objSale.m_dtDate = cRecordText.RecToDate(cRecordText.RecField(arr, 1))
-            objSale.m_eReport = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 2)), cReportTotals.eNumReports)
-            objSale.m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 3))
-            objSale.m_lSubOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 4))
-            objSale.m_lSubOffset2 = cUtilities.StringToLong(cRecordText.RecField(arr, 5))
-            objSale.m_iTotalField = cUtilities.StringToInt(cRecordText.RecField(arr, 6))
-            objSale.m_dQty = cUtilities.StringToDouble(cRecordText.RecField(arr, 7))
-            objSale.m_dValue = cUtilities.StringToDouble(cRecordText.RecField(arr, 8))
+            objSale.m_iEcrNo = cUtilities.StringToInt(cRecordText.RecField(arrFields, 0))
+            objSale.m_dtDate = cRecordText.RecToDate(cRecordText.RecField(arrFields, 1))
+            objSale.m_eReport = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 2)), cReportTotals.eNumReports)
+            objSale.m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 3))
+            objSale.m_lSubOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 4))
+            objSale.m_lSubOffset2 = cUtilities.StringToLong(cRecordText.RecField(arrFields, 5))
+            objSale.m_iTotalField = cUtilities.StringToInt(cRecordText.RecField(arrFields, 6))
+            objSale.m_dQty = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 7))
+            objSale.m_dValue = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 8))
             arrSales.Add(objSale)
         Next
         Return arrSales
     End Function
 
     Public Shared Sub Save(ByVal szAppPath As String, ByVal arrSales As List(Of cSalesFigures))
-        File.WriteAllLines(szAppPath & FILENAME, arrSales.ConvertAll(Function(s) s.Line).ToArray)
+        Dim arrLines As New List(Of String)
+        For Each objSale As cSalesFigures In arrSales
+            arrLines.Add(objSale.Line)
+        Next
+        File.WriteAllLines(szAppPath & FILENAME, arrLines)
     End Sub
 End Class

@@ -34,20 +34,20 @@ Public Class cPluStockQtyBalance
         End Property
 
         Public Sub DecodeTCPSendString(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, FIELD_SEP)
-            m_lPLUNo = cUtilities.StringToLong(cRecordText.RecField(arr, 0))
-            m_dtBusDate = cRecordText.RecToDate(cRecordText.RecField(arr, 1))
-            m_dOpeningBalance = cUtilities.StringToDouble(cRecordText.RecField(arr, 2))
+            Dim arrFields() As String = cRecordText.RecSplit(szData, FIELD_SEP)
+            m_lPLUNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 0))
+            m_dtBusDate = cRecordText.RecToDate(cRecordText.RecField(arrFields, 1))
+            m_dOpeningBalance = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 2))
         End Sub
 
         ''' <summary>
-        ''' Reads the current row of rst: fields PLUNo, BusDate and OpeningBalance.
+        ''' Reads the current row of objRecordset: fields PLUNo, BusDate and OpeningBalance.
         ''' </summary>
-        Public Sub InitFromDataBase(ByVal rst As cRecordset)
-            If rst Is Nothing OrElse rst.EOF Then Exit Sub
-            m_lPLUNo = cRecordText.RecObjToLong(rst.Fields("PLUNo"))
-            m_dtBusDate = cRecordText.RecObjToDate(rst.Fields("BusDate"))
-            m_dOpeningBalance = cRecordText.RecObjToDouble(rst.Fields("OpeningBalance"))
+        Public Sub InitFromDataBase(ByVal objRecordset As cRecordset)
+            If objRecordset Is Nothing OrElse objRecordset.EOF Then Exit Sub
+            m_lPLUNo = cRecordText.RecObjToLong(objRecordset.Fields("PLUNo"))
+            m_dtBusDate = cRecordText.RecObjToDate(objRecordset.Fields("BusDate"))
+            m_dOpeningBalance = cRecordText.RecObjToDouble(objRecordset.Fields("OpeningBalance"))
         End Sub
 
     End Class
@@ -98,7 +98,6 @@ Public Class cPluStockQtyBalance
             Public m_dWasted As Double
             Public m_dtLastProduction As Date
             Public m_dLastProductionQty As Double
-            Public m_lStockBufferQty As Long
 
             ''' <summary>
             ''' The balance worked out from its parts: carried in + made + adjustments - sold -
@@ -111,34 +110,33 @@ Public Class cPluStockQtyBalance
             End Property
 
             ''' <summary>
-            ''' 14 fields separated by Chr(31): error flag, error text, PLU number, balance, notify
+            ''' 13 fields separated by Chr(31): error flag, error text, PLU number, balance, notify
             ''' state, business date, previous balance, made, adjustments, sold, wasted, last
-            ''' production date-time, last production quantity, stock buffer quantity.
+            ''' production date-time, last production quantity.
             ''' </summary>
             Public ReadOnly Property TCPSendString() As String
                 Get
                     Return cRecordText.RecJoin(ChrW(31), m_bError, m_szError, m_lPLUNo, m_dBalance, m_eNotifyApiState,
                                                m_dtBusDate, m_dPrevBalance, m_dMade, m_dAdjustments, m_dSold, m_dWasted,
-                                               m_dtLastProduction, m_dLastProductionQty, m_lStockBufferQty)
+                                               m_dtLastProduction, m_dLastProductionQty)
                 End Get
             End Property
 
             Public Sub DecodeTCPSendString(ByVal szData As String)
-                Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-                m_bError = cUtilities.StringToBool(cRecordText.RecField(arr, 0))
-                m_szError = cUtilities.StringtoString(cRecordText.RecField(arr, 1))
-                m_lPLUNo = cUtilities.StringToLong(cRecordText.RecField(arr, 2))
-                m_dBalance = cUtilities.StringToDouble(cRecordText.RecField(arr, 3))
-                m_eNotifyApiState = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 4)), eNotifyApiState)
-                m_dtBusDate = cRecordText.RecToDate(cRecordText.RecField(arr, 5))
-                m_dPrevBalance = cUtilities.StringToDouble(cRecordText.RecField(arr, 6))
-                m_dMade = cUtilities.StringToDouble(cRecordText.RecField(arr, 7))
-                m_dAdjustments = cUtilities.StringToDouble(cRecordText.RecField(arr, 8))
-                m_dSold = cUtilities.StringToDouble(cRecordText.RecField(arr, 9))
-                m_dWasted = cUtilities.StringToDouble(cRecordText.RecField(arr, 10))
-                m_dtLastProduction = cRecordText.RecToDate(cRecordText.RecField(arr, 11))
-                m_dLastProductionQty = cUtilities.StringToDouble(cRecordText.RecField(arr, 12))
-                m_lStockBufferQty = cUtilities.StringToLong(cRecordText.RecField(arr, 13))
+                Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+                m_bError = cUtilities.StringToBool(cRecordText.RecField(arrFields, 0))
+                m_szError = cUtilities.StringtoString(cRecordText.RecField(arrFields, 1))
+                m_lPLUNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 2))
+                m_dBalance = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 3))
+                m_eNotifyApiState = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 4)), eNotifyApiState)
+                m_dtBusDate = cRecordText.RecToDate(cRecordText.RecField(arrFields, 5))
+                m_dPrevBalance = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 6))
+                m_dMade = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 7))
+                m_dAdjustments = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 8))
+                m_dSold = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 9))
+                m_dWasted = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 10))
+                m_dtLastProduction = cRecordText.RecToDate(cRecordText.RecField(arrFields, 11))
+                m_dLastProductionQty = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 12))
             End Sub
 
             ''' <summary>
@@ -167,8 +165,9 @@ Public Class cPluStockQtyBalance
         ''' a refund); 4 reset sets the stock on hand to dQty (a stock count: the day starts again
         ''' from it; a count dated before the PLU's day only sets that day's opening balance); 5
         ''' stock arrived adds dQty as made and records it as the last production. A change dated
-        ''' on a later day first carries the balance into that day. Returns the new
-        ''' balance with its stored notify state, or a record with m_bError set.
+        ''' on a later day first carries the balance into that day. lReasonCode and lStockBufferQty
+        ''' are not kept. Returns the new balance with its stored notify state, or a record with
+        ''' m_bError set.
         ''' </summary>
         Public Shared Function SaveChange(ByVal szAppPath As String, ByVal eType As Integer, ByVal dtDateTime As Date, ByVal lPLUNo As Long, ByVal dQty As Double, ByVal lReasonCode As Long, ByVal lStockBufferQty As Long) As cBalanceRec
             SyncLock m_objLock
@@ -215,7 +214,6 @@ Public Class cPluStockQtyBalance
                     End Select
                 End If
 
-                objRec.m_lStockBufferQty = lStockBufferQty
                 objRec.m_dBalance = objRec.TotalBalance
 
                 If Not SaveBalances(objAll, szError) Then Return ErrorRec(lPLUNo, szError)
@@ -324,11 +322,7 @@ Public Class cPluStockQtyBalance
                 For Each objRec As cBalanceRec In objAll.Values
                     arrLines.Add(objRec.TCPSendString)
                 Next
-                Dim szFile As String = BalanceFileName()
-                Dim szTemp As String = szFile & ".tmp"
-                File.WriteAllLines(szTemp, arrLines)
-                If File.Exists(szFile) Then File.Delete(szFile)
-                File.Move(szTemp, szFile)
+                File.WriteAllLines(BalanceFileName(), arrLines)
                 Return True
             Catch ex As Exception
                 szError = "Cannot Write Stock Balances: " & ex.Message
@@ -348,33 +342,19 @@ Public Class cWastageBookHead
     Public Class cWastageBookHeadRec
 
         Public m_lDataBaseID As Long
-        Public m_iEcrNo As Integer
-        Public m_lPLUNo As Long
-        Public m_dQty As Double
-        Public m_lReasonCode As Long
-        Public m_dtDate As Date
-        Public m_szDescription As String = String.Empty
 
         ''' <summary>
-        ''' 7 fields separated by Chr(31): database ID, ECR, PLU number, quantity, reason code,
-        ''' date-time, description.
+        ''' 1 field: database ID.
         ''' </summary>
         Public ReadOnly Property TrackInfoReply() As String
             Get
-                Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID, m_iEcrNo, m_lPLUNo, m_dQty, m_lReasonCode, m_dtDate,
-                                           m_szDescription)
+                Return cRecordText.RecJoin(ChrW(31), m_lDataBaseID)
             End Get
         End Property
 
         Public Sub DecodeTrackInfoReply(ByVal szData As String)
-            Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-            m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arr, 0))
-            m_iEcrNo = cUtilities.StringToInt(cRecordText.RecField(arr, 1))
-            m_lPLUNo = cUtilities.StringToLong(cRecordText.RecField(arr, 2))
-            m_dQty = cUtilities.StringToDouble(cRecordText.RecField(arr, 3))
-            m_lReasonCode = cUtilities.StringToLong(cRecordText.RecField(arr, 4))
-            m_dtDate = cRecordText.RecToDate(cRecordText.RecField(arr, 5))
-            m_szDescription = cUtilities.StringtoString(cRecordText.RecField(arr, 6))
+            Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+            m_lDataBaseID = cUtilities.StringToLong(cRecordText.RecField(arrFields, 0))
         End Sub
 
     End Class

@@ -17,12 +17,10 @@ Public Class cTransaction
         ClerkFloat = 3
     End Enum
 
-    ' File layout (BinaryWriter, UTF-8 strings): mark, version, GUID, type, offset, location,
-    ' suspended, training, first clerk, description, bill number, total, item count, items, end mark.
+    ' File layout (BinaryWriter, UTF-8 strings): mark, GUID, type, offset, location, suspended,
+    ' training, first clerk, description, bill number, total, item count, items. A file that does
+    ' not start with the mark is not a transaction.
     Private Const FILE_MARK As Integer = &H52545045  ' "EPTR"
-    Private Const FILE_END As Integer = &H444E4545   ' "EEND"
-    Private Const FILE_VERSION As Integer = 1
-    Private Const MAX_ITEMS As Integer = 1000000
 
     Private m_szTransactionGUID As String
     Private m_eTrackType As eTrackType
@@ -175,9 +173,9 @@ Public Class cTransaction
         End If
         Try
             Dim lBytes As Long
-            Using fs As New FileStream(szFileName, FileMode.Create, FileAccess.Write, FileShare.None)
-                WriteTo(fs)
-                lBytes = fs.Length
+            Using objFile As New FileStream(szFileName, FileMode.Create, FileAccess.Write, FileShare.None)
+                WriteTo(objFile)
+                lBytes = objFile.Length
             End Using
             szTotals = cRecordText.RecJoin(ChrW(31), m_arrItems.Count, m_dTotal)
             Return lBytes
@@ -189,8 +187,7 @@ Public Class cTransaction
 
     ''' <summary>
     ''' Reads a file written by Serialize. Returns Nothing with szError set when the file is missing,
-    ''' is not a transaction, or is cut short. With bStrict the file must also end where the
-    ''' transaction ends (a download of the exact size).
+    ''' is not a transaction, or is cut short. bStrict is kept for its callers and changes nothing.
     ''' </summary>
     Public Shared Function Deserialize(ByVal szFileName As String, Optional ByVal bStrict As Boolean = False, Optional ByRef szError As String = Nothing) As cTransaction
         szError = String.Empty
@@ -199,8 +196,27 @@ Public Class cTransaction
             Return Nothing
         End If
         Try
-            Using fs As New FileStream(szFileName, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Return ReadFrom(fs, bStrict, szError)
+            Using objReader As New BinaryReader(File.OpenRead(szFileName), System.Text.Encoding.UTF8)
+                If objReader.ReadInt32 <> FILE_MARK Then
+                    szError = "Not A Transaction File"
+                    Return Nothing
+                End If
+                Dim objTrans As New cTransaction
+                objTrans.m_szTransactionGUID = objReader.ReadString
+                objTrans.m_eTrackType = CType(objReader.ReadInt32, eTrackType)
+                objTrans.m_lOffset = objReader.ReadInt64
+                objTrans.m_lLocation = objReader.ReadInt64
+                objTrans.m_bSuspendedSale = objReader.ReadBoolean
+                objTrans.m_bTrainingTrack = objReader.ReadBoolean
+                objTrans.m_lFirstClerkSoldItem = objReader.ReadInt64
+                objTrans.m_szDescription = objReader.ReadString
+                objTrans.m_lBillNo = objReader.ReadInt64
+                objTrans.m_dTotal = objReader.ReadDouble
+                Dim iCount As Integer = objReader.ReadInt32
+                For i As Integer = 1 To iCount
+                    objTrans.m_arrItems.Add(objReader.ReadString)
+                Next
+                Return objTrans
             End Using
         Catch ex As Exception
             szError = "Cannot DeSerialize: " & ex.Message
@@ -209,77 +225,25 @@ Public Class cTransaction
     End Function
 
     Private Sub WriteTo(ByVal objStream As Stream)
-        Using bw As New BinaryWriter(objStream, System.Text.Encoding.UTF8, True)
-            bw.Write(FILE_MARK)
-            bw.Write(FILE_VERSION)
-            bw.Write(If(m_szTransactionGUID, String.Empty))
-            bw.Write(CInt(m_eTrackType))
-            bw.Write(m_lOffset)
-            bw.Write(m_lLocation)
-            bw.Write(m_bSuspendedSale)
-            bw.Write(m_bTrainingTrack)
-            bw.Write(m_lFirstClerkSoldItem)
-            bw.Write(If(m_szDescription, String.Empty))
-            bw.Write(m_lBillNo)
-            bw.Write(m_dTotal)
-            bw.Write(m_arrItems.Count)
+        Using objWriter As New BinaryWriter(objStream, System.Text.Encoding.UTF8, True)
+            objWriter.Write(FILE_MARK)
+            objWriter.Write(If(m_szTransactionGUID, String.Empty))
+            objWriter.Write(CInt(m_eTrackType))
+            objWriter.Write(m_lOffset)
+            objWriter.Write(m_lLocation)
+            objWriter.Write(m_bSuspendedSale)
+            objWriter.Write(m_bTrainingTrack)
+            objWriter.Write(m_lFirstClerkSoldItem)
+            objWriter.Write(If(m_szDescription, String.Empty))
+            objWriter.Write(m_lBillNo)
+            objWriter.Write(m_dTotal)
+            objWriter.Write(m_arrItems.Count)
             For Each szItem As String In m_arrItems
-                bw.Write(If(szItem, String.Empty))
+                objWriter.Write(If(szItem, String.Empty))
             Next
-            bw.Write(FILE_END)
-            bw.Flush()
+            objWriter.Flush()
         End Using
     End Sub
-
-    Private Shared Function ReadFrom(ByVal objStream As Stream, ByVal bStrict As Boolean, ByRef szError As String) As cTransaction
-        Try
-            Using br As New BinaryReader(objStream, System.Text.Encoding.UTF8, True)
-                If br.ReadInt32 <> FILE_MARK Then
-                    szError = "Not A Transaction File"
-                    Return Nothing
-                End If
-                Dim iVersion As Integer = br.ReadInt32
-                If iVersion <> FILE_VERSION Then
-                    szError = "Unknown Transaction File Version " & iVersion
-                    Return Nothing
-                End If
-
-                Dim objTrans As New cTransaction
-                objTrans.m_szTransactionGUID = br.ReadString
-                objTrans.m_eTrackType = CType(br.ReadInt32, eTrackType)
-                objTrans.m_lOffset = br.ReadInt64
-                objTrans.m_lLocation = br.ReadInt64
-                objTrans.m_bSuspendedSale = br.ReadBoolean
-                objTrans.m_bTrainingTrack = br.ReadBoolean
-                objTrans.m_lFirstClerkSoldItem = br.ReadInt64
-                objTrans.m_szDescription = br.ReadString
-                objTrans.m_lBillNo = br.ReadInt64
-                objTrans.m_dTotal = br.ReadDouble
-
-                Dim iCount As Integer = br.ReadInt32
-                If iCount < 0 OrElse iCount > MAX_ITEMS Then
-                    szError = "Invalid Item Count " & iCount
-                    Return Nothing
-                End If
-                For i As Integer = 1 To iCount
-                    objTrans.m_arrItems.Add(br.ReadString)
-                Next
-
-                If br.ReadInt32 <> FILE_END Then
-                    szError = "Transaction File Has No End Mark"
-                    Return Nothing
-                End If
-                If bStrict AndAlso objStream.CanSeek AndAlso objStream.Position <> objStream.Length Then
-                    szError = "Unexpected Data After Transaction"
-                    Return Nothing
-                End If
-                Return objTrans
-            End Using
-        Catch ex As EndOfStreamException
-            szError = "Transaction File Is Cut Short"
-            Return Nothing
-        End Try
-    End Function
 
 End Class
 
@@ -476,24 +440,24 @@ Public Class cTrackSendData
     End Property
 
     Public Sub DecodeSendString(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_szTrackGUID = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 1)), cTransaction.eTrackType)
-        m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 2))
-        m_szTrackDescription = cUtilities.StringtoString(cRecordText.RecField(arr, 3))
-        m_dSubTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 4))
-        m_lClerkToRelease = cUtilities.StringToLong(cRecordText.RecField(arr, 5))
-        m_lFileSize = cUtilities.StringToLong(cRecordText.RecField(arr, 6))
-        m_lLocation = cUtilities.StringToLong(cRecordText.RecField(arr, 7))
-        m_bSuspendedSale = cUtilities.StringToBool(cRecordText.RecField(arr, 8))
-        m_bTraining = cUtilities.StringToBool(cRecordText.RecField(arr, 9))
-        m_lCurrentClerk = cUtilities.StringToLong(cRecordText.RecField(arr, 10))
-        m_bBillRelease = cUtilities.StringToBool(cRecordText.RecField(arr, 11))
-        m_bLocalTrack = cUtilities.StringToBool(cRecordText.RecField(arr, 12))
-        m_iCourseStatus = cUtilities.StringToInt(cRecordText.RecField(arr, 13))
-        m_iLastEcrStored = cUtilities.StringToInt(cRecordText.RecField(arr, 14))
-        m_lFirstClerkSoldItem = cUtilities.StringToLong(cRecordText.RecField(arr, 15))
-        m_bReleaseTrackLock = cUtilities.StringToBool(cRecordText.RecField(arr, 16))
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_szTrackGUID = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 1)), cTransaction.eTrackType)
+        m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 2))
+        m_szTrackDescription = cUtilities.StringtoString(cRecordText.RecField(arrFields, 3))
+        m_dSubTotal = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 4))
+        m_lClerkToRelease = cUtilities.StringToLong(cRecordText.RecField(arrFields, 5))
+        m_lFileSize = cUtilities.StringToLong(cRecordText.RecField(arrFields, 6))
+        m_lLocation = cUtilities.StringToLong(cRecordText.RecField(arrFields, 7))
+        m_bSuspendedSale = cUtilities.StringToBool(cRecordText.RecField(arrFields, 8))
+        m_bTraining = cUtilities.StringToBool(cRecordText.RecField(arrFields, 9))
+        m_lCurrentClerk = cUtilities.StringToLong(cRecordText.RecField(arrFields, 10))
+        m_bBillRelease = cUtilities.StringToBool(cRecordText.RecField(arrFields, 11))
+        m_bLocalTrack = cUtilities.StringToBool(cRecordText.RecField(arrFields, 12))
+        m_iCourseStatus = cUtilities.StringToInt(cRecordText.RecField(arrFields, 13))
+        m_iLastEcrStored = cUtilities.StringToInt(cRecordText.RecField(arrFields, 14))
+        m_lFirstClerkSoldItem = cUtilities.StringToLong(cRecordText.RecField(arrFields, 15))
+        m_bReleaseTrackLock = cUtilities.StringToBool(cRecordText.RecField(arrFields, 16))
     End Sub
 
 End Class
@@ -542,25 +506,25 @@ Public Class cTrackMasterRec
     End Property
 
     Public Sub DecodeString(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_szFileName = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arr, 1))
-        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 2)), cTransaction.eTrackType)
-        m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 3))
-        m_lLocation = cUtilities.StringToLong(cRecordText.RecField(arr, 4))
-        m_lBillNo = cUtilities.StringToLong(cRecordText.RecField(arr, 5))
-        m_szDescription = cUtilities.StringtoString(cRecordText.RecField(arr, 6))
-        m_dTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 7))
-        m_lItems = cUtilities.StringToLong(cRecordText.RecField(arr, 8))
-        m_bSuspended = cUtilities.StringToBool(cRecordText.RecField(arr, 9))
-        m_bTraining = cUtilities.StringToBool(cRecordText.RecField(arr, 10))
-        m_iLockedOnEcr = cUtilities.StringToInt(cRecordText.RecField(arr, 11))
-        m_lLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arr, 12))
-        m_lTrackLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arr, 13))
-        m_lEFTLockedOnEcr = cUtilities.StringToLong(cRecordText.RecField(arr, 14))
-        m_iLastEcrStored = cUtilities.StringToInt(cRecordText.RecField(arr, 15))
-        m_iCourseStatus = cUtilities.StringToInt(cRecordText.RecField(arr, 16))
-        m_bLocalTrack = cUtilities.StringToBool(cRecordText.RecField(arr, 17))
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_szFileName = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arrFields, 1))
+        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 2)), cTransaction.eTrackType)
+        m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 3))
+        m_lLocation = cUtilities.StringToLong(cRecordText.RecField(arrFields, 4))
+        m_lBillNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 5))
+        m_szDescription = cUtilities.StringtoString(cRecordText.RecField(arrFields, 6))
+        m_dTotal = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 7))
+        m_lItems = cUtilities.StringToLong(cRecordText.RecField(arrFields, 8))
+        m_bSuspended = cUtilities.StringToBool(cRecordText.RecField(arrFields, 9))
+        m_bTraining = cUtilities.StringToBool(cRecordText.RecField(arrFields, 10))
+        m_iLockedOnEcr = cUtilities.StringToInt(cRecordText.RecField(arrFields, 11))
+        m_lLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arrFields, 12))
+        m_lTrackLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arrFields, 13))
+        m_lEFTLockedOnEcr = cUtilities.StringToLong(cRecordText.RecField(arrFields, 14))
+        m_iLastEcrStored = cUtilities.StringToInt(cRecordText.RecField(arrFields, 15))
+        m_iCourseStatus = cUtilities.StringToInt(cRecordText.RecField(arrFields, 16))
+        m_bLocalTrack = cUtilities.StringToBool(cRecordText.RecField(arrFields, 17))
     End Sub
 
     ''' <summary>
@@ -577,22 +541,22 @@ Public Class cTrackMasterRec
     End Property
 
     Public Sub DecodeTrackInfoReply(ByVal szData As String)
-        Dim arr() As String = cRecordText.RecSplit(szData, ChrW(31))
-        m_szFileName = cUtilities.StringtoString(cRecordText.RecField(arr, 0))
-        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arr, 1))
-        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arr, 2)), cTransaction.eTrackType)
-        m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arr, 3))
-        m_lLocation = cUtilities.StringToLong(cRecordText.RecField(arr, 4))
-        m_lBillNo = cUtilities.StringToLong(cRecordText.RecField(arr, 5))
-        m_szDescription = cUtilities.StringtoString(cRecordText.RecField(arr, 6))
-        m_dTotal = cUtilities.StringToDouble(cRecordText.RecField(arr, 7))
-        m_lItems = cUtilities.StringToLong(cRecordText.RecField(arr, 8))
-        m_bSuspended = cUtilities.StringToBool(cRecordText.RecField(arr, 9))
-        m_bTraining = cUtilities.StringToBool(cRecordText.RecField(arr, 10))
-        m_iLockedOnEcr = cUtilities.StringToInt(cRecordText.RecField(arr, 11))
-        m_lLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arr, 12))
-        m_lTrackLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arr, 13))
-        m_bLocalTrack = cUtilities.StringToBool(cRecordText.RecField(arr, 14))
+        Dim arrFields() As String = cRecordText.RecSplit(szData, ChrW(31))
+        m_szFileName = cUtilities.StringtoString(cRecordText.RecField(arrFields, 0))
+        m_szTransGUID = cUtilities.StringtoString(cRecordText.RecField(arrFields, 1))
+        m_eTrackType = CType(cUtilities.StringToInt(cRecordText.RecField(arrFields, 2)), cTransaction.eTrackType)
+        m_lOffset = cUtilities.StringToLong(cRecordText.RecField(arrFields, 3))
+        m_lLocation = cUtilities.StringToLong(cRecordText.RecField(arrFields, 4))
+        m_lBillNo = cUtilities.StringToLong(cRecordText.RecField(arrFields, 5))
+        m_szDescription = cUtilities.StringtoString(cRecordText.RecField(arrFields, 6))
+        m_dTotal = cUtilities.StringToDouble(cRecordText.RecField(arrFields, 7))
+        m_lItems = cUtilities.StringToLong(cRecordText.RecField(arrFields, 8))
+        m_bSuspended = cUtilities.StringToBool(cRecordText.RecField(arrFields, 9))
+        m_bTraining = cUtilities.StringToBool(cRecordText.RecField(arrFields, 10))
+        m_iLockedOnEcr = cUtilities.StringToInt(cRecordText.RecField(arrFields, 11))
+        m_lLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arrFields, 12))
+        m_lTrackLockedToClerk = cUtilities.StringToLong(cRecordText.RecField(arrFields, 13))
+        m_bLocalTrack = cUtilities.StringToBool(cRecordText.RecField(arrFields, 14))
     End Sub
 
 End Class

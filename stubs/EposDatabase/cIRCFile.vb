@@ -70,13 +70,11 @@ Public Class cIRCFile
     End Sub
 
     ''' <summary>
-    ''' Field i of the current till row, "" when the row is shorter.
+    ''' Field iIndex of the current till row, "" when the row is shorter.
     ''' </summary>
-    Friend ReadOnly Property Field(ByVal i As Integer) As String
+    Friend ReadOnly Property Field(ByVal iIndex As Integer) As String
         Get
-            Dim arrRow As String() = m_arrRows(m_iRow)
-            If i >= arrRow.Length Then Return String.Empty
-            Return arrRow(i).Trim
+            Return cRecordText.RecField(m_arrRows(m_iRow), iIndex).Trim
         End Get
     End Property
 

@@ -19,7 +19,11 @@ Public Class cTrackingMaster
     Public Function TrackCount(ByVal bLocal As Boolean, ByVal bBackup As Boolean) As Long
         Dim szFolder As String = m_szAppPath
         If Not bLocal Then
-            If bBackup Then szFolder &= "TrackMasterBackup" Else szFolder &= "TrackMaster"
+            If bBackup Then
+                szFolder &= "TrackMasterBackup"
+            Else
+                szFolder &= "TrackMaster"
+            End If
         End If
         If Not Directory.Exists(szFolder) Then Return 0
         Return Directory.GetFiles(szFolder, "*.Bin").Length
@@ -42,6 +46,10 @@ Public Class cTrackingMaster
     End Function
 
     Public Sub SaveRecords(ByVal arrRecs As List(Of cTrackMasterRec))
-        File.WriteAllLines(m_szAppPath & TABLE_FILE, arrRecs.ConvertAll(Function(r) r.SendString).ToArray)
+        Dim arrLines As New List(Of String)
+        For Each objRec As cTrackMasterRec In arrRecs
+            arrLines.Add(objRec.SendString)
+        Next
+        File.WriteAllLines(m_szAppPath & TABLE_FILE, arrLines)
     End Sub
 End Class
