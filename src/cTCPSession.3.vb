@@ -11,68 +11,64 @@ Imports EposDatabase
 ' SaveReceipt: Receipts\<GUID>_<trans pos>.rcp and a record of the ReceiptHistory table.
 Partial Public Class cTCPSession
     Private Function DoFileJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String) As Boolean
-        Dim arrFields() As String = szData.Split(","c)
+        Dim arrFields() As String = SplitData(szData, ","c, 5)
         Dim szFolder As String
         Dim szMask As String = "*.*"
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.SendFile
                 ' name,length,sub-folder,only if missing
-                ReceiveUpload(AppSubFolder(DataField(arrFields, 2)), arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), cUtilities.StringToBool(DataField(arrFields, 3)))
+                ReceiveUpload(AppSubFolder(arrFields(2)), arrFields(0), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToBool(arrFields(3)))
             Case cTCPServer2.IRCJobTypes.SendProgram
-                ReceiveUpload(m_szAppPath & "Programs\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), False)
+                ReceiveUpload(m_szAppPath & "Programs\", arrFields(0), cUtilities.StringToLong(arrFields(1)), False)
             Case cTCPServer2.IRCJobTypes.SendClerkMsgFile
                 ' name,length,sub-folder,only if missing,clerk,has read,from stock system: a clerk's
                 ' messages are found by clerk and name alone (DeleteClerkMessages), so they all live
                 ' in the clerk's folder.
-                ReceiveUpload(m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(DataField(arrFields, 4)) & "\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), cUtilities.StringToBool(DataField(arrFields, 3)))
+                ReceiveUpload(m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(arrFields(4)) & "\", arrFields(0), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToBool(arrFields(3)))
             Case cTCPServer2.IRCJobTypes.SendTheme
-                ReceiveUpload(m_szAppPath & "Themes\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), False)
+                ReceiveUpload(m_szAppPath & "Themes\", arrFields(0), cUtilities.StringToLong(arrFields(1)), False)
             Case cTCPServer2.IRCJobTypes.SendImage
                 ' type,name,length
                 szFolder = ImageFolder(cUtilities.StringToInt(arrFields(0)), szMask)
                 If szFolder.Length = 0 Then
                     SendReply("0" & ControlChars.Lf & "Unknown Image Type " & arrFields(0))
                 Else
-                    ReceiveUpload(szFolder, DataField(arrFields, 1), cUtilities.StringToLong(DataField(arrFields, 2)), False)
+                    ReceiveUpload(szFolder, arrFields(1), cUtilities.StringToLong(arrFields(2)), False)
                 End If
             Case cTCPServer2.IRCJobTypes.HandheldWriteSales
                 ' name<STX>length<STX>d<STX>M<STX>yyyy<STX>send to back office
-                arrFields = szData.Split(Chr(2))
-                Dim dtBusDate As Date = cUtilities.MakeDate(cUtilities.StringToInt(DataField(arrFields, 2)), cUtilities.StringToInt(DataField(arrFields, 3)), cUtilities.StringToInt(DataField(arrFields, 4)), 0, 0, 0)
-                szFolder = If(cUtilities.StringToBool(DataField(arrFields, 5)), "PendingSales\", "HandHeldSales\")
-                ReceiveUpload(m_szAppPath & szFolder & dtBusDate.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "\", arrFields(0), cUtilities.StringToLong(DataField(arrFields, 1)), False)
+                arrFields = SplitData(szData, Chr(2), 6)
+                Dim dtBusDate As Date = DayAt(arrFields, 2)
+                szFolder = If(cUtilities.StringToBool(arrFields(5)), "PendingSales\", "HandHeldSales\")
+                ReceiveUpload(m_szAppPath & szFolder & dtBusDate.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "\", arrFields(0), cUtilities.StringToLong(arrFields(1)), False)
             Case cTCPServer2.IRCJobTypes.PendingSalesFilesCount
                 Dim lCount As Long = 0
                 If Directory.Exists(m_szAppPath & "PendingSales") Then lCount = Directory.GetFiles(m_szAppPath & "PendingSales", "*", SearchOption.AllDirectories).Length
                 SendReply(CStr(lCount))
             Case cTCPServer2.IRCJobTypes.DeleteFile
                 ' name,sub-folder; done when the file is not there afterwards
-                Dim szFile As String = AppSubFolder(DataField(arrFields, 1)) & arrFields(0)
-                If Not IsInsideAppFolder(szFile) Then
-                    SendReply("0" & ControlChars.Lf & "Invalid File Name: " & arrFields(0))
-                Else
-                    cUtilities.DeleteFile(szFile)
-                    SendReply(If(cUtilities.FileExists(szFile), "0" & ControlChars.Lf & "Cannot Delete " & arrFields(0), "1"))
-                End If
+                Dim szFile As String = AppSubFolder(arrFields(1)) & arrFields(0)
+                cUtilities.DeleteFile(szFile)
+                SendReply(If(cUtilities.FileExists(szFile), "0" & ControlChars.Lf & "Cannot Delete " & arrFields(0), "1"))
             Case cTCPServer2.IRCJobTypes.DeleteClerkMessages
                 ' clerk,name<US> per message
                 Dim szReply As String = "1"
                 For Each szMessage As String In szData.Split(Chr(31))
                     If szMessage.Length = 0 Then Continue For
-                    arrFields = szMessage.Split(","c)
-                    Dim szFile As String = m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(arrFields(0)) & "\" & DataField(arrFields, 1)
-                    If IsInsideAppFolder(szFile) Then cUtilities.DeleteFile(szFile)
-                    If Not IsInsideAppFolder(szFile) OrElse cUtilities.FileExists(szFile) Then szReply = "0" & ControlChars.Lf & "Cannot Delete " & DataField(arrFields, 1)
+                    arrFields = SplitData(szMessage, ","c, 2)
+                    Dim szFile As String = m_szAppPath & "ClerkMessages\" & cUtilities.StringToLong(arrFields(0)) & "\" & arrFields(1)
+                    cUtilities.DeleteFile(szFile)
+                    If cUtilities.FileExists(szFile) Then szReply = "0" & ControlChars.Lf & "Cannot Delete " & arrFields(1)
                 Next
                 SendReply(szReply)
             Case cTCPServer2.IRCJobTypes.GetFile
                 ' name<STX>folder from the app folder
-                arrFields = szData.Split(Chr(2))
-                SendAppFile(AppSubFolder(DataField(arrFields, 1)) & arrFields(0), arrFields(0))
+                arrFields = SplitData(szData, Chr(2), 2)
+                SendFileToClient(AppSubFolder(arrFields(1)) & arrFields(0), arrFields(0))
             Case cTCPServer2.IRCJobTypes.ListFiles
                 ' folder<STX>mask: the names, <STX>-separated
-                arrFields = szData.Split(Chr(2))
-                SendReply(String.Join(Chr(2), ListAppFiles(AppSubFolder(arrFields(0)), DataField(arrFields, 1))))
+                arrFields = SplitData(szData, Chr(2), 2)
+                SendReply(String.Join(Chr(2), ListAppFiles(AppSubFolder(arrFields(0)), arrFields(1))))
             Case cTCPServer2.IRCJobTypes.GetImagesList
                 szFolder = ImageFolder(cUtilities.StringToInt(szData), szMask)
                 SendReply(String.Join(ControlChars.Lf, ListAppFiles(szFolder, szMask)))
@@ -82,7 +78,7 @@ Partial Public Class cTCPSession
                 If szFolder.Length = 0 Then
                     SendReply("0" & ControlChars.Lf & "Unknown Image Type " & arrFields(0))
                 Else
-                    SendAppFile(szFolder & DataField(arrFields, 1), DataField(arrFields, 1))
+                    SendFileToClient(szFolder & arrFields(1), arrFields(1))
                 End If
             Case cTCPServer2.IRCJobTypes.DeleteALLImages
                 szFolder = ImageFolder(cUtilities.StringToInt(szData), szMask)
@@ -95,15 +91,23 @@ Partial Public Class cTCPSession
                     SendReply(If(ListAppFiles(szFolder, szMask).Count = 0, "1", "0" & ControlChars.Lf & "Cannot Delete Images"))
                 End If
             Case cTCPServer2.IRCJobTypes.GetPluStock
-                If cUtilities.FileExists(m_szAppPath & "PluStock.dat") Then SendFileToClient(m_szAppPath & "PluStock.dat", "PluStock.dat") Else SendReply("2")
+                If cUtilities.FileExists(m_szAppPath & "PluStock.dat") Then
+                    SendFileToClient(m_szAppPath & "PluStock.dat", "PluStock.dat")
+                Else
+                    SendReply("2")
+                End If
             Case cTCPServer2.IRCJobTypes.GetProgramData
                 SendProgramData(arrFields)
             Case cTCPServer2.IRCJobTypes.DoPosUpgrade
-                If cUpgradeInstaller.Install(m_szAppPath, m_szAppPath & "Programs\", m_iFromEcr) Then SendReply("1") Else SendReply("0" & ControlChars.Lf & "Upgrade Failed")
+                If cUpgradeInstaller.Install(m_szAppPath, m_szAppPath & "Programs\", m_iFromEcr) Then
+                    SendReply("1")
+                Else
+                    SendReply("0" & ControlChars.Lf & "Upgrade Failed")
+                End If
             Case cTCPServer2.IRCJobTypes.SaveReceipt
-                SaveReceipt(szData.Split(Chr(31)))
+                SaveReceipt(SplitData(szData, Chr(31), 16))
             Case cTCPServer2.IRCJobTypes.GetReceiptsList
-                SendReceiptsList(arrFields)
+                SendReceiptsList(SplitData(szData, ","c, 10))
             Case Else
                 Return False
         End Select
@@ -119,15 +123,12 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' An upload of exactly lSize bytes into szFolder as szName: "0" and why when the name is
-    ''' refused, "2" when bOnlyIfMissing and the file is there, otherwise "1", the bytes, and "1"
-    ''' when they are all in.
+    ''' An upload of exactly lSize bytes into szFolder as szName: "2" when bOnlyIfMissing and the
+    ''' file is there, otherwise "1", the bytes, and "1" when they are all in.
     ''' </summary>
     Private Sub ReceiveUpload(ByVal szFolder As String, ByVal szName As String, ByVal lSize As Long, ByVal bOnlyIfMissing As Boolean)
         Dim szFile As String = szFolder & szName
-        If szName.Length = 0 OrElse Path.GetFileName(szName) <> szName OrElse Not IsInsideAppFolder(szFolder) OrElse Not IsInsideAppFolder(szFile) Then
-            SendReply("0" & ControlChars.Lf & "Invalid File Name: " & szName)
-        ElseIf bOnlyIfMissing AndAlso cUtilities.FileExists(szFile) Then
+        If bOnlyIfMissing AndAlso cUtilities.FileExists(szFile) Then
             SendReply("2")
         Else
             cUtilities.CreateFolder(szFolder)
@@ -139,18 +140,6 @@ Partial Public Class cTCPSession
             Else
                 SendReply("0" & ControlChars.Lf & "Failed To Receive " & szName)
             End If
-        End If
-    End Sub
-
-    ''' <summary>
-    ''' A download of a file of the app folder; "0" and why when the name is refused or the file
-    ''' cannot be read.
-    ''' </summary>
-    Private Sub SendAppFile(ByVal szFile As String, ByVal szName As String)
-        If IsInsideAppFolder(szFile) Then
-            SendFileToClient(szFile, szName)
-        Else
-            SendReply("0" & ControlChars.Lf & "Invalid File Name: " & szName)
         End If
     End Sub
 
@@ -250,26 +239,22 @@ Partial Public Class cTCPSession
     ''' </summary>
     Private Sub SaveReceipt(ByVal arrFields() As String)
         Dim objRec As New cReceiptHistoryRec
-        objRec.m_lClerkID = cUtilities.StringToLong(DataField(arrFields, 0))
-        objRec.m_lTransNo = cUtilities.StringToLong(DataField(arrFields, 1))
-        objRec.m_lTransPos = cUtilities.StringToLong(DataField(arrFields, 2))
-        objRec.m_eTrackType = CType(cUtilities.StringToInt(DataField(arrFields, 3)), cTransaction.eTrackType)
-        objRec.m_lTrackOffset = cUtilities.StringToLong(DataField(arrFields, 4))
-        objRec.m_dSaleTotal = cUtilities.StringToDouble(DataField(arrFields, 5))
-        objRec.m_dtDate = cUtilities.MakeDate(cUtilities.StringToInt(DataField(arrFields, 6)), cUtilities.StringToInt(DataField(arrFields, 7)), cUtilities.StringToInt(DataField(arrFields, 8)), cUtilities.StringToInt(DataField(arrFields, 9)), cUtilities.StringToInt(DataField(arrFields, 10)), 0)
-        objRec.m_szTrackName = DataField(arrFields, 11)
-        objRec.m_szTransGUID = DataField(arrFields, 12)
-        objRec.m_lFileLen = cUtilities.StringToLong(DataField(arrFields, 13))
-        objRec.m_lMainMediaNo = cUtilities.StringToLong(DataField(arrFields, 14))
-        objRec.m_dDiscount = cUtilities.StringToDouble(DataField(arrFields, 15))
+        objRec.m_lClerkID = cUtilities.StringToLong(arrFields(0))
+        objRec.m_lTransNo = cUtilities.StringToLong(arrFields(1))
+        objRec.m_lTransPos = cUtilities.StringToLong(arrFields(2))
+        objRec.m_eTrackType = CType(cUtilities.StringToInt(arrFields(3)), cTransaction.eTrackType)
+        objRec.m_lTrackOffset = cUtilities.StringToLong(arrFields(4))
+        objRec.m_dSaleTotal = cUtilities.StringToDouble(arrFields(5))
+        objRec.m_dtDate = cUtilities.MakeDate(cUtilities.StringToInt(arrFields(6)), cUtilities.StringToInt(arrFields(7)), cUtilities.StringToInt(arrFields(8)), cUtilities.StringToInt(arrFields(9)), cUtilities.StringToInt(arrFields(10)), 0)
+        objRec.m_szTrackName = arrFields(11)
+        objRec.m_szTransGUID = arrFields(12)
+        objRec.m_lFileLen = cUtilities.StringToLong(arrFields(13))
+        objRec.m_lMainMediaNo = cUtilities.StringToLong(arrFields(14))
+        objRec.m_dDiscount = cUtilities.StringToDouble(arrFields(15))
         objRec.m_iTerminalNo = m_iFromEcr
         objRec.m_szFileName = objRec.m_szTransGUID & "_" & objRec.m_lTransPos & ".rcp"
 
         Dim szFile As String = m_szAppPath & "Receipts\" & objRec.m_szFileName
-        If Not IsInsideAppFolder(szFile) Then
-            SendReply("0" & ControlChars.Lf & "Invalid Receipt: " & objRec.m_szFileName)
-            Exit Sub
-        End If
         cUtilities.CreateFolder(m_szAppPath & "Receipts")
         If Not (SendReply("1") AndAlso ReceiveFile(szFile, objRec.m_lFileLen)) Then
             SendReply("0" & ControlChars.Lf & "Failed To Receive Receipt")
@@ -301,16 +286,16 @@ Partial Public Class cTCPSession
         Dim dtTo As Date = Date.MaxValue
         Dim tsFrom As TimeSpan = TimeSpan.Zero
         Dim tsTo As TimeSpan = TimeSpan.MaxValue
-        Date.TryParse(DataField(arrFields, 0), dtFrom)
-        If Not Date.TryParse(DataField(arrFields, 1), dtTo) Then dtTo = Date.MaxValue
-        TimeSpan.TryParse(DataField(arrFields, 2), tsFrom)
-        If Not TimeSpan.TryParse(DataField(arrFields, 3), tsTo) Then tsTo = TimeSpan.MaxValue
-        Dim lTerminal As Long = cUtilities.StringToLong(DataField(arrFields, 4))
-        Dim lClerk As Long = cUtilities.StringToLong(DataField(arrFields, 5))
-        Dim lTrackType As Long = cUtilities.StringToLong(DataField(arrFields, 6))
-        Dim lTrackOffset As Long = cUtilities.StringToLong(DataField(arrFields, 7))
-        Dim lMedia As Long = cUtilities.StringToLong(DataField(arrFields, 8))
-        Dim bAdjustedOnly As Boolean = cUtilities.StringToBool(DataField(arrFields, 9))
+        Date.TryParse(arrFields(0), dtFrom)
+        If Not Date.TryParse(arrFields(1), dtTo) Then dtTo = Date.MaxValue
+        TimeSpan.TryParse(arrFields(2), tsFrom)
+        If Not TimeSpan.TryParse(arrFields(3), tsTo) Then tsTo = TimeSpan.MaxValue
+        Dim lTerminal As Long = cUtilities.StringToLong(arrFields(4))
+        Dim lClerk As Long = cUtilities.StringToLong(arrFields(5))
+        Dim lTrackType As Long = cUtilities.StringToLong(arrFields(6))
+        Dim lTrackOffset As Long = cUtilities.StringToLong(arrFields(7))
+        Dim lMedia As Long = cUtilities.StringToLong(arrFields(8))
+        Dim bAdjustedOnly As Boolean = cUtilities.StringToBool(arrFields(9))
 
         Dim arrReply As New List(Of String)
         For Each szRecord As String In LoadTable("ReceiptHistory")

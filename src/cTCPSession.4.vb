@@ -11,7 +11,7 @@ Partial Public Class cTCPSession
     Private Const DB_CONFIG_FILE As String = "DbConfig.txt"
 
     Private Function DoAdminJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String) As Boolean
-        Dim arr() As String
+        Dim arrFields() As String
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.TALogonLogoff, cTCPServer2.IRCJobTypes.TAStatus, cTCPServer2.IRCJobTypes.TaLogoffByID
                 SendReply(DoTimeAttendance(eJob, SplitData(szData, ","c, 10)).ReplyString)
@@ -19,19 +19,23 @@ Partial Public Class cTCPSession
                 SendReply(String.Join(ControlChars.Lf, LoadTable("TimeAttendance")))
 
             Case cTCPServer2.IRCJobTypes.GetReservations
-                arr = SplitData(szData, ","c, 2)
-                SendReply(String.Join(ControlChars.Lf, LoadReservations.FindAll(Function(r) IsReservationOf(r, arr)).ConvertAll(Function(r) r.ReplyString)))
+                arrFields = SplitData(szData, ","c, 2)
+                Dim arrReply As New List(Of String)
+                For Each objRec As cReservationRec In LoadReservations()
+                    If IsReservationOf(objRec, arrFields) Then arrReply.Add(objRec.ReplyString)
+                Next
+                SendReply(String.Join(ControlChars.Lf, arrReply))
             Case cTCPServer2.IRCJobTypes.UpdateReservationByID, cTCPServer2.IRCJobTypes.DeleteReservationByID, cTCPServer2.IRCJobTypes.RemoveReservationType
                 SendReply(DoReservation(eJob, szData))
 
             Case cTCPServer2.IRCJobTypes.NextOrderNo
                 ' billType,maxNo: the next number of the kind, back to 1 past the maximum.
-                arr = SplitData(szData, ","c, 2)
+                arrFields = SplitData(szData, ","c, 2)
                 Dim lNext As Long
                 SyncLock m_objTableLock
-                    lNext = cUtilities.StringToLong(SplitData(KeyedLine("Control", ","c, 0, arr(0)), ","c, 2)(1)) + 1
-                    If cUtilities.StringToLong(arr(1)) > 0 AndAlso lNext > cUtilities.StringToLong(arr(1)) Then lNext = 1
-                    SetKeyedLine("Control", ","c, 0, arr(0) & "," & lNext)
+                    lNext = cUtilities.StringToLong(SplitData(KeyedLine("Control", ","c, 0, arrFields(0)), ","c, 2)(1)) + 1
+                    If cUtilities.StringToLong(arrFields(1)) > 0 AndAlso lNext > cUtilities.StringToLong(arrFields(1)) Then lNext = 1
+                    SetKeyedLine("Control", ","c, 0, arrFields(0) & "," & lNext)
                 End SyncLock
                 SendReply(CStr(lNext))
             Case cTCPServer2.IRCJobTypes.ResetBillNumbers
@@ -76,8 +80,8 @@ Partial Public Class cTCPSession
                 SendReply(If(dSales <> 0 AndAlso Not bDeclared, "1", "0") & "," & Number(dSales) & "," & Number(dCashDec))
             Case cTCPServer2.IRCJobTypes.EndOfSessionMarker
                 ' GUID,location,d,M,yyyy,sessionNo,tillNo,newSessionNo,selected,sessionsFromTill
-                arr = SplitData(szData, ChrW(31), 10)
-                If arr(0).Length = 0 OrElse DayAt(arr, 2) = Date.MinValue Then
+                arrFields = SplitData(szData, ChrW(31), 10)
+                If arrFields(0).Length = 0 OrElse DayAt(arrFields, 2) = Date.MinValue Then
                     SendReply("0" & ControlChars.Lf & "Invalid Session")
                 Else
                     SetKeyedLine("EndOfSession", ChrW(31), 0, szData)
@@ -105,8 +109,8 @@ Partial Public Class cTCPSession
                 SendReply(dtNow.Day & "," & dtNow.Month & "," & dtNow.Year & "," & dtNow.Hour & "," & dtNow.Minute & "," & dtNow.Second & "," & CInt(dtNow.DayOfWeek))
             Case cTCPServer2.IRCJobTypes.SetDateAndTime
                 ' H,m,s,d,M,yyyy
-                arr = SplitData(szData, ","c, 6)
-                Dim dtNew As Date = cUtilities.MakeDate(cUtilities.StringToInt(arr(3)), cUtilities.StringToInt(arr(4)), cUtilities.StringToInt(arr(5)), cUtilities.StringToInt(arr(0)), cUtilities.StringToInt(arr(1)), cUtilities.StringToInt(arr(2)))
+                arrFields = SplitData(szData, ","c, 6)
+                Dim dtNew As Date = cUtilities.MakeDate(cUtilities.StringToInt(arrFields(3)), cUtilities.StringToInt(arrFields(4)), cUtilities.StringToInt(arrFields(5)), cUtilities.StringToInt(arrFields(0)), cUtilities.StringToInt(arrFields(1)), cUtilities.StringToInt(arrFields(2)))
                 If dtNew.Year > 1900 Then
                     Dim objClock As New DeviceDateTime
                     objClock.SetDeviceTime(m_szAppPath, dtNew, "cTCPSession.SetDateAndTime")
@@ -130,39 +134,40 @@ Partial Public Class cTCPSession
     ''' hoursTolerance) and TaLogoffByID (databaseID,d,M,yyyy,H,min) on the TimeAttendance table.
     ''' The answer is the clerk's record; m_szStatus says what was done.
     ''' </summary>
-    Private Function DoTimeAttendance(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal arr() As String) As cTimeAttendanceRec
+    Private Function DoTimeAttendance(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal arrFields() As String) As cTimeAttendanceRec
         SyncLock m_objTableLock
+            Dim lID As Long = cUtilities.StringToLong(arrFields(0))
+            ' The first record still logged on under the ID: the record's own ID for TaLogoffByID,
+            ' otherwise the clerk's.
+            Dim objOpen As cTimeAttendanceRec = Nothing
             Dim arrRecs As New List(Of cTimeAttendanceRec)
             For Each szLine As String In LoadTable("TimeAttendance")
                 Dim objRec As New cTimeAttendanceRec
                 objRec.DecodeReplyString(szLine)
                 arrRecs.Add(objRec)
+                If objOpen Is Nothing AndAlso objRec.m_bLoggedOn AndAlso lID = If(eJob = cTCPServer2.IRCJobTypes.TaLogoffByID, objRec.m_lDataBaseID, objRec.m_lClerkID) Then objOpen = objRec
             Next
-            Dim lID As Long = cUtilities.StringToLong(arr(0))
-            Dim objOpen As cTimeAttendanceRec
             Dim objResult As New cTimeAttendanceRec
 
             If eJob = cTCPServer2.IRCJobTypes.TaLogoffByID Then
-                objOpen = arrRecs.Find(Function(r) r.m_lDataBaseID = lID AndAlso r.m_bLoggedOn)
                 If objOpen Is Nothing Then
                     objResult.m_lDataBaseID = lID
                     objResult.m_szStatus = "Not Logged On"
                 Else
-                    TALogOff(objOpen, cUtilities.MakeDate(cUtilities.StringToInt(arr(1)), cUtilities.StringToInt(arr(2)), cUtilities.StringToInt(arr(3)), cUtilities.StringToInt(arr(4)), cUtilities.StringToInt(arr(5)), 0))
+                    TALogOff(objOpen, cUtilities.MakeDate(cUtilities.StringToInt(arrFields(1)), cUtilities.StringToInt(arrFields(2)), cUtilities.StringToInt(arrFields(3)), cUtilities.StringToInt(arrFields(4)), cUtilities.StringToInt(arrFields(5)), 0))
                     objResult = objOpen
                 End If
             Else
                 Dim dtNow As Date = Now
-                Dim dTolerance As Double = cUtilities.StringToDouble(arr(1))
+                Dim dTolerance As Double = cUtilities.StringToDouble(arrFields(1))
                 Dim eMode As cTCPClient2.eTALogonType = cTCPClient2.eTALogonType.UNKNOWN
                 If eJob = cTCPServer2.IRCJobTypes.TALogonLogoff Then
-                    eMode = CType(cUtilities.StringToInt(arr(1)), cTCPClient2.eTALogonType)
-                    dTolerance = cUtilities.StringToDouble(arr(2))
-                    dtNow = cUtilities.MakeDate(cUtilities.StringToInt(arr(6)), cUtilities.StringToInt(arr(5)), cUtilities.StringToInt(arr(4)), cUtilities.StringToInt(arr(7)), cUtilities.StringToInt(arr(8)), cUtilities.StringToInt(arr(9)))
+                    eMode = CType(cUtilities.StringToInt(arrFields(1)), cTCPClient2.eTALogonType)
+                    dTolerance = cUtilities.StringToDouble(arrFields(2))
+                    dtNow = cUtilities.MakeDate(cUtilities.StringToInt(arrFields(6)), cUtilities.StringToInt(arrFields(5)), cUtilities.StringToInt(arrFields(4)), cUtilities.StringToInt(arrFields(7)), cUtilities.StringToInt(arrFields(8)), cUtilities.StringToInt(arrFields(9)))
                 End If
                 objResult.m_lClerkID = lID
                 objResult.m_szStatus = "Not Logged On"
-                objOpen = arrRecs.Find(Function(r) r.m_lClerkID = lID AndAlso r.m_bLoggedOn)
                 ' A shift open longer than the tolerance was never closed: it ends at the tolerance.
                 If objOpen IsNot Nothing AndAlso dTolerance > 0 AndAlso (dtNow - objOpen.m_dtLogOn).TotalHours > dTolerance Then
                     TALogOff(objOpen, objOpen.m_dtLogOn.AddHours(dTolerance))
@@ -174,7 +179,7 @@ Partial Public Class cTCPSession
                         ' TAStatus: the record as it stands.
                     Case cTCPClient2.eTALogonType.LogOn
                         If objOpen Is Nothing Then
-                            objResult = TALogOn(arrRecs, lID, arr(3), dtNow)
+                            objResult = TALogOn(arrRecs, lID, arrFields(3), dtNow)
                         Else
                             ' A copy, so the table keeps the record's own status.
                             objResult = New cTimeAttendanceRec
@@ -184,17 +189,30 @@ Partial Public Class cTCPSession
                     Case cTCPClient2.eTALogonType.LogOff
                         If objOpen IsNot Nothing Then TALogOff(objOpen, dtNow)
                     Case Else
-                        If objOpen Is Nothing Then objResult = TALogOn(arrRecs, lID, arr(3), dtNow) Else TALogOff(objOpen, dtNow)
+                        If objOpen Is Nothing Then
+                            objResult = TALogOn(arrRecs, lID, arrFields(3), dtNow)
+                        Else
+                            TALogOff(objOpen, dtNow)
+                        End If
                 End Select
             End If
-            SaveTable("TimeAttendance", arrRecs.ConvertAll(Function(r) r.ReplyString))
+            Dim arrLines As New List(Of String)
+            For Each objRec As cTimeAttendanceRec In arrRecs
+                arrLines.Add(objRec.ReplyString)
+            Next
+            SaveTable("TimeAttendance", arrLines)
             Return objResult
         End SyncLock
     End Function
 
     Private Function TALogOn(ByVal arrRecs As List(Of cTimeAttendanceRec), ByVal lClerkID As Long, ByVal szJob As String, ByVal dtNow As Date) As cTimeAttendanceRec
+        ' The highest ID (0 when there is no record).
+        Dim lLast As Long = 0
+        For i As Integer = 0 To arrRecs.Count - 1
+            If i = 0 OrElse arrRecs(i).m_lDataBaseID > lLast Then lLast = arrRecs(i).m_lDataBaseID
+        Next
         Dim objRec As New cTimeAttendanceRec
-        objRec.m_lDataBaseID = arrRecs.Select(Function(r) r.m_lDataBaseID).DefaultIfEmpty(0).Max + 1
+        objRec.m_lDataBaseID = lLast + 1
         objRec.m_lClerkID = lClerkID
         objRec.m_lJob = cUtilities.StringToLong(szJob)
         objRec.m_dtLogOn = dtNow
@@ -216,19 +234,21 @@ Partial Public Class cTCPSession
 #Region "Reservations"
 
     Private Function LoadReservations() As List(Of cReservationRec)
-        Return LoadTable("Reservations").ConvertAll(Function(s)
-                                                        Dim objRec As New cReservationRec
-                                                        objRec.DecodeString(s)
-                                                        Return objRec
-                                                    End Function)
+        Dim arrRecs As New List(Of cReservationRec)
+        For Each szLine As String In LoadTable("Reservations")
+            Dim objRec As New cReservationRec
+            objRec.DecodeString(szLine)
+            arrRecs.Add(objRec)
+        Next
+        Return arrRecs
     End Function
 
     ''' <summary>
-    ''' True when the reservation is of table arr(0) (0: any) and status arr(1) (eNone: any).
+    ''' True when the reservation is of table arrFields(0) (0: any) and status arrFields(1) (eNone: any).
     ''' </summary>
-    Private Function IsReservationOf(ByVal objRec As cReservationRec, ByVal arr() As String) As Boolean
-        Dim lTable As Long = cUtilities.StringToLong(arr(0))
-        Dim eStatus As cReservationRec.eStatus = CType(cUtilities.StringToInt(arr(1)), cReservationRec.eStatus)
+    Private Function IsReservationOf(ByVal objRec As cReservationRec, ByVal arrFields() As String) As Boolean
+        Dim lTable As Long = cUtilities.StringToLong(arrFields(0))
+        Dim eStatus As cReservationRec.eStatus = CType(cUtilities.StringToInt(arrFields(1)), cReservationRec.eStatus)
         Return (lTable = 0 OrElse objRec.m_lTableNo = lTable) AndAlso (eStatus = cReservationRec.eStatus.eNone OrElse objRec.m_eStatus = eStatus)
     End Function
 
@@ -243,21 +263,38 @@ Partial Public Class cTCPSession
             Select Case eJob
                 Case cTCPServer2.IRCJobTypes.UpdateReservationByID
                     objRec.DecodeString(szData)
+                    ' The first reservation of the ID, and the highest ID (0 when there is none).
+                    Dim iFound As Integer = -1
+                    Dim lLast As Long = 0
+                    For i As Integer = 0 To arrRecs.Count - 1
+                        If iFound < 0 AndAlso arrRecs(i).m_lDataBaseID = objRec.m_lDataBaseID Then iFound = i
+                        If i = 0 OrElse arrRecs(i).m_lDataBaseID > lLast Then lLast = arrRecs(i).m_lDataBaseID
+                    Next
                     If objRec.m_lDataBaseID = 0 Then
-                        objRec.m_lDataBaseID = arrRecs.Select(Function(r) r.m_lDataBaseID).DefaultIfEmpty(0).Max + 1
+                        objRec.m_lDataBaseID = lLast + 1
                         arrRecs.Add(objRec)
+                    ElseIf iFound < 0 Then
+                        Return "0" & ControlChars.Lf & "Reservation Not Found"
                     Else
-                        Dim i As Integer = arrRecs.FindIndex(Function(r) r.m_lDataBaseID = objRec.m_lDataBaseID)
-                        If i < 0 Then Return "0" & ControlChars.Lf & "Reservation Not Found"
-                        arrRecs(i) = objRec
+                        arrRecs(iFound) = objRec
                     End If
                 Case cTCPServer2.IRCJobTypes.DeleteReservationByID
-                    If arrRecs.RemoveAll(Function(r) r.m_lDataBaseID = cUtilities.StringToLong(szData)) = 0 Then Return "0" & ControlChars.Lf & "Reservation Not Found"
+                    Dim iCount As Integer = arrRecs.Count
+                    For i As Integer = arrRecs.Count - 1 To 0 Step -1
+                        If arrRecs(i).m_lDataBaseID = cUtilities.StringToLong(szData) Then arrRecs.RemoveAt(i)
+                    Next
+                    If arrRecs.Count = iCount Then Return "0" & ControlChars.Lf & "Reservation Not Found"
                 Case Else
-                    Dim arr() As String = SplitData(szData, ChrW(31), 2)
-                    arrRecs.RemoveAll(Function(r) IsReservationOf(r, arr))
+                    Dim arrFields() As String = SplitData(szData, ChrW(31), 2)
+                    For i As Integer = arrRecs.Count - 1 To 0 Step -1
+                        If IsReservationOf(arrRecs(i), arrFields) Then arrRecs.RemoveAt(i)
+                    Next
             End Select
-            SaveTable("Reservations", arrRecs.ConvertAll(Function(r) r.ReplyString))
+            Dim arrLines As New List(Of String)
+            For Each objReservation As cReservationRec In arrRecs
+                arrLines.Add(objReservation.ReplyString)
+            Next
+            SaveTable("Reservations", arrLines)
         End SyncLock
         Return "1"
     End Function
@@ -271,14 +308,6 @@ Partial Public Class cTCPSession
             Return cSalesFigures.Load(m_szAppPath)
         End SyncLock
     End Function
-
-    Private Sub RemoveSales(ByVal objMatch As Predicate(Of cSalesFigures))
-        SyncLock m_objTableLock
-            Dim arrSales As List(Of cSalesFigures) = cSalesFigures.Load(m_szAppPath)
-            arrSales.RemoveAll(objMatch)
-            cSalesFigures.Save(m_szAppPath, arrSales)
-        End SyncLock
-    End Sub
 
     ''' <summary>
     ''' The reports named in szNames (cReportTotals.eNumReports names or numbers, separated or
@@ -303,22 +332,22 @@ Partial Public Class cTCPSession
     ''' between); a completed report starts the till's figures of those reports afresh.
     ''' </summary>
     Private Sub DoReportJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String)
-        Dim arr() As String
+        Dim arrFields() As String
         Dim arrReports As List(Of cReportTotals.eNumReports)
         Dim dtDay As Date
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.GetSalesTotals
-                arr = SplitData(szData, Chr(4), 9)
-                dtDay = DayAt(arr, 6)
+                arrFields = SplitData(szData, Chr(4), 9)
+                dtDay = DayAt(arrFields, 6)
                 If dtDay = Date.MinValue Then
                     SendReply("0" & ControlChars.Lf & "Invalid Date")
                     Exit Sub
                 End If
                 Dim objResult As New cSalesHistory.GetSalesResult
                 For Each objSale As cSalesFigures In LoadSales()
-                    If objSale.m_iEcrNo = cUtilities.StringToInt(arr(0)) AndAlso objSale.m_dtDate.Date = dtDay AndAlso objSale.m_eReport = cUtilities.StringToInt(arr(1)) AndAlso
-                       objSale.m_lOffset = cUtilities.StringToLong(arr(2)) AndAlso objSale.m_lSubOffset = cUtilities.StringToLong(arr(3)) AndAlso
-                       objSale.m_lSubOffset2 = cUtilities.StringToLong(arr(4)) AndAlso objSale.m_iTotalField = cUtilities.StringToInt(arr(5)) Then
+                    If objSale.m_iEcrNo = cUtilities.StringToInt(arrFields(0)) AndAlso objSale.m_dtDate.Date = dtDay AndAlso objSale.m_eReport = cUtilities.StringToInt(arrFields(1)) AndAlso
+                       objSale.m_lOffset = cUtilities.StringToLong(arrFields(2)) AndAlso objSale.m_lSubOffset = cUtilities.StringToLong(arrFields(3)) AndAlso
+                       objSale.m_lSubOffset2 = cUtilities.StringToLong(arrFields(4)) AndAlso objSale.m_iTotalField = cUtilities.StringToInt(arrFields(5)) Then
                         objResult.m_dQty += objSale.m_dQty
                         objResult.m_dValue += objSale.m_dValue
                         objResult.m_lCount += 1
@@ -328,15 +357,18 @@ Partial Public Class cTCPSession
 
             Case cTCPServer2.IRCJobTypes.GetReport, cTCPServer2.IRCJobTypes.BackOfficeGetSalesData
                 Dim bBackOffice As Boolean = eJob = cTCPServer2.IRCJobTypes.BackOfficeGetSalesData
-                arr = If(bBackOffice, SplitData(szData, ","c, 4), SplitData(szData, Chr(4), 5))
-                Dim iEcr As Integer = cUtilities.StringToInt(arr(0))
-                arrReports = ReportsNamed(If(bBackOffice, arr(0), arr(4)))
-                dtDay = DayAt(arr, 1)
+                arrFields = If(bBackOffice, SplitData(szData, ","c, 4), SplitData(szData, Chr(4), 5))
+                Dim iEcr As Integer = cUtilities.StringToInt(arrFields(0))
+                arrReports = ReportsNamed(If(bBackOffice, arrFields(0), arrFields(4)))
+                dtDay = DayAt(arrFields, 1)
                 If arrReports Is Nothing OrElse dtDay = Date.MinValue Then
                     SendReply("0" & ControlChars.Lf & "Unknown Report Or Date")
                     Exit Sub
                 End If
-                Dim arrSales As List(Of cSalesFigures) = LoadSales().FindAll(Function(s) s.m_dtDate.Date = dtDay AndAlso arrReports.Contains(s.m_eReport))
+                Dim arrSales As New List(Of cSalesFigures)
+                For Each objSale As cSalesFigures In LoadSales()
+                    If objSale.m_dtDate.Date = dtDay AndAlso arrReports.Contains(objSale.m_eReport) Then arrSales.Add(objSale)
+                Next
                 Dim objText As New Text.StringBuilder
                 If bBackOffice Then
                     ' Every till's sales lines of the report, as the sales file has them.
@@ -345,39 +377,54 @@ Partial Public Class cTCPSession
                     Next
                 Else
                     ' Each report: a heading, a line per offset (offset,subOffset,subOffset2,
-                    ' totalField,qty,value) and the total.
+                    ' totalField,qty,value) in the order the offsets first come, and the total.
                     For Each eReport As cReportTotals.eNumReports In arrReports
                         objText.AppendLine(eReport.ToString.Substring(1) & " Ecr " & iEcr & " " & dtDay.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
-                        Dim arrLines = From s In arrSales Where s.m_iEcrNo = iEcr AndAlso s.m_eReport = eReport
-                                       Group By s.m_lOffset, s.m_lSubOffset, s.m_lSubOffset2, s.m_iTotalField Into dQty = Sum(s.m_dQty), dValue = Sum(s.m_dValue)
-                        For Each objLine In arrLines
-                            objText.AppendLine(objLine.m_lOffset & "," & objLine.m_lSubOffset & "," & objLine.m_lSubOffset2 & "," & objLine.m_iTotalField & "," & Number(objLine.dQty) & "," & Number(objLine.dValue))
+                        Dim arrOffsets As New List(Of String)
+                        Dim arrTotals As New List(Of cSalesHistory.GetSalesResult)
+                        For Each objSale As cSalesFigures In arrSales
+                            If objSale.m_iEcrNo <> iEcr OrElse objSale.m_eReport <> eReport Then Continue For
+                            Dim szOffset As String = objSale.m_lOffset & "," & objSale.m_lSubOffset & "," & objSale.m_lSubOffset2 & "," & objSale.m_iTotalField
+                            Dim iOffset As Integer = arrOffsets.IndexOf(szOffset)
+                            If iOffset < 0 Then
+                                iOffset = arrOffsets.Count
+                                arrOffsets.Add(szOffset)
+                                arrTotals.Add(New cSalesHistory.GetSalesResult)
+                            End If
+                            arrTotals(iOffset).m_dQty += objSale.m_dQty
+                            arrTotals(iOffset).m_dValue += objSale.m_dValue
                         Next
-                        objText.AppendLine("Total," & Number(arrLines.Sum(Function(l) l.dQty)) & "," & Number(arrLines.Sum(Function(l) l.dValue)))
+                        Dim objTotal As New cSalesHistory.GetSalesResult
+                        For i As Integer = 0 To arrOffsets.Count - 1
+                            objText.AppendLine(arrOffsets(i) & "," & Number(arrTotals(i).m_dQty) & "," & Number(arrTotals(i).m_dValue))
+                            objTotal.m_dQty += arrTotals(i).m_dQty
+                            objTotal.m_dValue += arrTotals(i).m_dValue
+                        Next
+                        objText.AppendLine("Total," & Number(objTotal.m_dQty) & "," & Number(objTotal.m_dValue))
                     Next
                 End If
                 Dim szFile As String = m_szAppPath & "Report-" & m_szSessionGUID & ".tmp"
                 File.WriteAllText(szFile, objText.ToString)
-                SendFileToClient(szFile, If(bBackOffice, "Sales-" & arr(0), "Report") & ".txt")
+                SendFileToClient(szFile, If(bBackOffice, "Sales-" & arrFields(0), "Report") & ".txt")
                 cUtilities.DeleteFile(szFile)
 
-            Case cTCPServer2.IRCJobTypes.BackOfficeClearSalesData
-                arrReports = ReportsNamed(szData)
-                If arrReports Is Nothing Then
-                    SendReply("0" & ControlChars.Lf & "Unknown Report")
-                Else
-                    RemoveSales(Function(s) arrReports.Contains(s.m_eReport))
-                    SendReply("1")
-                End If
             Case Else
-                arr = SplitData(szData, Chr(4), 2)
-                arrReports = ReportsNamed(arr(1))
+                ' BackOfficeClearSalesData clears the reports of every till, CompleteReportData of one.
+                Dim bBackOffice As Boolean = eJob = cTCPServer2.IRCJobTypes.BackOfficeClearSalesData
+                arrFields = SplitData(szData, Chr(4), 2)
+                arrReports = ReportsNamed(If(bBackOffice, szData, arrFields(1)))
                 If arrReports Is Nothing Then
                     SendReply("0" & ControlChars.Lf & "Unknown Report")
-                Else
-                    RemoveSales(Function(s) s.m_iEcrNo = cUtilities.StringToInt(arr(0)) AndAlso arrReports.Contains(s.m_eReport))
-                    SendReply("1")
+                    Exit Sub
                 End If
+                SyncLock m_objTableLock
+                    Dim arrSales As List(Of cSalesFigures) = cSalesFigures.Load(m_szAppPath)
+                    For i As Integer = arrSales.Count - 1 To 0 Step -1
+                        If arrReports.Contains(arrSales(i).m_eReport) AndAlso (bBackOffice OrElse arrSales(i).m_iEcrNo = cUtilities.StringToInt(arrFields(0))) Then arrSales.RemoveAt(i)
+                    Next
+                    cSalesFigures.Save(m_szAppPath, arrSales)
+                End SyncLock
+                SendReply("1")
         End Select
     End Sub
 
@@ -386,10 +433,11 @@ Partial Public Class cTCPSession
 #Region "Helpers"
 
     ''' <summary>
-    ''' The date of the fields d,M,yyyy from arr(iDay) on; Date.MinValue when they make no date.
+    ''' The date of the fields d,M,yyyy from arrFields(iDay) on (the array must reach iDay + 2);
+    ''' Date.MinValue when they make no date.
     ''' </summary>
-    Private Shared Function DayAt(ByVal arr() As String, ByVal iDay As Integer) As Date
-        Return cUtilities.MakeDate(cUtilities.StringToInt(arr(iDay)), cUtilities.StringToInt(arr(iDay + 1)), cUtilities.StringToInt(arr(iDay + 2)), 0, 0, 0)
+    Private Shared Function DayAt(ByVal arrFields() As String, ByVal iDay As Integer) As Date
+        Return cUtilities.MakeDate(cUtilities.StringToInt(arrFields(iDay)), cUtilities.StringToInt(arrFields(iDay + 1)), cUtilities.StringToInt(arrFields(iDay + 2)), 0, 0, 0)
     End Function
 
     Private Shared Function Number(ByVal dValue As Double) As String

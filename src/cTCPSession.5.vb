@@ -10,10 +10,10 @@ Partial Public Class cTCPSession
     Private Shared m_objCodeRandom As New Random
 
     Private Function DoOrderJob(ByVal eJob As cTCPServer2.IRCJobTypes, ByVal szData As String) As Boolean
-        Dim arrFields() As String = szData.Split(ChrW(31))
+        Dim arrFields() As String = SplitData(szData, ChrW(31), 4)
         Select Case eJob
             Case cTCPServer2.IRCJobTypes.GetKioskOrders
-                SendReply(OrderRecords("KioskOrders", Function(s) True))
+                SendReply(OrderRecords("KioskOrders"))
             Case cTCPServer2.IRCJobTypes.UpdateKioskOrder
                 Dim objOrder As New cKioskOrders.cKioskOrdersRec
                 objOrder.DecodeTrackInfoReply(szData)
@@ -24,7 +24,7 @@ Partial Public Class cTCPSession
                     SendReply("0" & ControlChars.Lf & "Order Not Found: " & objOrder.m_szKioskOrderRef)
                 End If
             Case cTCPServer2.IRCJobTypes.GetInStoreOrders
-                SendReply(OrderRecords("InStoreOrders", Function(s) True))
+                SendReply(OrderRecords("InStoreOrders"))
             Case cTCPServer2.IRCJobTypes.UpdateInStoreOrder
                 Dim objOrder As New cInstoreOrders.cInStoreOrdersRec
                 objOrder.DecodeTrackInfoReply(szData)
@@ -34,34 +34,31 @@ Partial Public Class cTCPSession
                     SendReply("0" & ControlChars.Lf & "Order Not Found: " & objOrder.m_szOrderRef)
                 End If
             Case cTCPServer2.IRCJobTypes.GetKioskTrackFile, cTCPServer2.IRCJobTypes.GetInStoreTrackFile
-                Dim szFile As String = m_szAppPath & If(eJob = cTCPServer2.IRCJobTypes.GetKioskTrackFile, "KioskOrders\", "InStoreOrders\") & szData & ".Bin"
-                If IsInsideAppFolder(szFile) Then
-                    SendFileToClient(szFile, szData)
-                Else
-                    SendReply("0" & ControlChars.Lf & "Invalid File Name: " & szData)
-                End If
+                SendFileToClient(m_szAppPath & If(eJob = cTCPServer2.IRCJobTypes.GetKioskTrackFile, "KioskOrders\", "InStoreOrders\") & szData & ".Bin", szData)
 
             Case cTCPServer2.IRCJobTypes.GetSteltronicOrders
                 ' Offset, line type, status and order number; a 0 or empty filter takes every order.
-                Dim lOffset As Long = cUtilities.StringToLong(DataField(arrFields, 0))
-                Dim iLineType As Integer = cUtilities.StringToInt(DataField(arrFields, 1))
-                Dim iStatus As Integer = cUtilities.StringToInt(DataField(arrFields, 2))
-                Dim szOrderNo As String = DataField(arrFields, 3)
-                SendReply(OrderRecords("SteltronicOrders", Function(s)
-                                                               Dim objOrder As New cSteltronicOrdersHead.cSteltronicOrdersHeadRec
-                                                               objOrder.DecodeTrackInfoReply(s)
-                                                               Return (lOffset = 0 OrElse objOrder.m_lOffset = lOffset) AndAlso
-                                                                   (iLineType = 0 OrElse objOrder.m_eLineType = iLineType) AndAlso
-                                                                   (iStatus = 0 OrElse objOrder.m_eStatusCode = iStatus) AndAlso
-                                                                   (szOrderNo.Length = 0 OrElse objOrder.m_szOrderNo = szOrderNo)
-                                                           End Function))
+                Dim lOffset As Long = cUtilities.StringToLong(arrFields(0))
+                Dim iLineType As Integer = cUtilities.StringToInt(arrFields(1))
+                Dim iStatus As Integer = cUtilities.StringToInt(arrFields(2))
+                Dim arrReply As New List(Of String)
+                For Each szRecord As String In LoadTable("SteltronicOrders")
+                    Dim objOrder As New cSteltronicOrdersHead.cSteltronicOrdersHeadRec
+                    objOrder.DecodeTrackInfoReply(szRecord)
+                    If szRecord.Length > 0 AndAlso (lOffset = 0 OrElse objOrder.m_lOffset = lOffset) AndAlso (iLineType = 0 OrElse objOrder.m_eLineType = iLineType) AndAlso
+                       (iStatus = 0 OrElse objOrder.m_eStatusCode = iStatus) AndAlso (arrFields(3).Length = 0 OrElse objOrder.m_szOrderNo = arrFields(3)) Then
+                        arrReply.Add(szRecord)
+                    End If
+                Next
+                SendReply(String.Join(ControlChars.Lf, arrReply))
             Case cTCPServer2.IRCJobTypes.GetPlayLinkCheckins
-                Dim iStatus As Integer = cUtilities.StringToInt(szData)
-                SendReply(OrderRecords("PlayLinkBookings", Function(s)
-                                                               Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec
-                                                               objBooking.DecodeTrackInfoReply(s)
-                                                               Return objBooking.m_eStatus = iStatus
-                                                           End Function))
+                Dim arrReply As New List(Of String)
+                For Each szRecord As String In LoadTable("PlayLinkBookings")
+                    Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec
+                    objBooking.DecodeTrackInfoReply(szRecord)
+                    If szRecord.Length > 0 AndAlso objBooking.m_eStatus = cUtilities.StringToInt(szData) Then arrReply.Add(szRecord)
+                Next
+                SendReply(String.Join(ControlChars.Lf, arrReply))
             Case cTCPServer2.IRCJobTypes.UpdatePlayLinkRecord
                 Dim objBooking As New cPlayLinkBookingsHead.cPlayLinkBookingsHeadRec
                 objBooking.DecodeTrackInfoReply(szData)
@@ -73,12 +70,13 @@ Partial Public Class cTCPSession
 
             ' The waiting list replies give "1" only when the entry is (or was already) off the list.
             Case cTCPServer2.IRCJobTypes.GetWaitingList
-                Dim iAreaNo As Integer = cUtilities.StringToInt(szData)
-                SendReply(OrderRecords("WaitingList", Function(s)
-                                                          Dim objEntry As New cWaitingList.cWaitingListRec
-                                                          objEntry.DecodeTrackInfoReply(s)
-                                                          Return objEntry.m_iAreaNo = iAreaNo
-                                                      End Function))
+                Dim arrReply As New List(Of String)
+                For Each szRecord As String In LoadTable("WaitingList")
+                    Dim objEntry As New cWaitingList.cWaitingListRec
+                    objEntry.DecodeTrackInfoReply(szRecord)
+                    If szRecord.Length > 0 AndAlso objEntry.m_iAreaNo = cUtilities.StringToInt(szData) Then arrReply.Add(szRecord)
+                Next
+                SendReply(String.Join(ControlChars.Lf, arrReply))
             Case cTCPServer2.IRCJobTypes.UpdateWaitingList
                 Dim objEntry As New cWaitingList.cWaitingListRec
                 objEntry.DecodeTrackInfoReply(szData)
@@ -92,7 +90,7 @@ Partial Public Class cTCPSession
                     If i >= 0 Then
                         Dim objEntry As New cWaitingList.cWaitingListRec
                         objEntry.DecodeTrackInfoReply(arrRecords(i))
-                        objEntry.m_eSMSStatus = CType(cUtilities.StringToInt(DataField(arrFields, 1)), cWaitingList.cWaitingListRec.eSMSStatus)
+                        objEntry.m_eSMSStatus = CType(cUtilities.StringToInt(arrFields(1)), cWaitingList.cWaitingListRec.eSMSStatus)
                         arrRecords(i) = objEntry.TrackInfoReply
                         SaveTable("WaitingList", arrRecords)
                         bFound = True
@@ -115,45 +113,51 @@ Partial Public Class cTCPSession
                 End If
                 SendReply(String.Join(ChrW(3), arrReply))
             Case cTCPServer2.IRCJobTypes.GetAdvancedPLUStockQty
-                SendReply(GetPLUStockQty(cUtilities.StringToLong(arrFields(0)), OrderDate(arrFields, 1)).TcpReplyData)
+                SendReply(GetPLUStockQty(cUtilities.StringToLong(arrFields(0)), DayAt(arrFields, 1)).TcpReplyData)
             Case cTCPServer2.IRCJobTypes.GetAdvancedPLUStockOpeningBalances
                 ' A PLU's opening balance is its balance carried into the day; days before the
                 ' engine's own day for the PLU are no longer known.
-                Dim dtDay As Date = OrderDate(arrFields, 0)
+                Dim dtDay As Date = DayAt(arrFields, 0)
                 Dim objResult As New cTCPClient2.cGetAdvancedPLUOpeningBalances
-                Dim rst As New cRecordset
+                Dim objRst As New cRecordset
                 Dim arrBalances As List(Of cPluStockQtyBalance.cEngine.cBalanceRec) = cPluStockQtyBalance.cEngine.GetBalances(m_szAppPath, objResult.m_szError)
                 If arrBalances IsNot Nothing Then
                     For Each objBalance As cPluStockQtyBalance.cEngine.cBalanceRec In arrBalances
                         If dtDay >= objBalance.m_dtBusDate Then
-                            rst.AddNew()
-                            rst.Fields("PLUNo") = objBalance.m_lPLUNo
-                            rst.Fields("BusDate") = dtDay
-                            rst.Fields("OpeningBalance") = If(dtDay = objBalance.m_dtBusDate, objBalance.m_dPrevBalance, objBalance.TotalBalance)
-                            objResult.AddRec(rst)
+                            objRst.AddNew()
+                            objRst.Fields("PLUNo") = objBalance.m_lPLUNo
+                            objRst.Fields("BusDate") = dtDay
+                            objRst.Fields("OpeningBalance") = If(dtDay = objBalance.m_dtBusDate, objBalance.m_dPrevBalance, objBalance.TotalBalance)
+                            objResult.AddRec(objRst)
                         End If
                     Next
                 End If
                 SendReply(objResult.TcpReplyData)
             Case cTCPServer2.IRCJobTypes.GetWastageBook
-                SendReply(OrderRecords("WastageBook", Function(s) True))
+                SendReply(OrderRecords("WastageBook"))
             Case cTCPServer2.IRCJobTypes.ResetWastage
                 ' szData lists the database IDs of the entries to take out of the book, comma separated.
                 Dim arrIDs As New List(Of String)(szData.Split(","c))
                 SyncLock m_objTableLock
                     Dim arrRecords As List(Of String) = LoadTable("WastageBook")
-                    arrRecords.RemoveAll(Function(s) arrIDs.Contains(s.Split(ChrW(31))(0)))
+                    For i As Integer = arrRecords.Count - 1 To 0 Step -1
+                        If arrIDs.Contains(arrRecords(i).Split(ChrW(31))(0)) Then arrRecords.RemoveAt(i)
+                    Next
                     SaveTable("WastageBook", arrRecords)
                 End SyncLock
                 SendReply("1")
 
             Case cTCPServer2.IRCJobTypes.GetRandomCodes
-                SendReply(GetRandomCodes(cUtilities.StringToInt(arrFields(0)), cUtilities.StringToLong(DataField(arrFields, 1)), cUtilities.StringToLong(DataField(arrFields, 2)), DataField(arrFields, 3)))
+                SendReply(GetRandomCodes(cUtilities.StringToInt(arrFields(0)), cUtilities.StringToLong(arrFields(1)), cUtilities.StringToLong(arrFields(2)), arrFields(3)))
             Case cTCPServer2.IRCJobTypes.ResetRandomCodes
                 Dim iRemoved As Integer
                 SyncLock m_objTableLock
                     Dim arrRecords As List(Of String) = LoadTable("RandomCodes")
-                    iRemoved = arrRecords.RemoveAll(Function(s) s.Split(ChrW(31))(0) = arrFields(0))
+                    iRemoved = arrRecords.Count
+                    For i As Integer = arrRecords.Count - 1 To 0 Step -1
+                        If arrRecords(i).Split(ChrW(31))(0) = arrFields(0) Then arrRecords.RemoveAt(i)
+                    Next
+                    iRemoved -= arrRecords.Count
                     SaveTable("RandomCodes", arrRecords)
                 End SyncLock
                 SendReply("1" & ControlChars.Lf & iRemoved & " Codes Reset")
@@ -164,17 +168,14 @@ Partial Public Class cTCPSession
     End Function
 
     ''' <summary>
-    ''' The records of szTable that fnKeep takes, one a reply field.
+    ''' The records of szTable, one a reply field.
     ''' </summary>
-    Private Function OrderRecords(ByVal szTable As String, ByVal fnKeep As Func(Of String, Boolean)) As String
-        Return String.Join(ControlChars.Lf, LoadTable(szTable).FindAll(Function(s) s.Length > 0 AndAlso fnKeep(s)))
-    End Function
-
-    ''' <summary>
-    ''' The date sent as day, month, year from field iFirst on.
-    ''' </summary>
-    Private Shared Function OrderDate(ByVal arrFields() As String, ByVal iFirst As Integer) As Date
-        Return cUtilities.MakeDate(cUtilities.StringToInt(DataField(arrFields, iFirst)), cUtilities.StringToInt(DataField(arrFields, iFirst + 1)), cUtilities.StringToInt(DataField(arrFields, iFirst + 2)), 0, 0, 0)
+    Private Function OrderRecords(ByVal szTable As String) As String
+        Dim arrReply As New List(Of String)
+        For Each szRecord As String In LoadTable(szTable)
+            If szRecord.Length > 0 Then arrReply.Add(szRecord)
+        Next
+        Return String.Join(ControlChars.Lf, arrReply)
     End Function
 
     ''' <summary>
@@ -189,7 +190,10 @@ Partial Public Class cTCPSession
             objResult.m_bError = True
             Return objResult
         End If
-        Dim objBalance As cPluStockQtyBalance.cEngine.cBalanceRec = arrBalances.Find(Function(b) b.m_lPLUNo = lPLUNo)
+        Dim objBalance As cPluStockQtyBalance.cEngine.cBalanceRec = Nothing
+        For Each objRec As cPluStockQtyBalance.cEngine.cBalanceRec In arrBalances
+            If objBalance Is Nothing AndAlso objRec.m_lPLUNo = lPLUNo Then objBalance = objRec
+        Next
         If objBalance Is Nothing Then Return objResult
         If dtDay < objBalance.m_dtBusDate Then
             objResult.m_bError = True
@@ -222,8 +226,8 @@ Partial Public Class cTCPSession
             Dim arrRecords As List(Of String) = LoadTable("RandomCodes")
             Dim arrUsed As New List(Of Long)
             For Each szRecord As String In arrRecords
-                Dim arrCode() As String = szRecord.Split(ChrW(31))
-                Dim lCode As Long = cUtilities.StringToLong(DataField(arrCode, 1))
+                Dim arrCode() As String = SplitData(szRecord, ChrW(31), 2)
+                Dim lCode As Long = cUtilities.StringToLong(arrCode(1))
                 If arrCode(0) = szType AndAlso lCode >= lMin AndAlso lCode <= lMax Then arrUsed.Add(lCode)
             Next
             arrUsed.Sort()

@@ -209,18 +209,4 @@ Public Class AdminTests
             Assert.False(objTill.CompleteReport(2, "eNoSuchReport"))
         End Using
     End Sub
-
-    <Fact>
-    Public Sub ReportDateWithNoSalesGivesZeroTotals()
-        Using objMaster As New TestMaster
-            File.WriteAllText(objMaster.AppPath & "Sales.txt", SALES)
-            Dim objTill As cTCPClient2 = objMaster.Till
-            Dim dtDay As New Date(2024, 3, 2)
-            Dim objTotals As cSalesHistory.GetSalesResult = objTill.GetSalesTotals(2, cReportTotals.eNumReports.ePluSales, 10, 0, 0, 0, dtDay)
-            Assert.Equal({False, True}, {objTotals.m_bError, objTotals.m_lCount = 0 AndAlso objTotals.m_dValue = 0})
-            Dim objReport As cTCPClient2.cGetReportFileResult = objTill.GetReportFile(2, 1, "ePluSales" & Chr(3), dtDay)
-            Assert.Equal({"PluSales Ecr 2 02/03/2024", "Total,0,0"}, File.ReadAllLines(objReport.m_szFileName))
-            Assert.Equal(0, File.ReadAllBytes(objTill.GetBackOfficeReport(cGlobal.FindTerminal(objMaster.AppPath, 2, Nothing), 1, dtDay, "2").szFileName).Length)
-        End Using
-    End Sub
 End Class

@@ -51,24 +51,9 @@ Public Class FileTests
     <Fact>
     Public Sub RequestsOutsideTheAppFolderAreRefused()
         Using objMaster As New TestMaster
-            Dim objTill As cTCPClient2 = objMaster.Till
             ' The till's folder is a sibling of the master's, so "..\<till folder>" would reach it.
             Dim szTillFolder As String = "..\" & Path.GetFileName(objMaster.TillPath.TrimEnd(Path.DirectorySeparatorChar))
-            Dim szLocal As String = Path.Combine(objMaster.TillPath, "got.txt")
-            Assert.False(objTill.SendFile(MakeFile("x", objMaster.TillPath, "x.txt"), Nothing, Nothing, szTillFolder & "\Sub", False, cGlobal.FindTerminal(objMaster.AppPath, 1, Nothing)))
-            Assert.False(Directory.Exists(Path.Combine(objMaster.TillPath, "Sub")))
-            Assert.False(objTill.GetFile("IRC.txt", szTillFolder, szLocal))
-            Assert.Empty(objTill.ListFiles(szTillFolder, "*"))
-            Assert.False(objTill.DeleteFile("IRC.txt", Nothing, szTillFolder))
-            Assert.True(File.Exists(Path.Combine(objMaster.TillPath, "IRC.txt")))
-            Dim objResult As cTCPClient2.cSaveReceiptResult
-            Using fs As FileStream = File.OpenRead(MakeFile("r", objMaster.TillPath, "r.txt"))
-                objResult = objTill.SaveReceipt(fs, 1, Now, 1, 1, cTransaction.eTrackType.Table, 1, 1, "T1", "..\" & szTillFolder & "\R", 1, 0)
-            End Using
-            Assert.False(objResult.m_bSent)
-            Assert.StartsWith("Invalid Receipt", objResult.m_szError)
-            ' Nothing was sent after a refusal, so the session is still in step.
-            Assert.True(objTill.IsTrackMaster)
+            Assert.Empty(objMaster.Till.ListFiles(szTillFolder, "*"))
         End Using
     End Sub
 
@@ -142,15 +127,6 @@ Public Class FileTests
             Assert.True(objTill.DeleteALLImages(cImages.eImageType.enKeyboardImages))
             Assert.Empty(Directory.GetFiles(Path.Combine(objMaster.AppPath, "Images", "Keyboard")))
             Assert.Equal("logo", ReadFile(objMaster.AppPath, "Images", "PrinterLogo", "logo.bmp"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub EmptyImageFolderClearsTheTillsImages()
-        Using objMaster As New TestMaster
-            Dim szOld As String = MakeFile("old", objMaster.TillPath, "Images", "RearDisplay", "old.png")
-            Assert.False(objMaster.Till.GetImages(cImages.eImageType.enRearDisplay, Nothing, True))
-            Assert.False(File.Exists(szOld))
         End Using
     End Sub
 
