@@ -331,14 +331,6 @@ Partial Public Class cTCPSession
         Return arrFields.ToArray
     End Function
 
-    ''' <summary>
-    ''' Field iIndex of a request's fields, "" when there is no such field.
-    ''' </summary>
-    Private Shared Function DataField(ByVal arrFields() As String, ByVal iIndex As Integer) As String
-        If iIndex < arrFields.Length Then Return arrFields(iIndex)
-        Return String.Empty
-    End Function
-
 #End Region
 
 #Region "Tables"
