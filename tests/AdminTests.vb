@@ -4,6 +4,16 @@ Imports EposDatabase
 Imports Xunit
 
 Public Class AdminTests
+    Private m_szRecache As String
+    Private m_szFolder As String
+
+    Private Sub OnRecache(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
+        m_szRecache = e.Message
+    End Sub
+
+    Private Sub OnWorkingFolderChanged(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
+        m_szFolder = e.Message
+    End Sub
 
     <Fact>
     Public Sub TimeAttendanceLogsOnAndOffAndClosesForgottenShift()
@@ -103,18 +113,16 @@ Public Class AdminTests
     <Fact>
     Public Sub DbConfigAndWorkingFolderReachTheHost()
         Using objMaster As New TestMaster
-            Dim szRecache As String = Nothing
-            Dim szFolder As String = Nothing
-            AddHandler objMaster.Server.OnRecache, Sub(s, e) szRecache = e.Message
-            AddHandler objMaster.Server.OnWorkingFolderChanged, Sub(s, e) szFolder = e.Message
+            AddHandler objMaster.Server.OnRecache, AddressOf OnRecache
+            AddHandler objMaster.Server.OnWorkingFolderChanged, AddressOf OnWorkingFolderChanged
             Assert.True(objMaster.Till.UpdateDbConfig("Server=.;Database=Epos"))
             Assert.Equal("Server=.;Database=Epos", File.ReadAllText(objMaster.AppPath & "DbConfig.txt"))
-            Assert.Equal(objMaster.AppPath & "DbConfig.txt", szRecache)
+            Assert.Equal(objMaster.AppPath & "DbConfig.txt", m_szRecache)
             Dim szNew As String = TestMaster.NewFolder
             File.WriteAllText(Path.Combine(objMaster.AppPath, "TrackMaster", "t.Bin"), "x")
             objMaster.StatusLines.Clear()
             Assert.True(objMaster.Till.SetWorkingFolder(szNew))
-            Assert.Equal(szNew, szFolder)
+            Assert.Equal(szNew, m_szFolder)
             ' The status lines count the new folder's tracks.
             Assert.Contains("Master Tracks                   = 0", objMaster.StatusLines)
             ' The next session works in the new folder.
@@ -139,12 +147,16 @@ Public Class AdminTests
 
             Assert.True(objTill.RecordEndOfSession(New Date(2024, 3, 1), "G1", "Bar", 4, 2, 5, True, False))
             Assert.True(objTill.RecordEndOfSession(New Date(2024, 3, 1), "G1", "Bar", 4, 2, 6, True, False))
-            Assert.Equal({"G1", "Bar", "1", "3", "2024", "4", "2", "6", "True", "False"}, File.ReadAllLines(objMaster.AppPath & "EndOfSession.dat").Single.Split(ChrW(31)))
+            Dim arrLines() As String = File.ReadAllLines(objMaster.AppPath & "EndOfSession.dat")
+            Assert.Equal(1, arrLines.Length)
+            Assert.Equal({"G1", "Bar", "1", "3", "2024", "4", "2", "6", "True", "False"}, arrLines(0).Split(ChrW(31)))
             Assert.False(objTill.RecordEndOfSession(New Date(2024, 3, 1), "", "Bar", 4, 2, 6, True, False))
 
             Assert.True(objTill.RemoteSetWebOrderStatus(2, 3, 77, 1001))
             Assert.True(objTill.RemoteSetWebOrderStatus(2, 4, 77, 1001))
-            Assert.Equal({"2", "4", "77", "1001"}, File.ReadAllLines(objMaster.AppPath & "WebOrderStatus.dat").Single.Split(Chr(4)))
+            arrLines = File.ReadAllLines(objMaster.AppPath & "WebOrderStatus.dat")
+            Assert.Equal(1, arrLines.Length)
+            Assert.Equal({"2", "4", "77", "1001"}, arrLines(0).Split(Chr(4)))
         End Using
     End Sub
 
@@ -152,7 +164,8 @@ Public Class AdminTests
     ''' The recorded time of the last line of a clock stand-in file.
     ''' </summary>
     Private Shared Function ClockSetTo(ByVal szAppPath As String) As Date
-        Return Date.Parse(File.ReadAllLines(szAppPath & "DeviceDateTime.txt").Last.Substring(0, 19))
+        Dim arrLines() As String = File.ReadAllLines(szAppPath & "DeviceDateTime.txt")
+        Return Date.Parse(arrLines(arrLines.Length - 1).Substring(0, 19))
     End Function
 
     <Fact>

@@ -64,22 +64,38 @@ Public Class DeviceTests
         Using objMaster As New TestMaster
             File.WriteAllLines(objMaster.AppPath & "Printers.txt", {"COM1", "USB2", "LPT1", "OPOS1,1", "Front Desk,2"})
             Dim objTill As cTCPClient2 = objMaster.Till
-            Dim arrOpen() As Func(Of cTCPClient2.cOpenPortResult) = {
-                Function() objTill.OpenComPort("COM1", 9600, 0, 1, cPrinters.eHandShake.eNone, 0, True, False),
-                Function() objTill.OpenUSBPort(2, 0, 1, cPrinters.eHandShake.eNone, 0, True, False),
-                Function() objTill.OpenLPTPort("LPT1", 0, 1, cPrinters.eHandShake.eNone, 0, True, False),
-                Function() objTill.OpenOPOSPort("OPOS1", 0, 1, cPrinters.eHandShake.eNone, 0, False, 437, True, False),
-                Function() objTill.OpenWindowsPort("Front Desk", 0, 1, cPrinters.eHandShake.eNone, 0, False, 437, True, 1, False)}
-            Dim arrClose() As Func(Of Boolean) = {AddressOf objTill.CloseComPort, AddressOf objTill.CloseUSBPort, AddressOf objTill.CloseLPTPort, AddressOf objTill.CloseOPOSPort, AddressOf objTill.CloseWindowsPort}
             Dim arrNames() As String = {"COM1", "USB2", "LPT1", "OPOS1", "Front Desk"}
             Dim arrPaper() As Integer = {0, 0, 0, 1, 2}
             For i As Integer = 0 To 4
-                Dim objOpen As cTCPClient2.cOpenPortResult = arrOpen(i)()
+                Dim objOpen As cTCPClient2.cOpenPortResult
+                Select Case i
+                    Case 0
+                        objOpen = objTill.OpenComPort("COM1", 9600, 0, 1, cPrinters.eHandShake.eNone, 0, True, False)
+                    Case 1
+                        objOpen = objTill.OpenUSBPort(2, 0, 1, cPrinters.eHandShake.eNone, 0, True, False)
+                    Case 2
+                        objOpen = objTill.OpenLPTPort("LPT1", 0, 1, cPrinters.eHandShake.eNone, 0, True, False)
+                    Case 3
+                        objOpen = objTill.OpenOPOSPort("OPOS1", 0, 1, cPrinters.eHandShake.eNone, 0, False, 437, True, False)
+                    Case Else
+                        objOpen = objTill.OpenWindowsPort("Front Desk", 0, 1, cPrinters.eHandShake.eNone, 0, False, 437, True, 1, False)
+                End Select
                 Assert.Equal(cTCPClient2.eComPortStatus.eOpenOK, objOpen.m_eResult)
                 Assert.Equal(CType(arrPaper(i), cTCPSession.eNumPrinterPaperStatus), objOpen.m_ePaperStatus)
                 Dim objReply As cTCPDataBuffer2 = objTill.SendAndReply(Encoding.Default.GetBytes("Line " & i), 5)
                 Assert.Equal({"1", CStr(arrPaper(i))}, objReply.DataArray)
-                Assert.True(arrClose(i)())
+                Select Case i
+                    Case 0
+                        Assert.True(objTill.CloseComPort)
+                    Case 1
+                        Assert.True(objTill.CloseUSBPort)
+                    Case 2
+                        Assert.True(objTill.CloseLPTPort)
+                    Case 3
+                        Assert.True(objTill.CloseOPOSPort)
+                    Case Else
+                        Assert.True(objTill.CloseWindowsPort)
+                End Select
                 Assert.Equal("Line " & i, File.ReadAllText(Path.Combine(objMaster.AppPath, "Printers", arrNames(i) & ".prn")))
             Next
             Assert.Equal("0", objTill.SendAndReply(Encoding.Default.GetBytes("x"), 5)(0))

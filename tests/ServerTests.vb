@@ -3,6 +3,16 @@ Imports EposComms
 Imports Xunit
 
 Public Class ServerTests
+    Private ReadOnly m_arrJobs As New List(Of cTCPServer2.IRCJobTypes)
+    Private ReadOnly m_objDisconnected As New Threading.ManualResetEvent(False)
+
+    Private Sub OnPacket(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
+        m_arrJobs.Add(e.JobCode)
+    End Sub
+
+    Private Sub OnDisconnect(ByVal sender As Object, ByVal e As cTCPServer2.TCPServerEventArgs)
+        m_objDisconnected.Set()
+    End Sub
 
     <Fact>
     Public Sub StartShowsThisTillAndStopEndsListening()
@@ -10,10 +20,10 @@ Public Class ServerTests
             File.WriteAllText(objMaster.AppPath & "TrackMaster" & Path.DirectorySeparatorChar & "A.Bin", "x")
             objMaster.Server.DisplayInfo()
             Assert.True(objMaster.Server.ServerListening)
-            Assert.Contains(objMaster.StatusLines, Function(s) s.StartsWith("This Terminal: Ecr No") AndAlso s.EndsWith("= 1"))
-            Assert.Contains(objMaster.StatusLines, Function(s) s.StartsWith("This Terminal: IP") AndAlso s.EndsWith("= 127.0.0.1"))
-            Assert.Contains(objMaster.StatusLines, Function(s) s.StartsWith("Master Tracks") AndAlso s.EndsWith("= 1"))
-            Assert.Contains(objMaster.StatusLines, Function(s) s.StartsWith("Server Started"))
+            Assert.Contains("This Terminal: Ecr No           = 1", objMaster.StatusLines)
+            Assert.Contains("This Terminal: IP               = 127.0.0.1", objMaster.StatusLines)
+            Assert.Contains("Master Tracks                   = 1", objMaster.StatusLines)
+            Assert.Contains("Server Started", objMaster.StatusLines)
             objMaster.Server.StopServer(True)
             Assert.False(objMaster.Server.ServerListening)
             Assert.False(New cTCPClient2(objMaster.TillPath, Nothing).Connect("127.0.0.1", objMaster.Port))
@@ -25,24 +35,22 @@ Public Class ServerTests
         Using objMaster As New TestMaster
             File.Delete(objMaster.AppPath & "IRC.txt")
             objMaster.Server.InitThisEcr()
-            Assert.Contains(objMaster.StatusLines, Function(s) s = "Warning: Cannot Find Terminal Configuration")
+            Assert.Contains("Warning: Cannot Find Terminal Configuration", objMaster.StatusLines)
         End Using
     End Sub
 
     <Fact>
     Public Sub SessionEventsReachTheHost()
         Using objMaster As New TestMaster
-            Dim arrJobs As New List(Of cTCPServer2.IRCJobTypes)
-            Dim bDisconnected As New Threading.ManualResetEvent(False)
             objMaster.Server.EnableOnPacketEvent = True
-            AddHandler objMaster.Server.OnPacketsRecieved, Sub(s, e) arrJobs.Add(e.JobCode)
-            AddHandler objMaster.Server.OnDisconnect, Sub(s, e) bDisconnected.Set()
+            AddHandler objMaster.Server.OnPacketsRecieved, AddressOf OnPacket
+            AddHandler objMaster.Server.OnDisconnect, AddressOf OnDisconnect
             Dim objTill As cTCPClient2 = objMaster.Till
             objTill.IsTrackMaster()
             objTill.SendTransItemsToKV("T1 2x Soup")
             objTill.Disconnect()
-            Assert.True(bDisconnected.WaitOne(5000))
-            Assert.Equal({cTCPServer2.IRCJobTypes.IsMasterTerminal, cTCPServer2.IRCJobTypes.PosLinkKV}, arrJobs.ToArray)
+            Assert.True(m_objDisconnected.WaitOne(5000))
+            Assert.Equal({cTCPServer2.IRCJobTypes.IsMasterTerminal, cTCPServer2.IRCJobTypes.PosLinkKV}, m_arrJobs.ToArray)
         End Using
     End Sub
 

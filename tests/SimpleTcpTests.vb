@@ -8,83 +8,127 @@ Imports Xunit
 
 Public Class SimpleTcpTests
 
-    Private Shared Sub WaitFor(ByVal objCheck As Func(Of Boolean))
-        Dim dtEnd As Date = Now.AddSeconds(5)
-        Do Until objCheck() OrElse Now > dtEnd
-            Thread.Sleep(10)
-        Loop
-        Assert.True(objCheck())
-    End Sub
+    Private ReadOnly m_arrEvents As New List(Of String)
 
     ''' <summary>
-    ''' A server on 127.0.0.1 (from the app folder's IRC.txt) and a free port, its events kept as
-    ''' "Event:Message" lines.
+    ''' A server on 127.0.0.1 (from the app folder's IRC.txt) and a free port, its events kept in
+    ''' m_arrEvents as "Event:Message" lines.
     ''' </summary>
-    Private Shared Function StartServer(ByVal arrEvents As List(Of String), ByVal bLoop As Boolean, ByVal bEnd As Byte, ByVal bStart As Byte, ByVal eEnc As cSimpleTCPServer.eEncodingMethod, ByRef iPort As Integer) As cSimpleTCPServer
+    Private Function StartServer(ByVal bLoop As Boolean, ByVal bEnd As Byte, ByVal bStart As Byte, ByVal eEnc As cSimpleTCPServer.eEncodingMethod, ByRef iPort As Integer) As cSimpleTCPServer
         Dim szPath As String = TestMaster.NewFolder
         File.WriteAllText(szPath & "IRC.txt", TestMaster.Settings(1, True))
         Dim objServer As New cSimpleTCPServer
-        Dim objAdd = Sub(szEvent As String, e As cSimpleTCPServer.TCPServerEventArgs)
-                         SyncLock arrEvents
-                             arrEvents.Add(szEvent & ":" & e.Message)
-                         End SyncLock
-                     End Sub
-        AddHandler objServer.Status, Sub(s, e) objAdd("Status", e)
-        AddHandler objServer.OnSessionStart, Sub(s, e) objAdd("Start", e)
-        AddHandler objServer.OnConnect, Sub(s, e) objAdd("Connect", e)
-        AddHandler objServer.OnDisconnect, Sub(s, e) objAdd("End", e)
-        AddHandler objServer.OnPacketsRecieved, Sub(s, e)
-                                                    e.ReplyData = "got " & e.Message & Chr(4) & "2.5" & vbCr
-                                                    objAdd("Packet", e)
-                                                End Sub
+        AddHandler objServer.Status, AddressOf OnStatus
+        AddHandler objServer.OnSessionStart, AddressOf OnSessionStart
+        AddHandler objServer.OnConnect, AddressOf OnConnect
+        AddHandler objServer.OnDisconnect, AddressOf OnEnd
+        AddHandler objServer.OnPacketsRecieved, AddressOf OnPacket
         iPort = TestMaster.FreePort
         Assert.True(objServer.StartServer(iPort, szPath, bLoop, bEnd, bStart, eEnc))
         Return objServer
     End Function
 
-    Private Shared Function Count(ByVal arrEvents As List(Of String), ByVal szPrefix As String) As Integer
-        SyncLock arrEvents
-            Return arrEvents.FindAll(Function(s) s.StartsWith(szPrefix)).Count
+    Private Sub AddEvent(ByVal szEvent As String, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        SyncLock m_arrEvents
+            m_arrEvents.Add(szEvent & ":" & e.Message)
         End SyncLock
+    End Sub
+
+    Private Sub OnStatus(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        AddEvent("Status", e)
+    End Sub
+
+    Private Sub OnSessionStart(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        AddEvent("Start", e)
+    End Sub
+
+    Private Sub OnConnect(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        AddEvent("Connect", e)
+    End Sub
+
+    Private Sub OnEnd(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        AddEvent("End", e)
+    End Sub
+
+    Private Sub OnPacket(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        e.ReplyData = "got " & e.Message & Chr(4) & "2.5" & vbCr
+        AddEvent("Packet", e)
+    End Sub
+
+    ' A client's data, less its "Recv: " lines, is kept as "Data:" lines.
+    Private Sub OnClientData(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        If Not e.Message.StartsWith("Recv: ") Then AddEvent("Data", e)
+    End Sub
+
+    Private Function Count(ByVal szPrefix As String) As Integer
+        Dim iCount As Integer
+        SyncLock m_arrEvents
+            For Each szEvent As String In m_arrEvents
+                If szEvent.StartsWith(szPrefix) Then iCount += 1
+            Next
+        End SyncLock
+        Return iCount
     End Function
+
+    ''' <summary>
+    ''' Waits up to 5 s for iCount events starting with szPrefix.
+    ''' </summary>
+    Private Sub WaitForCount(ByVal szPrefix As String, ByVal iCount As Integer)
+        Dim dtEnd As Date = Now.AddSeconds(5)
+        Do Until Count(szPrefix) = iCount OrElse Now > dtEnd
+            Thread.Sleep(10)
+        Loop
+        Assert.Equal(iCount, Count(szPrefix))
+    End Sub
+
+    ''' <summary>
+    ''' Waits up to 5 s for objClient's session to end.
+    ''' </summary>
+    Private Shared Sub WaitForDisconnect(ByVal objClient As cSimpleTCPClient)
+        Dim dtEnd As Date = Now.AddSeconds(5)
+        Do While objClient.ConnectedWithPoll AndAlso Now <= dtEnd
+            Thread.Sleep(10)
+        Loop
+        Assert.False(objClient.ConnectedWithPoll)
+    End Sub
 
     <Fact>
     Public Sub OnePacketIsAckedThenSessionEnds()
-        Dim arrEvents As New List(Of String), iPort As Integer
-        Dim objServer As cSimpleTCPServer = StartServer(arrEvents, False, 10, 0, cSimpleTCPServer.eEncodingMethod.eASCii, iPort)
+        Dim iPort As Integer
+        Dim objServer As cSimpleTCPServer = StartServer(False, 10, 0, cSimpleTCPServer.eEncodingMethod.eASCii, iPort)
         Assert.True(objServer.IsListening)
-        Assert.Contains("Status:Server Started On Port: " & iPort, arrEvents)
+        Assert.Contains("Status:Server Started On Port: " & iPort, m_arrEvents)
 
         Dim objClient As New cSimpleTCPClient
         objClient.CheckConnectedWithPoll = True
         Assert.False(objClient.Connect("127.0.0.1", iPort).m_bError)
         Assert.Equal(Chr(6), objClient.SendAndGetReply("hello" & vbLf, 5).Data)
-        WaitFor(Function() Not objClient.ConnectedWithPoll)
+        WaitForDisconnect(objClient)
         Assert.Equal(cSimpleTCPClient.eErrorCode.eDisconnected, objClient.GetPacket(5, 0, 10).m_eErrorCode)
         objClient.Close()
-        WaitFor(Function() Count(arrEvents, "End:") = 1)
-        Assert.Contains("Packet:hello", arrEvents)
-        Assert.Equal(1, Count(arrEvents, "Start:New Session Started: 127.0.0.1"))
+        WaitForCount("End:", 1)
+        Assert.Contains("Packet:hello", m_arrEvents)
+        Assert.Equal(1, Count("Start:New Session Started: 127.0.0.1"))
 
         ' Code page 858 in ASCII mode: 130 is e-acute.
         Using objRaw As New TcpClient("127.0.0.1", iPort)
             objRaw.GetStream.Write(New Byte() {130, 10}, 0, 2)
             Assert.Equal(6, objRaw.GetStream.ReadByte)
         End Using
-        WaitFor(Function() Count(arrEvents, "End:") = 2)
-        Assert.Contains("Packet:" & ChrW(&HE9), arrEvents)
-        Assert.Equal(2, Count(arrEvents, "Connect:"))
+        WaitForCount("End:", 2)
+        Assert.Contains("Packet:" & ChrW(&HE9), m_arrEvents)
+        Assert.Equal(2, Count("Connect:"))
 
         objServer.StopServer()
         Assert.False(objServer.IsListening)
-        Assert.Contains("Status:Server Stopped", arrEvents)
+        Assert.Contains("Status:Server Stopped", m_arrEvents)
         Assert.True(New cSimpleTCPClient().Connect("127.0.0.1", iPort).m_bError)
     End Sub
 
     <Fact>
     Public Sub LoopRepliesUntilDisconnectWithMarkers()
-        Dim arrEvents As New List(Of String), iPort As Integer
-        Dim objServer As cSimpleTCPServer = StartServer(arrEvents, True, 3, 2, cSimpleTCPServer.eEncodingMethod.eUTF8, iPort)
+        Dim iPort As Integer
+        Dim objServer As cSimpleTCPServer = StartServer(True, 3, 2, cSimpleTCPServer.eEncodingMethod.eUTF8, iPort)
 
         Dim objClient As New cSimpleTCPClient
         objClient.Encoding = cSimpleTCPServer.eEncodingMethod.eUTF8
@@ -97,18 +141,18 @@ Public Class SimpleTcpTests
             Assert.Equal("got " & szText & Chr(4) & "2.5", objReply.DataNoCR)
         Next
         objClient.Send(Chr(2) & "DISCONNECT" & Chr(3))
-        WaitFor(Function() Count(arrEvents, "End:") = 1)
-        Assert.Equal(2, Count(arrEvents, "Packet:"))
+        WaitForCount("End:", 1)
+        Assert.Equal(2, Count("Packet:"))
 
         Dim objIdle As New cSimpleTCPClient
         objIdle.CheckConnectedWithPoll = True
         Assert.False(objIdle.Connect("127.0.0.1", iPort).m_bError)
-        WaitFor(Function() Count(arrEvents, "Start:") = 2)
+        WaitForCount("Start:", 2)
         objServer.CloseAllSessions()
-        WaitFor(Function() Not objIdle.ConnectedWithPoll)
+        WaitForDisconnect(objIdle)
         Assert.Equal(cSimpleTCPClient.eErrorCode.eDisconnected, objIdle.GetPacket(5, 0, 10).m_eErrorCode)
-        Assert.Equal(2, Count(arrEvents, "End:"))
-        Assert.Equal(0, Count(arrEvents, "Status:FAILED"))
+        Assert.Equal(2, Count("End:"))
+        Assert.Equal(0, Count("Status:FAILED"))
         objServer.StopServer()
     End Sub
 
@@ -133,20 +177,16 @@ Public Class SimpleTcpTests
             Assert.Equal("B", objClient.GetPacket(2, 2, 3).Data)
             Assert.Equal(cSimpleTCPClient.eErrorCode.eTimeOut, objClient.GetPacket(1, 0, 10).m_eErrorCode)
 
-            Dim arrPackets As New List(Of String)
-            AddHandler objClient.OnRecieveData, Sub(s, e)
-                                                    If Not e.Message.StartsWith("Recv: ") Then SyncLock arrPackets : arrPackets.Add(e.Message) : End SyncLock
-                                                End Sub
-            Dim bClosed As Boolean
-            AddHandler objClient.OnDisconnect, Sub(s, e) bClosed = True
+            AddHandler objClient.OnRecieveData, AddressOf OnClientData
+            AddHandler objClient.OnDisconnect, AddressOf OnEnd
             Assert.True(objClient.StartListening)
             objPeer.Send(Encoding.Default.GetBytes("p1" & vbLf))
-            WaitFor(Function() arrPackets.Count = 1)
+            WaitForCount("Data:", 1)
             objPeer.Send(Encoding.Default.GetBytes("p2" & vbLf))
-            WaitFor(Function() arrPackets.Count = 2)
-            Assert.Equal({"p1", "p2"}, arrPackets)
+            WaitForCount("Data:", 2)
+            Assert.Equal({"Data:p1", "Data:p2"}, m_arrEvents)
             objClient.Close()
-            Assert.True(bClosed)
+            Assert.Contains("End:Disconnected", m_arrEvents)
             Assert.False(objClient.Connected)
         End Using
     End Sub

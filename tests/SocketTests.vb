@@ -11,6 +11,7 @@ Imports EposComms
 Imports Xunit
 
 Public Class SocketTests
+    Private m_objCert As X509Certificate2
 
     Private Shared Function Listen() As TcpListener
         Dim objListener As New TcpListener(IPAddress.Loopback, 0)
@@ -87,10 +88,7 @@ Public Class SocketTests
         Assert.Equal(cSocket.eErrorCodes.eTimeOut, objSock.Read2(1, 10, "", 0).m_eErrorCode)
         Assert.Equal("Timeout", objSock.GetLastError)
         Dim dtStart As Date = Now
-        Call New Thread(Sub()
-                            Thread.Sleep(200)
-                            objSock.AbortRead()
-                        End Sub).Start()
+        Call New Thread(AddressOf AbortLater).Start(objSock)
         Assert.Equal(cSocket.eErrorCodes.eTimeOut, objSock.Read2(20, 10, "", 0).m_eErrorCode)
         Assert.Equal("Aborted", objSock.GetLastError)
         Assert.True(Now < dtStart.AddSeconds(5))
@@ -103,10 +101,7 @@ Public Class SocketTests
         dtStart = Now
         objSock.WaitForBytes(1, TestMaster.NewFolder)
         Assert.True(Now >= dtStart.AddMilliseconds(900))
-        Call New Thread(Sub()
-                            Thread.Sleep(200)
-                            objPeer.Send(New Byte() {1, 2, 3})
-                        End Sub).Start()
+        Call New Thread(AddressOf SendLater).Start(objPeer)
         objSock.WaitForBytes(10, TestMaster.NewFolder)
         Assert.True(Now < dtStart.AddSeconds(5))
         Dim arrBuff(9) As Byte
@@ -132,25 +127,39 @@ Public Class SocketTests
         Assert.False(objSock.ReConnect)
     End Sub
 
+    Private Shared Sub AbortLater(ByVal objSock As Object)
+        Thread.Sleep(200)
+        CType(objSock, cSocket).AbortRead()
+    End Sub
+
+    Private Shared Sub SendLater(ByVal objPeer As Object)
+        Thread.Sleep(200)
+        CType(objPeer, Socket).Send(New Byte() {1, 2, 3})
+    End Sub
+
+    ''' <summary>
+    ''' Answers two TLS 1.2 clients of objListener with m_objCert: "got " and the 4 bytes each sends.
+    ''' </summary>
+    Private Sub ServeTls(ByVal objListener As Object)
+        For i As Integer = 1 To 2
+            Using objClient As TcpClient = CType(objListener, TcpListener).AcceptTcpClient, objSsl As New SslStream(objClient.GetStream)
+                Try
+                    objSsl.AuthenticateAsServer(m_objCert, False, SslProtocols.Tls12, False)
+                    Dim arrBuff(3) As Byte
+                    objSsl.Read(arrBuff, 0, 4)
+                    objSsl.Write(Encoding.Default.GetBytes("got " & Encoding.Default.GetString(arrBuff) & vbLf))
+                    objSsl.Flush()
+                Catch ex As Exception
+                End Try
+            End Using
+        Next
+    End Sub
+
     <Fact>
     Public Sub Tls12WithSelfSignedCertificate()
-        Dim objCert As New X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestCert.pfx"), "")
+        m_objCert = New X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestCert.pfx"), "")
         Dim objListener As TcpListener = Listen()
-        Dim objServer As Task = Task.Run(
-            Sub()
-                For i As Integer = 1 To 2
-                    Using objClient As TcpClient = objListener.AcceptTcpClient, objSsl As New SslStream(objClient.GetStream)
-                        Try
-                            objSsl.AuthenticateAsServer(objCert, False, SslProtocols.Tls12, False)
-                            Dim arrBuff(3) As Byte
-                            objSsl.Read(arrBuff, 0, 4)
-                            objSsl.Write(Encoding.Default.GetBytes("got " & Encoding.Default.GetString(arrBuff) & vbLf))
-                            objSsl.Flush()
-                        Catch ex As Exception
-                        End Try
-                    End Using
-                Next
-            End Sub)
+        Dim objServer As Task = Task.Factory.StartNew(AddressOf ServeTls, objListener)
 
         Dim objSock As New cSocket
         objSock.UseSSLVersion = cSocket.eSSL.eSSL12

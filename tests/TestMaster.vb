@@ -26,12 +26,14 @@ Public Class TestMaster
         File.WriteAllText(AppPath & "IRC.txt", szSettings)
         File.WriteAllText(TillPath & "IRC.txt", Settings(2, True))
         Port = If(iPort > 0, iPort, FreePort())
-        AddHandler Server.Status, Sub(s, e)
-                                      SyncLock StatusLines
-                                          StatusLines.Add(e.Message)
-                                      End SyncLock
-                                  End Sub
+        AddHandler Server.Status, AddressOf OnStatus
         Assert.True(Server.StartServer(AppPath, Port, EposComms.cTCPServer2.eNumServerType.eEposServer, True, ThreadPriority.Normal, False))
+    End Sub
+
+    Private Sub OnStatus(ByVal sender As Object, ByVal e As EposComms.cTCPServer2.TCPServerEventArgs)
+        SyncLock StatusLines
+            StatusLines.Add(e.Message)
+        End SyncLock
     End Sub
 
     ''' <summary>

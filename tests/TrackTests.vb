@@ -7,6 +7,11 @@ Imports StoreCodes = EposComms.cTCPClient2.cStoreTrackResult.eNumErrorCodes
 
 Public Class TrackTests
     Private Const TABLE As cTransaction.eTrackType = cTransaction.eTrackType.Table
+    Private ReadOnly m_arrUpdated As New List(Of String)
+
+    Private Sub OnTrackUpdated(ByVal sender As Object, ByVal e As cTCPServer2.TrackUpdatedEventArgs)
+        m_arrUpdated.Add(e.GUID)
+    End Sub
 
     Private Shared Function Clerk(ByVal lClerkID As Long) As cClerkRec
         Return New cClerkRec With {.ClerkID = lClerkID}
@@ -15,9 +20,9 @@ Public Class TrackTests
     ''' <summary>
     ''' Till iEcr of the master's settings, connected to it.
     ''' </summary>
-    Private Shared Function TillAs(ByVal m As TestMaster, ByVal iEcr As Integer) As cTCPClient2
-        Dim objTill As New cTCPClient2(m.TillPath, cGlobal.FindTerminal(m.AppPath, iEcr, Nothing))
-        Assert.True(objTill.Connect("127.0.0.1", m.Port))
+    Private Shared Function TillAs(ByVal objMaster As TestMaster, ByVal iEcr As Integer) As cTCPClient2
+        Dim objTill As New cTCPClient2(objMaster.TillPath, cGlobal.FindTerminal(objMaster.AppPath, iEcr, Nothing))
+        Assert.True(objTill.Connect("127.0.0.1", objMaster.Port))
         Return objTill
     End Function
 
@@ -37,10 +42,9 @@ Public Class TrackTests
 
     <Fact>
     Public Sub OpenStoreListAndRemove()
-        Using m As New TestMaster
-            Dim objTill As cTCPClient2 = m.Till
-            Dim arrUpdated As New List(Of String)
-            AddHandler m.Server.OnTrackUpdated, Sub(s, e) arrUpdated.Add(e.GUID)
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
+            AddHandler objMaster.Server.OnTrackUpdated, AddressOf OnTrackUpdated
             Assert.Equal(Codes.TrackNotOnMaster, Open(objTill, 5, False).eReturn)
             Dim objOpen As cTCPClient2.TrackResult = Open(objTill, 5)
             Assert.Equal(Codes.TrackOK, objOpen.eReturn)
@@ -49,7 +53,7 @@ Public Class TrackTests
             Assert.Equal(5L, objTrans.Offset)
             objTrans.Items.AddRange({"Beer", "Wine"})
             Assert.Equal(StoreCodes.eOK, Store(objTill, objTrans))
-            Assert.Equal({objTrans.TransactionGUID}, arrUpdated.ToArray)
+            Assert.Equal({objTrans.TransactionGUID}, m_arrUpdated.ToArray)
 
             Dim objRec As cTrackMasterRec = FirstRec(objTill.GetTracksList(1, TABLE, False, False, False, 0))
             Assert.Equal(2L, objRec.m_lItems)
@@ -62,10 +66,10 @@ Public Class TrackTests
             Assert.Equal(1L, objTill.TrackCount(False, False))
 
             Dim szError As String = String.Empty
-            Directory.CreateDirectory(m.TillPath & "Temp")
+            Directory.CreateDirectory(objMaster.TillPath & "Temp")
             Assert.Equal(2, objTill.GetTransaction(objRec.m_szFileName, szError).Items.Count)
             Assert.Equal(2, objTill.GetTrackForBillPrint(objRec.m_szFileName, True).m_objTrans.Items.Count)
-            Assert.True(objTill.GetMasterTrackFile(objRec.m_szFileName, m.TillPath & "copy.bin"))
+            Assert.True(objTill.GetMasterTrackFile(objRec.m_szFileName, objMaster.TillPath & "copy.bin"))
             Assert.Equal(2L, Open(objTill, 5, False).lItemsOnTrack)
             Assert.Equal(StoreCodes.eOK, objTill.RemoveTrackFromMaster(objTrans.TransactionGUID, False, False, 1.5D, "", True, TABLE, 5).m_eErrorCode)
             Assert.Equal(0L, objTill.TrackCount(False, False))
@@ -75,8 +79,8 @@ Public Class TrackTests
 
     <Fact>
     Public Sub SuspendedRemoveByNameDeleteAndClear()
-        Using m As New TestMaster
-            Dim objTill As cTCPClient2 = m.Till
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
             Dim szOne As String = Open(objTill, 1).objTrans.TransactionGUID
             Dim szTwo As String = Open(objTill, 2, True, 5, True).objTrans.TransactionGUID
             Assert.True(objTill.AnySuspendedTracks(1, 5, szOne, False, False))
@@ -96,9 +100,9 @@ Public Class TrackTests
 
     <Fact>
     Public Sub LockedTrackIsRefusedUntilReleased()
-        Using m As New TestMaster
-            Dim objBar As cTCPClient2 = m.Till
-            Dim objMain As cTCPClient2 = TillAs(m, 1)
+        Using objMaster As New TestMaster
+            Dim objBar As cTCPClient2 = objMaster.Till
+            Dim objMain As cTCPClient2 = TillAs(objMaster, 1)
             Dim objOpen As cTCPClient2.TrackResult = Open(objBar, 7)
             Dim szName As String = objOpen.objTrans.TransactionGUID
             Dim objRefused As cTCPClient2.TrackResult = Open(objMain, 7, True, 6)
@@ -123,7 +127,7 @@ Public Class TrackTests
             Assert.False(objBar.EditTrackMasterField(szName, "NoSuchField", "1", Clerk(5)))
             Assert.Equal(Codes.TrackOK, Open(objBar, 7).eReturn)
             Assert.True(objMain.ResetAllTrackLocks(True, Clerk(6)))
-            Assert.True(File.Exists(m.TillPath & "DeviceDateTime.txt"))
+            Assert.True(File.Exists(objMaster.TillPath & "DeviceDateTime.txt"))
             Dim objRec As cTrackMasterRec = FirstRec(objMain.GetMasterTracksList)
             Assert.Equal("Window", objRec.m_szDescription)
             Assert.Equal(0, objRec.m_iLockedOnEcr)
@@ -135,9 +139,9 @@ Public Class TrackTests
 
     <Fact>
     Public Sub StaleStoreGetsTrackChanged()
-        Using m As New TestMaster
-            Dim objBar As cTCPClient2 = m.Till
-            Dim objMain As cTCPClient2 = TillAs(m, 1)
+        Using objMaster As New TestMaster
+            Dim objBar As cTCPClient2 = objMaster.Till
+            Dim objMain As cTCPClient2 = TillAs(objMaster, 1)
             Dim objTrans As cTransaction = Open(objBar, 3).objTrans
             Assert.Equal(StoreCodes.eOK, Store(objBar, objTrans))
             Dim objTheirs As cTransaction = Open(objMain, 3, False, 6).objTrans
@@ -154,18 +158,18 @@ Public Class TrackTests
 
     <Fact>
     Public Sub UpdateRenumberAndChangeGUID()
-        Using m As New TestMaster
-            Dim objTill As cTCPClient2 = m.Till
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
             Dim objTrans As cTransaction = Open(objTill, 4).objTrans
             Store(objTill, objTrans)
             Dim objUpdate As cTCPClient2.TrackResult = objTill.GetTrackForUpdate(objTrans.TransactionGUID, Clerk(5))
             Assert.Equal(Codes.TrackOK, objUpdate.eReturn)
             Assert.Equal(2, FirstRec(objTill.GetMasterTracksList).m_iLockedOnEcr)
             objUpdate.objTrans.Items.Add("Tea")
-            Assert.True(objTill.StoreTrackAfterUpdate(m.TillPath, objUpdate.objTrans, Clerk(5), 2))
+            Assert.True(objTill.StoreTrackAfterUpdate(objMaster.TillPath, objUpdate.objTrans, Clerk(5), 2))
             objUpdate.objTrans.Items.Add("Cake")
-            objUpdate.objTrans.Serialize(m.TillPath & "update.Bin", String.Empty)
-            Assert.True(objTill.UpdateTrackInfo(5, 1, objUpdate.objTrans, New FileStream(m.TillPath & "update.Bin", FileMode.Open), False, 2, True))
+            objUpdate.objTrans.Serialize(objMaster.TillPath & "update.Bin", String.Empty)
+            Assert.True(objTill.UpdateTrackInfo(5, 1, objUpdate.objTrans, New FileStream(objMaster.TillPath & "update.Bin", FileMode.Open), False, 2, True))
             Assert.Equal(2L, FirstRec(objTill.GetMasterTracksList).m_lItems)
 
             Dim ms As New MemoryStream
@@ -178,7 +182,7 @@ Public Class TrackTests
             Dim objNew As New cTransaction With {.TrackType = cTransaction.eTrackType.RoomSlip, .Offset = 1, .Location = 1}
             Assert.False(objTill.ChangeTransactionGUID(objTrans.TransactionGUID, objNew).m_bError)
             Dim szError As String = String.Empty
-            Directory.CreateDirectory(m.TillPath & "Temp")
+            Directory.CreateDirectory(objMaster.TillPath & "Temp")
             Assert.Equal(cTransaction.eTrackType.RoomSlip, objTill.GetTransaction(objNew.TransactionGUID, szError).TrackType)
             Assert.Null(objTill.GetTransaction(objTrans.TransactionGUID, szError))
             Assert.True(objTill.ChangeTransactionGUID(objTrans.TransactionGUID, objNew).m_bError)
@@ -187,8 +191,8 @@ Public Class TrackTests
 
     <Fact>
     Public Sub MoveTrackToAnotherTable()
-        Using m As New TestMaster
-            Dim objTill As cTCPClient2 = m.Till
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
             Dim objOne As cTransaction = Open(objTill, 1).objTrans
             objOne.Items.Add("Beer")
             Store(objTill, objOne)
@@ -208,11 +212,11 @@ Public Class TrackTests
 
     <Fact>
     Public Sub BackupTracksAreKeptListedAndRemoved()
-        Using m As New TestMaster
-            Dim objTill As cTCPClient2 = m.Till
-            Directory.CreateDirectory(m.TillPath & "BackupToSend")
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
+            Directory.CreateDirectory(objMaster.TillPath & "BackupToSend")
             Dim objTrans As New cTransaction With {.Location = 4}
-            objTrans.Serialize(m.TillPath & "BackupToSend\b1.Bin", String.Empty)
+            objTrans.Serialize(objMaster.TillPath & "BackupToSend\b1.Bin", String.Empty)
             Assert.True(objTill.SendBackupTrack("b1"))
             Assert.Equal(1L, objTill.TrackCount(False, True))
             Assert.Equal(objTrans.TransactionGUID, FirstRec(objTill.GetBackupTracks(4).m_CollTracks).m_szTransGUID)
@@ -245,8 +249,8 @@ Public Class TrackTests
 
     <Fact>
     Public Sub ClerkStatusIsKeptPerTill()
-        Using m As New TestMaster
-            Dim objTill As cTCPClient2 = m.Till
+        Using objMaster As New TestMaster
+            Dim objTill As cTCPClient2 = objMaster.Till
             Assert.True(objTill.SetClerkStatus(3, 7, True))
             Dim objStatus As cTCPServer2.cClerkStatus = CType(cTCPServer2.GetClerkStatus(2), cTCPServer2.cClerkStatus)
             Assert.Equal(7L, objStatus.Clerk)
