@@ -514,7 +514,7 @@ Partial Public Class cTCPSession
     Private Function ReceiveTrack(ByVal szFile As String, ByVal lSize As Long) As cTransaction
         Dim szTemp As String = szFile & ".tmp"
         Dim objTrans As cTransaction = Nothing
-        If ReceiveFile(szTemp, lSize) Then objTrans = cTransaction.Deserialize(szTemp, True)
+        If ReceiveFile(szTemp, lSize) Then objTrans = cTransaction.Deserialize(szTemp)
         If objTrans Is Nothing Then
             Reply("Cannot DeSerialize Track")
         Else
