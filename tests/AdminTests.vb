@@ -120,11 +120,12 @@ Public Class AdminTests
             Assert.Equal(objMaster.AppPath & "DbConfig.txt", m_szRecache)
             Dim szNew As String = TestMaster.NewFolder
             File.WriteAllText(Path.Combine(objMaster.AppPath, "TrackMaster", "t.Bin"), "x")
-            objMaster.StatusLines.Clear()
+            Dim iSeen As Integer = objMaster.StatusLines.Count
             Assert.True(objMaster.Till.SetWorkingFolder(szNew))
             Assert.Equal(szNew, m_szFolder)
             ' The status lines count the new folder's tracks.
-            Assert.Contains("Master Tracks                   = 0", objMaster.StatusLines)
+            Dim arrLines As List(Of String) = objMaster.StatusLines
+            Assert.Contains("Master Tracks                   = 0", arrLines.GetRange(iSeen, arrLines.Count - iSeen))
             ' The next session works in the new folder.
             Assert.True(objMaster.Till.UpdateDbConfig("x"))
             Assert.True(File.Exists(szNew & "DbConfig.txt"))

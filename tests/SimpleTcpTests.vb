@@ -60,6 +60,15 @@ Public Class SimpleTcpTests
         If Not e.Message.StartsWith("Recv: ") Then AddEvent("Data", e)
     End Sub
 
+    ''' <summary>
+    ''' A copy of the events so far, as the server's threads may add more meanwhile.
+    ''' </summary>
+    Private Function Events() As List(Of String)
+        SyncLock m_arrEvents
+            Return New List(Of String)(m_arrEvents)
+        End SyncLock
+    End Function
+
     Private Function Count(ByVal szPrefix As String) As Integer
         Dim iCount As Integer
         SyncLock m_arrEvents
@@ -97,7 +106,7 @@ Public Class SimpleTcpTests
         Dim iPort As Integer
         Dim objServer As cSimpleTCPServer = StartServer(False, 10, 0, cSimpleTCPServer.eEncodingMethod.eASCii, iPort)
         Assert.True(objServer.IsListening)
-        Assert.Contains("Status:Server Started On Port: " & iPort, m_arrEvents)
+        Assert.Contains("Status:Server Started On Port: " & iPort, Events)
 
         Dim objClient As New cSimpleTCPClient
         objClient.CheckConnectedWithPoll = True
@@ -107,7 +116,7 @@ Public Class SimpleTcpTests
         Assert.Equal(cSimpleTCPClient.eErrorCode.eDisconnected, objClient.GetPacket(5, 0, 10).m_eErrorCode)
         objClient.Close()
         WaitForCount("End:", 1)
-        Assert.Contains("Packet:hello", m_arrEvents)
+        Assert.Contains("Packet:hello", Events)
         Assert.Equal(1, Count("Start:New Session Started: 127.0.0.1"))
 
         ' Code page 858 in ASCII mode: 130 is e-acute.
@@ -116,12 +125,12 @@ Public Class SimpleTcpTests
             Assert.Equal(6, objRaw.GetStream.ReadByte)
         End Using
         WaitForCount("End:", 2)
-        Assert.Contains("Packet:" & ChrW(&HE9), m_arrEvents)
-        Assert.Equal(2, Count("Connect:"))
+        Assert.Contains("Packet:" & ChrW(&HE9), Events)
+        WaitForCount("Connect:", 2)
 
         objServer.StopServer()
         Assert.False(objServer.IsListening)
-        Assert.Contains("Status:Server Stopped", m_arrEvents)
+        Assert.Contains("Status:Server Stopped", Events)
         Assert.True(New cSimpleTCPClient().Connect("127.0.0.1", iPort).m_bError)
     End Sub
 
@@ -184,9 +193,9 @@ Public Class SimpleTcpTests
             WaitForCount("Data:", 1)
             objPeer.Send(Encoding.Default.GetBytes("p2" & vbLf))
             WaitForCount("Data:", 2)
-            Assert.Equal({"Data:p1", "Data:p2"}, m_arrEvents)
+            Assert.Equal({"Data:p1", "Data:p2"}, Events)
             objClient.Close()
-            Assert.Contains("End:Disconnected", m_arrEvents)
+            Assert.Contains("End:Disconnected", Events)
             Assert.False(objClient.Connected)
         End Using
     End Sub

@@ -19,7 +19,7 @@ Public Class TestMaster
     Public ReadOnly TillPath As String = NewFolder()
     Public ReadOnly Port As Integer
     Public ReadOnly Server As New EposComms.cTCPServer2
-    Public ReadOnly StatusLines As New List(Of String)
+    Private ReadOnly m_arrStatusLines As New List(Of String)
 
     Public Sub New(Optional ByVal szSettings As String = Nothing, Optional ByVal iPort As Integer = 0)
         If szSettings Is Nothing Then szSettings = Settings(1, True)
@@ -31,10 +31,19 @@ Public Class TestMaster
     End Sub
 
     Private Sub OnStatus(ByVal sender As Object, ByVal e As EposComms.cTCPServer2.TCPServerEventArgs)
-        SyncLock StatusLines
-            StatusLines.Add(e.Message)
+        SyncLock m_arrStatusLines
+            m_arrStatusLines.Add(e.Message)
         End SyncLock
     End Sub
+
+    ''' <summary>
+    ''' A copy of the master's status lines so far, as its sessions may add more meanwhile.
+    ''' </summary>
+    Public Function StatusLines() As List(Of String)
+        SyncLock m_arrStatusLines
+            Return New List(Of String)(m_arrStatusLines)
+        End SyncLock
+    End Function
 
     ''' <summary>
     ''' A settings file naming iThisEcr as this till; till 1 is the master when bOneIsMaster.
