@@ -6,6 +6,7 @@ Imports System.Threading
 Public Class cSimpleTCPClient
     Private m_objTCPClient As TcpClient
     Private m_bListening As Boolean
+    Private m_arrPending() As Byte = Nothing
 
     Public Enum eErrorCode
         eNone = 0
@@ -166,6 +167,7 @@ Public Class cSimpleTCPClient
                         'Errors in quick succession (which we do), then the loop stops.
                         objConnectResult.m_bError = True
                         objConnectResult.m_szError = "Failed To Connect To " & szIPAddress & ":" & iPort
+                        Close()
                     End If
                 End If
             End If
@@ -219,7 +221,7 @@ Public Class cSimpleTCPClient
     Public Function GetPacket(ByVal iTimeOutSecs As Integer, ByVal bStartMarker As Byte, ByVal bEndMarker As Byte) As cGetPacketResult
         Dim objReply As New cGetPacketResult
         Dim lRecv As Integer
-        Dim objTimer As New EposDatabase.cTimer(0)
+        Dim objTimer As New EposDatabase.cTimer(iTimeOutSecs)
         Dim lTotalRecv As Long = 0
         ' New Byte(1024) holds 1025 bytes, the most a single Receive here can return.
         Dim arrWork() As Byte = New Byte(1024) {}
@@ -251,7 +253,8 @@ Public Class cSimpleTCPClient
                 End If
 
             End If
-            objTimer.TimeOutSeconds = iTimeOutSecs
+            ' Skipping the wait re-arms the timer only after a pass that received bytes.
+            If Not SkipWaitBytes OrElse lRecv > 0 Then objTimer.TimeOutSeconds = iTimeOutSecs
             arrWork.Initialize()
             lRecv = -1
             ' This is the socket receive timeout in milliseconds, so a blocking Receive with
@@ -259,9 +262,9 @@ Public Class cSimpleTCPClient
             ' m_iReceiveTimeout at 10 after the first call.
             ReceiveTimeOut = 10
             ' Skipping the wait goes straight to a blocking Receive bounded by the 10 ms socket
-            ' timeout; the timer is not consulted on this path.
+            ' timeout, until the timer is due.
             If SkipWaitBytes Then
-                lRecv = 1
+                If Not objTimer.TimerNowDue Then lRecv = 1
             Else
                 Do Until lRecv >= 1 OrElse objTimer.TimerNowDue
                     lRecv = Available
@@ -291,7 +294,10 @@ Public Class cSimpleTCPClient
             If lRecv <> -1 Then
                 lTotalRecv += lRecv
                 objReply.AddData(arrWork, lRecv)
-                If objReply.PacketComplete Then Exit Do
+                If objReply.PacketComplete Then
+                    KeepBytesAfter(objReply.m_arrBytes, objReply.m_iEndMarkerPos)
+                    Exit Do
+                End If
             End If
         Loop
         Return objReply
@@ -356,7 +362,7 @@ Public Class cSimpleTCPClient
             Case cSimpleTCPServer.eEncodingMethod.eASCii
                 objEncoder = System.Text.Encoding.Default
             Case cSimpleTCPServer.eEncodingMethod.eUTF8
-                objEncoder = System.Text.Encoding.Default
+                objEncoder = System.Text.Encoding.UTF8
             Case Else
                 objEncoder = System.Text.Encoding.Default
         End Select
@@ -367,7 +373,7 @@ Public Class cSimpleTCPClient
         End If
     End Function
     Public Function Send(ByVal szData As String) As Integer
-        ' Text is always encoded with the system ANSI code page, whatever Encoding is set to.
+        ' Text is encoded as UTF-8 when Encoding says so, else with the system ANSI code page.
         Dim arrBytes() As Byte = ConvertStringToByteArray(szData)
         Dim lRecv As Integer
         ' OnSendData is raised before the attempt and again with the error flag if it fails, so a
@@ -514,9 +520,9 @@ Public Class cSimpleTCPClient
         Public Sub AddData(ByVal arrBytes() As Byte, ByVal lBytesToAdd As Integer)
             AddToArray(arrBytes, m_arrBytes, lBytesToAdd)
         End Sub
-        Dim m_arrBytes As Byte()
+        Friend m_arrBytes As Byte()
         Dim m_iStartMarkerPos As Integer = -1
-        Dim m_iEndMarkerPos As Integer = -1
+        Friend m_iEndMarkerPos As Integer = -1
         Public ReadOnly Property PacketComplete() As Boolean
             Get
                 ' Reading this property clears and rebuilds m_szData, so Data is only filled once
@@ -539,7 +545,7 @@ Public Class cSimpleTCPClient
                     End If
                     If m_iEndMarker > 0 Then
                         If m_iEndMarkerPos = -1 Then
-                            For lCount As Integer = 0 To m_arrBytes.Length - 1
+                            For lCount As Integer = m_iStartMarkerPos + 1 To m_arrBytes.Length - 1
                                 If m_arrBytes(lCount) = m_iEndMarker Then
                                     m_iEndMarkerPos = lCount
                                     Exit For
@@ -605,7 +611,7 @@ Public Class cSimpleTCPClient
                             objEncoder = System.Text.Encoding.Default
                         End If
                     Case cSimpleTCPServer.eEncodingMethod.eUTF8
-                        objEncoder = System.Text.Encoding.Default
+                        objEncoder = System.Text.Encoding.UTF8
                     Case Else
                         objEncoder = System.Text.Encoding.Default
                 End Select
@@ -664,6 +670,14 @@ Public Class cSimpleTCPClient
     End Property
     Public Function Receive(ByRef bytes() As Byte) As Integer
         Dim lRecv As Integer
+        ' Bytes kept from after the last packet come first, and were reported when they arrived.
+        If m_arrPending IsNot Nothing Then
+            Dim arrPending() As Byte = m_arrPending
+            lRecv = Math.Min(arrPending.Length, bytes.Length)
+            Array.Copy(arrPending, bytes, lRecv)
+            KeepBytesAfter(arrPending, lRecv - 1)
+            Return lRecv
+        End If
         Try
             lRecv = m_objTCPClient.Client.Receive(bytes, 0, bytes.Length, SocketFlags.None)
         Catch ex As Exception
@@ -683,6 +697,17 @@ Public Class cSimpleTCPClient
         Return lRecv
     End Function
 
+    ''' <summary>
+    ''' Keeps the bytes after position iPos of arrBytes for the next Receive.
+    ''' </summary>
+    Friend Sub KeepBytesAfter(ByVal arrBytes() As Byte, ByVal iPos As Integer)
+        m_arrPending = Nothing
+        If iPos < arrBytes.Length - 1 Then
+            ReDim m_arrPending(arrBytes.Length - iPos - 2)
+            Array.Copy(arrBytes, iPos + 1, m_arrPending, 0, m_arrPending.Length)
+        End If
+    End Sub
+
     Public ReadOnly Property Available() As Integer
         Get
             Dim iBytesAvailable As Integer = 0
@@ -690,6 +715,7 @@ Public Class cSimpleTCPClient
                 If Not m_objTCPClient.Client Is Nothing Then
                     Try
                         iBytesAvailable = m_objTCPClient.Client.Available
+                        If m_arrPending IsNot Nothing Then iBytesAvailable += m_arrPending.Length
                     Catch ex As Exception
                         iBytesAvailable = 0
                     End Try
@@ -704,6 +730,7 @@ Public Class cSimpleTCPClient
         ' Clearing the flag first lets the DoWork loop end by itself if the abort does not take
         ' effect.
         m_bListening = False
+        m_arrPending = Nothing
         If Not m_objTCPClient Is Nothing Then
             Try
                 m_objTCPClient.Close()

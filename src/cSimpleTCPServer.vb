@@ -67,8 +67,12 @@ Public Class cSimpleTCPServer
         m_bStartMarker = bStartMarker
         m_eEncodingMethod = eEncoding
 
-        ' The listener is built only once. Later calls reuse it, so it stays on the port given
-        ' when it was first created.
+        ' The listener is built once for each port. A call with another port stops the old one
+        ' and builds a new one.
+        If (m_Listener Is Nothing = False) AndAlso CType(m_Listener.LocalEndpoint, IPEndPoint).Port <> m_iPort Then
+            Me.StopServer()
+            m_Listener = Nothing
+        End If
         If (m_Listener Is Nothing = True) Then
             Try
                 m_Listener = New TcpListener(IPAddress.Any, m_iPort)
@@ -251,6 +255,10 @@ Public Class cSimpleTCPServer
             Do While m_Listener.Server.Connected
                 Thread.Sleep(50)
             Loop
+
+            ' Waits up to a second for the accept thread to see the cleared flag and end, so a
+            ' restart cannot set the flag again under it.
+            If (m_ListenThread Is Nothing = False) AndAlso (m_ListenThread Is Thread.CurrentThread = False) Then m_ListenThread.Join(1000)
 
         End If
 

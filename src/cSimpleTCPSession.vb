@@ -83,7 +83,8 @@ Public Class cSimpleTCPSession
         CloseConnection()
     End Sub
     Public Sub AbortSession()
-        CloseConnection()
+        ' The worker thread ends the session and closes the connection itself.
+        m_bEndSession = True
     End Sub
     Private Sub DoWork2()
         m_lThreadID = Thread.CurrentThread.ManagedThreadId
@@ -121,7 +122,7 @@ Public Class cSimpleTCPSession
     End Sub
     Function SendReply(ByVal szData As String, ByVal bWaitForACK As Boolean) As Boolean
         szData &= ChrW(10)
-        If m_objClient.Send(szData) = System.Text.Encoding.Default.GetByteCount(szData) Then
+        If m_objClient.Send(szData) = If(m_eEncoding = cSimpleTCPServer.eEncodingMethod.eUTF8, System.Text.Encoding.UTF8, System.Text.Encoding.Default).GetByteCount(szData) Then
             If bWaitForACK Then
                 Dim szReply As String = m_objClient.GetPacket(60, StartMarker, EndMarker).Data
                 If szReply = ChrW(6) Then
@@ -242,7 +243,7 @@ Public Class cSimpleTCPSession
             End Set
         End Property
         Private m_iStartMarkerPos As Integer = -1
-        Private m_iEndMarkerPos As Integer = -1
+        Friend m_iEndMarkerPos As Integer = -1
         Public Property DataString() As String
             Get
                 If m_szData Is Nothing Then
@@ -364,6 +365,7 @@ Public Class cSimpleTCPSession
                         End If
                     Else
                         m_szData = ConvertByteArrayToString(m_arrBytes)
+                        Return True
                     End If
 
                 End If
@@ -385,7 +387,7 @@ Public Class cSimpleTCPSession
                         End If
 
                     Case cSimpleTCPServer.eEncodingMethod.eUTF8
-                        enctype = System.Text.Encoding.Default
+                        enctype = System.Text.Encoding.UTF8
                     Case Else
                         enctype = System.Text.Encoding.Default
                 End Select
@@ -459,7 +461,10 @@ Public Class cSimpleTCPSession
                 If Not lDataRead = -1 Then
                     lTotalBytesRead += lDataRead
                     tcpResult.AddData(arrBuffer, lDataRead)
-                    If tcpResult.PacketComplete Then Exit Do
+                    If tcpResult.PacketComplete Then
+                        If m_iEndMarker > 0 Then m_objClient.KeepBytesAfter(tcpResult.m_arrBytes, tcpResult.m_iEndMarkerPos)
+                        Exit Do
+                    End If
                 End If
             End If
 

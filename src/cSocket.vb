@@ -43,6 +43,7 @@ Private m_bIgnoreCertErrors As Boolean = False
 Private m_lRecieveBuffLen As Integer = 60000
 
 Private m_objNetworkStream As NetworkStream = Nothing
+Private m_arrPending() As Byte = Nothing
 Private m_objSSLStream As SslStream = Nothing
 
 Private m_szHostName As String = String.Empty
@@ -57,19 +58,9 @@ Private m_eSSLVer As eSSL
 ''' </summary>
 Public Function ReConnect() As Boolean
 
-    If m_objSocket Is Nothing Then
-        ReConnect = False
-        Exit Function
-    End If
-
-    If m_objSocket.RemoteEndPoint Is Nothing Then
-        ReConnect = False
-        Exit Function
-    End If
-
     Dim szServerIP As String = String.Empty
 
-    szServerIP = CType(m_objSocket.RemoteEndPoint, IPEndPoint).Address.ToString
+    szServerIP = Me.Server
 
     If m_szHostName.Length > 0 Then
 
@@ -101,7 +92,15 @@ Dim iBytesRead As Integer = 0
 
     Else
 
-        If UseSSLVersion <> eSSL.eNONE Then
+        If m_arrPending IsNot Nothing Then
+
+            'bytes kept from after the last packet come first
+            Dim arrPending() As Byte = m_arrPending
+            iBytesRead = Math.Min(arrPending.Length, arrRecieveByteBuffer.Length)
+            Array.Copy(arrPending, arrRecieveByteBuffer, iBytesRead)
+            KeepBytesAfter(arrPending, iBytesRead - 1)
+
+        ElseIf UseSSLVersion <> eSSL.eNONE Then
 
             If m_objSSLStream IsNot Nothing Then
 
@@ -133,6 +132,20 @@ Dim iBytesRead As Integer = 0
     Return iBytesRead
 
 End Function
+
+''' <summary>
+''' Keep the bytes after position iPos of arrBytes for the next read
+''' </summary>
+Private Sub KeepBytesAfter(ByVal arrBytes() As Byte, ByVal iPos As Integer)
+
+    m_arrPending = Nothing
+
+    If iPos < arrBytes.Length - 1 Then
+        ReDim m_arrPending(arrBytes.Length - iPos - 2)
+        Array.Copy(arrBytes, iPos + 1, m_arrPending, 0, m_arrPending.Length)
+    End If
+
+End Sub
 
 ''' <summary>
 ''' Add bytes to array
@@ -244,6 +257,7 @@ Dim objReadResult As New cReadResult
                 'we have the end marker so we have a complete packet. Remove end marker
                 objReadResult.m_szData = GetString(objReadResult.m_arrBytes, 0, iChar)
                 objReadResult.m_bPacketComplete = True
+                KeepBytesAfter(objReadResult.m_arrBytes, iChar)
             Else
                 objReadResult.m_szData = GetString(objReadResult.m_arrBytes, 0, objReadResult.m_arrBytes.Length)
             End If
@@ -360,6 +374,7 @@ Dim objReadResult As New cReadResult
                 'we have the end marker so we have a complete packet. Remove end marker
                 objReadResult.m_szData = GetString(objReadResult.m_arrBytes, 0, iChar)
                 objReadResult.m_bPacketComplete = True
+                KeepBytesAfter(objReadResult.m_arrBytes, iChar)
             Else
 
                 objReadResult.m_szData = GetString(objReadResult.m_arrBytes, 0, objReadResult.m_arrBytes.Length)
@@ -486,6 +501,7 @@ Dim bFirstLoop As Boolean = True
                 'we have the end marker so we have a complete packet. Remove end marker
                 objReadResult.m_szData = GetString(objReadResult.m_arrBytes, 0, iChar)
                 objReadResult.m_bPacketComplete = True
+                KeepBytesAfter(objReadResult.m_arrBytes, iChar)
             Else
 
                 objReadResult.m_szData = GetString(objReadResult.m_arrBytes, 0, objReadResult.m_arrBytes.Length)
@@ -870,9 +886,12 @@ Dim bSuccess As Boolean = False
         End Try
 
         If arrIPs Is Nothing = False Then
-            If arrIPs.Length = 1 Then
-                szIP = arrIPs(0).ToString
-            End If
+            For Each objIP As IPAddress In arrIPs
+                If objIP.AddressFamily = AddressFamily.InterNetwork Then
+                    szIP = objIP.ToString
+                    Exit For
+                End If
+            Next
 
         End If
     Else
@@ -939,7 +958,8 @@ Public Function RecieveFrom(ByVal buffer() As Byte, ByVal offset As Integer, ByV
     Try
         Return m_objSocket.ReceiveFrom(buffer, offset, size, socketFlags, remoteEP)
     Catch ex As Exception
-        Return 0
+        m_szLastError = ex.Message
+        Return -1
     End Try
 
 End Function
@@ -971,6 +991,7 @@ Public ReadOnly Property Available() As Integer
         Else
             Try
                 iTempAvail = m_objSocket.Available
+                If m_arrPending IsNot Nothing Then iTempAvail = iTempAvail + m_arrPending.Length
             Catch ex As Exception
                 iTempAvail = 0
             End Try
@@ -1059,6 +1080,8 @@ Public ReadOnly Property Connected() As Boolean
 End Property
 
 Public Sub Close()
+
+    m_arrPending = Nothing
 
     If m_objNetworkStream IsNot Nothing Then
         Try

@@ -9,6 +9,8 @@ Imports Xunit
 Public Class SimpleTcpTests
 
     Private ReadOnly m_arrEvents As New List(Of String)
+    Private m_objSession As cSimpleTCPSession
+    Private m_eSkipWaitResult As cSimpleTCPClient.eErrorCode = cSimpleTCPClient.eErrorCode.eNone
 
     ''' <summary>
     ''' A server on 127.0.0.1 (from the app folder's IRC.txt) and a free port, its events kept in
@@ -39,7 +41,16 @@ Public Class SimpleTcpTests
     End Sub
 
     Private Sub OnSessionStart(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        m_objSession = CType(sender, cSimpleTCPSession)
         AddEvent("Start", e)
+    End Sub
+
+    Private Sub OnSessionEnd(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
+        AddEvent("SessionEnd", e)
+    End Sub
+
+    Private Sub GetPacketSkippingWait(ByVal objClient As Object)
+        m_eSkipWaitResult = CType(objClient, cSimpleTCPClient).GetPacket(1, 0, 10).m_eErrorCode
     End Sub
 
     Private Sub OnConnect(ByVal sender As Object, ByVal e As cSimpleTCPServer.TCPServerEventArgs)
@@ -132,6 +143,17 @@ Public Class SimpleTcpTests
         Assert.False(objServer.IsListening)
         Assert.Contains("Status:Server Stopped", Events)
         Assert.True(New cSimpleTCPClient().Connect("127.0.0.1", iPort).m_bError)
+
+        ' Restarted on another port and with no end marker, each read is a packet.
+        Dim iNewPort As Integer = TestMaster.FreePort
+        Assert.True(objServer.StartServer(iNewPort, "", False, 0, 0, cSimpleTCPServer.eEncodingMethod.eASCii))
+        Using objRaw As New TcpClient("127.0.0.1", iNewPort)
+            objRaw.ReceiveTimeout = 5000
+            objRaw.GetStream.Write(New Byte() {104, 105}, 0, 2)
+            Assert.Equal(6, objRaw.GetStream.ReadByte)
+        End Using
+        Assert.Contains("Packet:hi", Events)
+        objServer.StopServer()
     End Sub
 
     <Fact>
@@ -149,9 +171,13 @@ Public Class SimpleTcpTests
             Assert.Equal(2.5, objReply.ReplyDouble(2))
             Assert.Equal("got " & szText & Chr(4) & "2.5", objReply.DataNoCR)
         Next
+        ' Two packets in one send get a reply each.
+        objClient.Send(Chr(2) & "x" & Chr(3) & Chr(2) & "y" & Chr(3))
+        Assert.Equal("got x", objClient.GetPacket(5, 0, 10).ReplyString(1))
+        Assert.Equal("got y", objClient.GetPacket(5, 0, 10).ReplyString(1))
         objClient.Send(Chr(2) & "DISCONNECT" & Chr(3))
         WaitForCount("End:", 1)
-        Assert.Equal(2, Count("Packet:"))
+        Assert.Equal(4, Count("Packet:"))
 
         Dim objIdle As New cSimpleTCPClient
         objIdle.CheckConnectedWithPoll = True
@@ -161,6 +187,16 @@ Public Class SimpleTcpTests
         WaitForDisconnect(objIdle)
         Assert.Equal(cSimpleTCPClient.eErrorCode.eDisconnected, objIdle.GetPacket(5, 0, 10).m_eErrorCode)
         Assert.Equal(2, Count("End:"))
+
+        ' A session aborted from another thread ends once.
+        Dim objAborted As New cSimpleTCPClient
+        Assert.False(objAborted.Connect("127.0.0.1", iPort).m_bError)
+        WaitForCount("Start:", 3)
+        AddHandler m_objSession.OnDisconnect, AddressOf OnSessionEnd
+        m_objSession.AbortSession()
+        WaitForDisconnect(objAborted)
+        Thread.Sleep(100)
+        Assert.Equal(1, Count("SessionEnd:"))
         Assert.Equal(0, Count("Status:FAILED"))
         objServer.StopServer()
     End Sub
@@ -169,8 +205,8 @@ Public Class SimpleTcpTests
     Public Sub ClientConnectsGetsPacketsAndListens()
         Dim objClient As New cSimpleTCPClient
         Dim iRefused As Integer = TestMaster.FreePort
-        Assert.Equal("Failed To Connect To 127.0.0.1:" & iRefused, objClient.Connect("127.0.0.1", iRefused).m_szError)
         Assert.StartsWith("Failed To Parse IP", objClient.Connect("no.such.address", 1).m_szError)
+        Assert.Equal("Failed To Connect To 127.0.0.1:" & iRefused, objClient.Connect("127.0.0.1", iRefused).m_szError)
 
         Dim objListener As New TcpListener(IPAddress.Loopback, 0)
         objListener.Start()
@@ -182,9 +218,18 @@ Public Class SimpleTcpTests
             Dim arrBuff(2) As Byte
             Assert.Equal(3, objPeer.Receive(arrBuff))
 
-            objPeer.Send(New Byte() {65, 2, 66, 3})
+            ' An end marker before the start marker is passed over; a second packet in the same
+            ' read is kept for the next GetPacket.
+            objPeer.Send(New Byte() {65, 3, 2, 66, 3, 2, 67, 3})
             Assert.Equal("B", objClient.GetPacket(2, 2, 3).Data)
+            Assert.Equal("C", objClient.GetPacket(2, 2, 3).Data)
             Assert.Equal(cSimpleTCPClient.eErrorCode.eTimeOut, objClient.GetPacket(1, 0, 10).m_eErrorCode)
+            objClient.SkipWaitBytes = True
+            Dim objGet As New Thread(AddressOf GetPacketSkippingWait)
+            objGet.Start(objClient)
+            Assert.True(objGet.Join(5000))
+            Assert.Equal(cSimpleTCPClient.eErrorCode.eTimeOut, m_eSkipWaitResult)
+            objClient.SkipWaitBytes = False
 
             AddHandler objClient.OnRecieveData, AddressOf OnClientData
             AddHandler objClient.OnDisconnect, AddressOf OnEnd

@@ -62,6 +62,10 @@ Public Class SocketTests
             ' No start marker (0): the data is kept whole.
             objPeer.Send(Encoding.Default.GetBytes("plain" & vbLf))
             Assert.Equal("plain", objSock.Read(2, 10, "", 0).DataString)
+            ' Two packets in one read: the second is kept for the next read.
+            objPeer.Send(Encoding.Default.GetBytes("one" & vbLf & "two" & vbLf))
+            Assert.Equal("one", objSock.Read2(2, 10, "", 0).DataString)
+            Assert.Equal("two", objSock.Read(2, 10, "").DataString)
         End Using
 
         Assert.True(objSock.ReConnect)
@@ -69,6 +73,10 @@ Public Class SocketTests
             objSock.Send("again")
             Assert.Equal("again", Receive(objPeer, 5))
         End Using
+        ' ReConnect still knows the server once the socket is closed.
+        objSock.Close()
+        Assert.True(objSock.ReConnect)
+        objListener.AcceptSocket.Close()
         ' After a connect by IP, ReConnect goes back to that IP, not to the host named before.
         Assert.False(objSock.Connect("nosuchhost.invalid", PortOf(objListener)))
         Assert.True(objSock.Connect("127.0.0.1", PortOf(objListener)))
