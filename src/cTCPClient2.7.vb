@@ -41,7 +41,7 @@ Partial Public Class cTCPClient2
 
         ' This job waits 10 seconds, not RECIEVE_TIMEOUT_SECONDS. Field order differs from
         ' RemoveTrackFromMaster: here bFinalize is seventh, followed by iTransPOS.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
+        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
 
         If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
@@ -77,7 +77,7 @@ Partial Public Class cTCPClient2
 
         ' bLogoffClerk leads the field list here, and bFinalize comes last. This job also waits
         ' only 10 seconds.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & dTransTotal & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize, 10)
+        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize, 10)
 
         If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
@@ -355,7 +355,7 @@ Partial Public Class cTCPClient2
         ' The date goes as separate year, month, day, hour, minute and second numbers, so no date
         ' text format has to be agreed. Fields are comma-joined without escaping, so no value may
         ' contain a comma.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TALogonLogoff, iClerkID & "," & iType & "," & dHoursTolerance & "," & lCurrentJob & "," & dtNowDate.Year & "," & dtNowDate.Month & "," & dtNowDate.Day & "," & dtNowDate.Hour & "," & dtNowDate.Minute & "," & dtNowDate.Second, RECIEVE_TIMEOUT_SECONDS)
+        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TALogonLogoff, iClerkID & "," & iType & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture) & "," & lCurrentJob & "," & dtNowDate.Year & "," & dtNowDate.Month & "," & dtNowDate.Day & "," & dtNowDate.Hour & "," & dtNowDate.Minute & "," & dtNowDate.Second, RECIEVE_TIMEOUT_SECONDS)
 
         ' On a comms failure the record is only flagged, not decoded; otherwise cTimeAttendanceRec
         ' parses the reply text.
@@ -375,7 +375,7 @@ Partial Public Class cTCPClient2
 
         Call Log(m_szAppPath, eLogType.ClientCommLog, "In TaStatus ClerkID " & iClerkID & " HoursTolerance " & dHoursTolerance)
 
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance, RECIEVE_TIMEOUT_SECONDS)
+        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture), RECIEVE_TIMEOUT_SECONDS)
 
         If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             res.DecodeReplyString(ccReceivedData.DataString)

@@ -541,7 +541,7 @@ Partial Public Class cTCPClient2
                 sb.Append(m_dtDateTime.Second & ",")
                 sb.Append(m_eType & ",")
                 sb.Append(m_lPLUNo & ",")
-                sb.Append(m_dQty & ",")
+                sb.Append(m_dQty.ToString(Globalization.CultureInfo.InvariantCulture) & ",")
                 sb.Append(m_lReasonCode & ",")
                 sb.Append(m_lStockBufferQty)
 

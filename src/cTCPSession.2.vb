@@ -129,10 +129,9 @@ Partial Public Class cTCPSession
                 SendReply(If(RemoveTrack(arrFields(1), True, eJob), "1"))
 
             Case cTCPServer2.IRCJobTypes.SubTrackFinalized
-                ' GUID, was local, total, EFT ref, type, offset, finalize, trans pos; finalize is read
-                ' from the end, as the total may hold a decimal comma
+                ' GUID, was local, total, EFT ref, type, offset, finalize, trans pos
                 arrFields = SplitData(szData, ","c, 8)
-                SendReply(If(RemoveTrack(arrFields(0), cUtilities.StringToBool(arrFields(arrFields.Length - 2)), eJob), "1"))
+                SendReply(If(RemoveTrack(arrFields(0), cUtilities.StringToBool(arrFields(6)), eJob), "1"))
 
             Case cTCPServer2.IRCJobTypes.DeleteTrack
                 szReply = "Track Not Found"

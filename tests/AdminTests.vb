@@ -38,6 +38,10 @@ Public Class AdminTests
             Assert.Equal(3, colList.Count)
             Assert.Equal(10.0, CType(colList(2), cTimeAttendanceRec).m_dHours)
             Assert.False(CType(colList(3), cTimeAttendanceRec).m_bLoggedOn)
+            Using New CommaCulture
+                objRec = objTill.TaLogonLogoff(8, cTCPClient2.eTALogonType.LogOn, 10.5, 4, dtStart)
+            End Using
+            Assert.Equal({4L, dtStart.Ticks}, {objRec.m_lJob, objRec.m_dtLogOn.Ticks})
         End Using
     End Sub
 

@@ -207,6 +207,9 @@ Public Class OrderTests
             Dim objBalance As Balance = SendStock(objTill, False, StockData.ePLUItemType.eAdjustment, 200, 10, 5)
             Assert.Equal(Balance.eNotifyApiState.eRestock, objBalance.m_eNotifyApiState)
             Assert.Equal(13.0, objBalance.m_dBalance)
+            Using New CommaCulture
+                Assert.Equal(15.5, SendStock(objTill, False, StockData.ePLUItemType.eAdjustment, 200, 2.5, 5).m_dBalance)
+            End Using
             objTill.Disconnect()
         End Using
     End Sub

@@ -86,3 +86,20 @@ Public Class TestMaster
         Next
     End Sub
 End Class
+
+''' <summary>
+''' Until disposed, the calling thread writes numbers as de-DE does, with a decimal comma.
+''' </summary>
+Public Class CommaCulture
+    Implements IDisposable
+
+    Private ReadOnly m_objCulture As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
+
+    Public Sub New()
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Thread.CurrentThread.CurrentCulture = m_objCulture
+    End Sub
+End Class

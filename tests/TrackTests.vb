@@ -71,6 +71,11 @@ Public Class TrackTests
             Assert.Equal(2, objTill.GetTrackForBillPrint(objRec.m_szFileName, True).m_objTrans.Items.Count)
             Assert.True(objTill.GetMasterTrackFile(objRec.m_szFileName, objMaster.TillPath & "copy.bin"))
             Assert.Equal(2L, Open(objTill, 5, False).lItemsOnTrack)
+            ' A total with cents, on a till whose culture writes a decimal comma, keeps the track.
+            Using New CommaCulture
+                Assert.Equal(StoreCodes.eOK, objTill.SubTrackFinalized(objTrans.TransactionGUID, False, 1.5D, "", False, TABLE, 5, 1).m_eErrorCode)
+            End Using
+            Assert.Equal(1L, objTill.TrackCount(False, False))
             Assert.Equal(StoreCodes.eOK, objTill.RemoveTrackFromMaster(objTrans.TransactionGUID, False, False, 1.5D, "", True, TABLE, 5).m_eErrorCode)
             Assert.Equal(0L, objTill.TrackCount(False, False))
             Assert.Contains("Track Not Found", objTill.RemoveTrackFromMaster(objTrans.TransactionGUID, False, False, 0D, "", True, TABLE, 5).m_szError)
