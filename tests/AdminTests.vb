@@ -222,7 +222,7 @@ Public Class AdminTests
             Assert.True(objTill.CompleteReport(2, "ePluSales"))
             Assert.Equal(0L, objTill.GetSalesTotals(2, cReportTotals.eNumReports.ePluSales, 10, 0, 0, 0, dtDay).m_lCount)
             Assert.Equal(9.0, objTill.GetSalesTotals(3, cReportTotals.eNumReports.ePluSales, 10, 0, 0, 0, dtDay).m_dQty)
-            Assert.Equal(cTCPDataBuffer2.enumStatusTypes.OK, objTill.ClearBackOfficeReport("X2").eStatus)
+            Assert.Equal(cTCPDataBuffer2.enumStatusTypes.OK, objTill.ClearBackOfficeReport("X2a").eStatus)
             Assert.Equal({"2,20240301110000,1,0,0,0,0,1,11.5"}, File.ReadAllLines(objMaster.AppPath & "Sales.txt"))
             Assert.False(objTill.CompleteReport(2, "eNoSuchReport"))
         End Using

@@ -63,6 +63,8 @@ Public Class FileTests
             Dim objTill As cTCPClient2 = objMaster.Till
             Dim szLocal As String = Path.Combine(objMaster.TillPath, "got.txt")
             Assert.False(objTill.GetFile("none.txt", "Data", szLocal))
+            ' A till that cannot reach the master gets no file either.
+            Assert.False(New cTCPClient2(objMaster.TillPath, cGlobal.FindTerminal(objMaster.AppPath, 2, Nothing)).GetFile("none.txt", "Data", szLocal))
             Assert.Equal("", objTill.GetProgram(1, "none.*", 5, szLocal))
             Assert.True(objTill.IsTrackMaster)
         End Using

@@ -70,6 +70,7 @@ Public Class TrackTests
             Assert.Equal(2, objTill.GetTransaction(objRec.m_szFileName, szError).Items.Count)
             Assert.Equal(2, objTill.GetTrackForBillPrint(objRec.m_szFileName, True).m_objTrans.Items.Count)
             Assert.True(objTill.GetMasterTrackFile(objRec.m_szFileName, objMaster.TillPath & "copy.bin"))
+            Assert.False(New cTCPClient2(objMaster.TillPath, cGlobal.FindTerminal(objMaster.AppPath, 2, Nothing)).GetMasterTrackFile(objRec.m_szFileName, objMaster.TillPath & "copy.bin"))
             Assert.Equal(2L, Open(objTill, 5, False).lItemsOnTrack)
             ' A total with cents, on a till whose culture writes a decimal comma, keeps the track.
             Using New CommaCulture
