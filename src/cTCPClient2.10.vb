@@ -212,7 +212,7 @@ Partial Public Class cTCPClient2
                         ' before it, m_dtLastProductionDate is left unchanged.
                         m_dtLastProductionDate = MakeDate(iDay, iMonth, iYear, iHour, iMinute, iSecond)
                     Case 8
-                        m_lLastProductionID = StringToInt(arrData(i))
+                        m_lLastProductionID = StringToLong(arrData(i))
                     Case 9
                         m_dLastProductionQty = StringToDouble(arrData(i))
                     Case 10

@@ -736,7 +736,7 @@ Partial Public Class cTCPClient2
         End If
 
         If bResult Then
-            objTransResult = EposDatabase.cTransaction.Deserialize(szFullPath, False, Nothing)
+            objTransResult = EposDatabase.cTransaction.Deserialize(szFullPath, False, szError)
         End If
 
         EposDatabase.cUtilities.DeleteFile(szFullPath)

@@ -481,7 +481,10 @@ Partial Public Class cTCPClient2
             Loop
 
             If m_objClientSocket.Available < 1 Then
-                objDataBuff.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+                ' NOTCONNECTED from the wait loop is kept; only an OK status becomes TIMEOUT.
+                If objDataBuff.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+                    objDataBuff.Status = cTCPDataBuffer2.enumStatusTypes.TIMEOUT
+                End If
                 Exit Do
             End If
 
