@@ -38,6 +38,10 @@ Public Class AdminTests
             Assert.Equal(3, colList.Count)
             Assert.Equal(10.0, CType(colList(2), cTimeAttendanceRec).m_dHours)
             Assert.False(CType(colList(3), cTimeAttendanceRec).m_bLoggedOn)
+            Using New CommaCulture
+                objRec = objTill.TaLogonLogoff(8, cTCPClient2.eTALogonType.LogOn, 10.5, 4, dtStart)
+            End Using
+            Assert.Equal({4L, dtStart.Ticks}, {objRec.m_lJob, objRec.m_dtLogOn.Ticks})
         End Using
     End Sub
 
@@ -218,7 +222,7 @@ Public Class AdminTests
             Assert.True(objTill.CompleteReport(2, "ePluSales"))
             Assert.Equal(0L, objTill.GetSalesTotals(2, cReportTotals.eNumReports.ePluSales, 10, 0, 0, 0, dtDay).m_lCount)
             Assert.Equal(9.0, objTill.GetSalesTotals(3, cReportTotals.eNumReports.ePluSales, 10, 0, 0, 0, dtDay).m_dQty)
-            Assert.Equal(cTCPDataBuffer2.enumStatusTypes.OK, objTill.ClearBackOfficeReport("X2").eStatus)
+            Assert.Equal(cTCPDataBuffer2.enumStatusTypes.OK, objTill.ClearBackOfficeReport("X2a").eStatus)
             Assert.Equal({"2,20240301110000,1,0,0,0,0,1,11.5"}, File.ReadAllLines(objMaster.AppPath & "Sales.txt"))
             Assert.False(objTill.CompleteReport(2, "eNoSuchReport"))
         End Using
