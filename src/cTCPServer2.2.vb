@@ -469,8 +469,13 @@ Partial Public Class cTCPServer2
         End If
 
         m_iPort = iPort
-        ' An existing listener is reused. A new one binds all local addresses. If creation fails,
-        ' the method returns False without raising a status event.
+        ' An existing listener is reused on its own port; a call with another port stops it and
+        ' builds a new one. A new one binds all local addresses. If creation fails, the method
+        ' returns False without raising a status event.
+        If Not m_Listener Is Nothing AndAlso CType(m_Listener.LocalEndpoint, IPEndPoint).Port <> m_iPort Then
+            StopServer(False)
+            m_Listener = Nothing
+        End If
         If m_Listener Is Nothing Then
             Try
                 m_Listener = New TcpListener(IPAddress.Any, m_iPort)
@@ -552,6 +557,10 @@ Partial Public Class cTCPServer2
             While m_Listener.Server.Connected
                 Thread.Sleep(50)
             End While
+
+            ' Waits up to a second for the listen thread to see m_bRunning cleared and end, so a
+            ' restart cannot set it again under that thread.
+            If Not m_ListenThread Is Nothing AndAlso Not m_ListenThread Is Thread.CurrentThread Then m_ListenThread.Join(1000)
 
         End If
 
