@@ -77,7 +77,7 @@ Public Class cSimpleTCPClient
     End Class
     Public Function Connect(ByVal szIPAddress As String, ByVal iPort As Integer) As ConnectResult
         Dim connectionRequest As IAsyncResult = Nothing
-        Dim oEndP As IPEndPoint = Nothing
+        Dim objEndPoint As IPEndPoint = Nothing
         Dim objConnectResult As ConnectResult = New ConnectResult
 
         m_bTimeout = False
@@ -103,15 +103,15 @@ Public Class cSimpleTCPClient
         If (Not (m_objTCPClient.Client Is Nothing)) Then
             'Get the Ip and port number (broken out so we can log the error if it is encountered)
             Try
-                oEndP = New IPEndPoint(System.Net.IPAddress.Parse(szIPAddress), iPort)
+                objEndPoint = New IPEndPoint(System.Net.IPAddress.Parse(szIPAddress), iPort)
             Catch ex As Exception
-                oEndP = Nothing
+                objEndPoint = Nothing
                 objConnectResult.m_bError = True
                 objConnectResult.m_szError = "Failed To Parse IP: " & ex.Message
             End Try
-            If Not oEndP Is Nothing Then
+            If Not objEndPoint Is Nothing Then
                 Try
-                    connectionRequest = Me.m_objTCPClient.Client.BeginConnect(oEndP, AddressOf ConnectCompletedWithTimeout, Me.m_objTCPClient.Client)
+                    connectionRequest = Me.m_objTCPClient.Client.BeginConnect(objEndPoint, AddressOf ConnectCompletedWithTimeout, Me.m_objTCPClient.Client)
                 Catch ex As Exception
                     objConnectResult.m_bError = True
                     objConnectResult.m_szError = "BeginConnect Error: " & ex.Message
@@ -179,20 +179,20 @@ Public Class cSimpleTCPClient
         End If
         Return objConnectResult
     End Function
-    Protected Sub ConnectCompletedWithTimeout(ByVal iResult As IAsyncResult)
+    Protected Sub ConnectCompletedWithTimeout(ByVal objResult As IAsyncResult)
         Dim bConnected As Boolean = False
         Try
-            Dim pSocket As Socket = iResult.AsyncState
-            If Not pSocket Is Nothing Then
+            Dim objSocket As Socket = objResult.AsyncState
+            If Not objSocket Is Nothing Then
                 Try
                     ' EndConnect completes the asynchronous connect. Its failure is swallowed here
                     ' and shows up in Connect as Client.Connected being False.
-                    pSocket.EndConnect(iResult)
+                    objSocket.EndConnect(objResult)
                 Catch ex As Exception
 
                 End Try
                 Try
-                    bConnected = pSocket.Connected
+                    bConnected = objSocket.Connected
                 Catch ex As Exception
 
                 End Try
@@ -222,7 +222,6 @@ Public Class cSimpleTCPClient
         Dim objReply As New cGetPacketResult
         Dim lRecv As Integer
         Dim objTimer As New EposDatabase.cTimer(iTimeOutSecs)
-        Dim lTotalRecv As Long = 0
         ' New Byte(1024) holds 1025 bytes, the most a single Receive here can return.
         Dim arrWork() As Byte = New Byte(1024) {}
 
@@ -292,7 +291,6 @@ Public Class cSimpleTCPClient
             ' Receive reports socket failures as -1 rather than throwing. A -1 just starts another
             ' pass, which checks the connection again when nothing is buffered.
             If lRecv <> -1 Then
-                lTotalRecv += lRecv
                 objReply.AddData(arrWork, lRecv)
                 If objReply.PacketComplete Then
                     KeepBytesAfter(objReply.m_arrBytes, objReply.m_iEndMarkerPos)
@@ -467,16 +465,16 @@ Public Class cSimpleTCPClient
         End Property
         Default Public ReadOnly Property ReplyString(ByVal iField As Integer) As String
             Get
-                Dim str As String = String.Empty
+                Dim szField As String = String.Empty
                 ' Fields are separated by byte 4 and numbered from 1; a missing field gives an
                 ' empty string.
                 Dim arrFields As String() = Data.Split(Chr(4))
                 Try
-                    str = arrFields(iField - 1)
+                    szField = arrFields(iField - 1)
                 Catch ex As Exception
-                    str = String.Empty
+                    szField = String.Empty
                 End Try
-                Return str
+                Return szField
             End Get
         End Property
         Public ReadOnly Property ReplyDouble(ByVal iField As Integer) As Double
@@ -595,9 +593,9 @@ Public Class cSimpleTCPClient
                 m_szRawData = value
             End Set
         End Property
-        Private Function ConvertByteArrayToString(b() As Byte) As String
+        Private Function ConvertByteArrayToString(arrBytes() As Byte) As String
             Dim objEncoder As Text.Encoding
-            If Not b Is Nothing Then
+            If Not arrBytes Is Nothing Then
                 Select Case m_eEncoding
                     Case cSimpleTCPServer.eEncodingMethod.eASCii
                         Try
@@ -617,7 +615,7 @@ Public Class cSimpleTCPClient
                 End Select
 
                 If Not objEncoder Is Nothing Then
-                    Return objEncoder.GetString(b, 0, b.Length)
+                    Return objEncoder.GetString(arrBytes, 0, arrBytes.Length)
                 Else
                     Return String.Empty
                 End If

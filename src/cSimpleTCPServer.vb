@@ -352,11 +352,6 @@ Public Class cSimpleTCPServer
         ''' </summary>
         Public ReadOnly Property Message() As String
             Get
-
-                If (m_szMessage Is Nothing = True) Then
-                    Return Nothing
-                End If
-
                 Return m_szMessage
             End Get
         End Property

@@ -36,7 +36,7 @@ Public Class cSimpleTCPSession
         m_eEncoding = eEncoding
         RaiseEvent OnSessionStart(Me, New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "New Session Started: " & ClientIP, False, Nothing))
         If m_bLoopUntilDisconnect Then
-            m_objDoWorkThread = New Thread(AddressOf DoWork2)
+            m_objDoWorkThread = New Thread(AddressOf DoWorkUntilDisconnect)
         Else
             m_objDoWorkThread = New Thread(AddressOf DoWork)
         End If
@@ -86,7 +86,7 @@ Public Class cSimpleTCPSession
         ' The worker thread ends the session and closes the connection itself.
         m_bEndSession = True
     End Sub
-    Private Sub DoWork2()
+    Private Sub DoWorkUntilDisconnect()
         m_lThreadID = Thread.CurrentThread.ManagedThreadId
         Dim tcpPacket As cGetClientPacketResult
         RaiseEvent Status(Me, New cSimpleTCPServer.TCPServerEventArgs(m_lThreadID, ClientIP, "New Client Connected: " & ClientIP, False, Nothing))
@@ -140,11 +140,11 @@ Public Class cSimpleTCPSession
     End Function
     Private ReadOnly Property BytesAvailable() As Integer
         Get
-            Dim m_lDataAvailable As Integer = 0
+            Dim iBytesAvailable As Integer = 0
             If Not m_objClient Is Nothing Then
-                m_lDataAvailable = m_objClient.Available
+                iBytesAvailable = m_objClient.Available
             End If
-            Return m_lDataAvailable
+            Return iBytesAvailable
         End Get
     End Property
     Public ReadOnly Property IsConnected() As Boolean
@@ -189,7 +189,7 @@ Public Class cSimpleTCPSession
         Private m_bPacketComplete As Boolean
         Private m_szCurrencyCode As String = "826"
         Private m_dPwcbValue As Double
-        Private m_szTemrminalID As String
+        Private m_szTerminalID As String
         Public Enum eTerminalType As Integer
             Ingenico_CA_005 = 1
             Ingenico_CA_005_RemoteSettle = 2
@@ -285,13 +285,13 @@ Public Class cSimpleTCPSession
                 m_eGetReportType = Value
             End Set
         End Property
-        Public Property TemrminalID() As String
+        Public Property TerminalID() As String
             Get
-                If m_szTemrminalID Is Nothing Then Return String.Empty
-                Return m_szTemrminalID
+                If m_szTerminalID Is Nothing Then Return String.Empty
+                Return m_szTerminalID
             End Get
             Set(ByVal Value As String)
-                m_szTemrminalID = Value
+                m_szTerminalID = Value
             End Set
         End Property
         Public Property TerminalType() As eTerminalType
@@ -372,27 +372,27 @@ Public Class cSimpleTCPSession
                 Return False
             End Get
         End Property
-        Private Function ConvertByteArrayToString(ByVal b() As Byte) As String
-            If Not b Is Nothing Then
-                Dim enctype As System.Text.Encoding
+        Private Function ConvertByteArrayToString(ByVal arrBytes() As Byte) As String
+            If Not arrBytes Is Nothing Then
+                Dim objEncoder As System.Text.Encoding
                 Select Case m_eEncoding
                     Case cSimpleTCPServer.eEncodingMethod.eASCii
                         Try
-                            enctype = System.Text.Encoding.GetEncoding(858)
+                            objEncoder = System.Text.Encoding.GetEncoding(858)
                         Catch ex As Exception
-                            enctype = Nothing
+                            objEncoder = Nothing
                         End Try
-                        If enctype Is Nothing Then
-                            enctype = System.Text.Encoding.Default
+                        If objEncoder Is Nothing Then
+                            objEncoder = System.Text.Encoding.Default
                         End If
 
                     Case cSimpleTCPServer.eEncodingMethod.eUTF8
-                        enctype = System.Text.Encoding.UTF8
+                        objEncoder = System.Text.Encoding.UTF8
                     Case Else
-                        enctype = System.Text.Encoding.Default
+                        objEncoder = System.Text.Encoding.Default
                 End Select
-                If Not enctype Is Nothing Then
-                    Return enctype.GetString(b, 0, b.Length)
+                If Not objEncoder Is Nothing Then
+                    Return objEncoder.GetString(arrBytes, 0, arrBytes.Length)
                 End If
             End If
             Return String.Empty

@@ -24,14 +24,6 @@ Public Enum eEncodingMethod As Integer
         eUTF8
     End Enum
 
-Public Enum MySecurityProtocolType As Integer
-        Ssl3 = 48
-        Tls = 192
-        Tls11 = 768
-        Tls12 = 3072
-        Tls13 = 12288
-    End Enum
-
 Private m_iTimeOutSeconds As Integer = 3
 
 Private m_objSocket As System.Net.Sockets.Socket = Nothing
@@ -177,7 +169,6 @@ Public Function Read(ByVal iTimeOut As Integer, ByVal bEndMkr As Byte, ByVal szF
 
 Dim iBytesRead As Integer
 Dim dtTimeOut As DateTime
-Dim lTotalBytesRead As Long = 0
 Dim arrRecieveByteBuffer(60000) As Byte
 Dim objReadResult As New cReadResult
 
@@ -237,8 +228,6 @@ Dim objReadResult As New cReadResult
         iBytesRead = Me.ReadBytes(arrRecieveByteBuffer)
 
         If iBytesRead > 0 Then
-
-            lTotalBytesRead = lTotalBytesRead + iBytesRead
 
             AddToArray(arrRecieveByteBuffer, objReadResult.m_arrBytes, iBytesRead)
 
@@ -294,7 +283,6 @@ Public Function Read(ByVal iTimeOut As Integer, ByVal bEndMkr As Byte, ByVal szF
 
 Dim iBytesRead As Integer
 Dim dtTimeOut As DateTime
-Dim lTotalBytesRead As Long = 0
 Dim arrRecieveByteBuffer(60000) As Byte
 Dim objReadResult As New cReadResult
 
@@ -354,8 +342,6 @@ Dim objReadResult As New cReadResult
         iBytesRead = Me.ReadBytes(arrRecieveByteBuffer)
 
         If iBytesRead > 0 Then
-
-            lTotalBytesRead = lTotalBytesRead + iBytesRead
 
             AddToArray(arrRecieveByteBuffer, objReadResult.m_arrBytes, iBytesRead)
 
@@ -415,7 +401,6 @@ Public Function Read2(ByVal iTimeOut As Integer, ByVal bEndMkr As Byte, ByVal sz
 
 Dim iBytesRead As Integer
 Dim dtTimeOut As DateTime
-Dim lTotalBytesRead As Long = 0
 Dim arrRecieveByteBuffer(60000) As Byte
 Dim objReadResult As New cReadResult
 Dim bFirstLoop As Boolean = True
@@ -481,8 +466,6 @@ Dim bFirstLoop As Boolean = True
         If iBytesRead > 0 Then
 
             dtTimeOut = Now.AddSeconds(iTimeOut)
-
-            lTotalBytesRead = lTotalBytesRead + iBytesRead
 
             AddToArray(arrRecieveByteBuffer, objReadResult.m_arrBytes, iBytesRead)
 
@@ -671,20 +654,20 @@ End Sub
 
 Private Function SetKeepAlive(ByRef tcpSocket As System.Net.Sockets.Socket, ByVal keepAliveTime As UInteger, ByVal keepAliveInterval As UInteger) As Boolean
 
-Dim val() As Byte = New Byte(11) {}
-Dim on_off1 As UInteger = 1
+Dim arrKeepAliveValues() As Byte = New Byte(11) {}
+Dim iOnOff As UInteger = 1
 
     If (keepAliveTime = 0) Or (keepAliveInterval = 0) Then
-        on_off1 = 0 'Used to turn KeepAlives Off
+        iOnOff = 0 'Used to turn KeepAlives Off
     End If
 
-    Array.Copy(BitConverter.GetBytes(CType(on_off1, UInteger)), 0, val, 0, 4)
-    Array.Copy(BitConverter.GetBytes(keepAliveTime), 0, val, 4, 4)
-    Array.Copy(BitConverter.GetBytes(keepAliveInterval), 0, val, 8, 4)
+    Array.Copy(BitConverter.GetBytes(iOnOff), 0, arrKeepAliveValues, 0, 4)
+    Array.Copy(BitConverter.GetBytes(keepAliveTime), 0, arrKeepAliveValues, 4, 4)
+    Array.Copy(BitConverter.GetBytes(keepAliveInterval), 0, arrKeepAliveValues, 8, 4)
 
     Try
-        Dim my_server_socket As Byte() = BitConverter.GetBytes(CUInt(0))
-        tcpSocket.IOControl(IOControlCode.KeepAliveValues, val, my_server_socket)
+        Dim arrOutValue As Byte() = BitConverter.GetBytes(CUInt(0))
+        tcpSocket.IOControl(IOControlCode.KeepAliveValues, arrKeepAliveValues, arrOutValue)
     Catch ex As Exception
         Return False
     End Try
@@ -755,7 +738,7 @@ Dim bReturn As Boolean = False
             Select Case Me.UseSSLVersion
                 Case eSSL.eSSL12
                     Try
-                        m_objSSLStream.AuthenticateAsClient(m_szHostName, Nothing, CType(MySecurityProtocolType.Tls12, System.Security.Authentication.SslProtocols), True)
+                        m_objSSLStream.AuthenticateAsClient(m_szHostName, Nothing, System.Security.Authentication.SslProtocols.Tls12, True)
                         m_szLastError = String.Empty
                         bReturn = True
                     Catch ex As Exception
@@ -900,8 +883,6 @@ Dim bSuccess As Boolean = False
     End If
 
     If szIP.Length > 0 Then
-
-        Dim szHostIP As String = String.Empty
 
         If m_objSocket Is Nothing = False Then
 
