@@ -252,7 +252,6 @@ Partial Public Class cTCPServer2
     Public Event OnWorkingFolderChanged(ByVal sender As Object, ByVal e As TCPServerEventArgs)
 
 
-    Private m_objClient As TcpClient
     Private m_szAppPath As String = String.Empty
     Private m_eServerType As eNumServerType = cTCPServer2.eNumServerType.eEposServer
     Private m_bServerRunning As Boolean = False
@@ -303,8 +302,8 @@ Partial Public Class cTCPServer2
     ''' a backup-track resync on eEpos terminals.
     ''' </summary>
     Public Sub InitThisEcr()
-        Dim bCheckForMultiIPChange As Boolean = False
-        Dim bIsNowBackup As Boolean = False
+        Dim bConfigChanged As Boolean = False
+        Dim bFirstLoad As Boolean = False
 
         ' Snapshot taken before reloading, because cGlobal.InitThisEcr refills gblThisEcr.
         Dim objEcrbefore As cECRRec = New cECRRec()
@@ -314,7 +313,7 @@ Partial Public Class cTCPServer2
         If Not gblThisEcr Is Nothing Then
             objEcrbefore.InitFromEcrRec(gblThisEcr)
         Else
-            bIsNowBackup = True
+            bFirstLoad = True
 
         End If
 
@@ -325,21 +324,21 @@ Partial Public Class cTCPServer2
 
             ' From here on, gblThisEcr is assumed set whenever cGlobal.InitThisEcr returns True.
             If objEcrbefore.EcrNo <> gblThisEcr.EcrNo Then
-                bCheckForMultiIPChange = True
+                bConfigChanged = True
             End If
 
             If objEcrbefore.IPAddress <> gblThisEcr.IPAddress Then
-                bCheckForMultiIPChange = True
+                bConfigChanged = True
             End If
             If objEcrbefore.IsMaster <> gblThisEcr.IsMaster Then
-                bCheckForMultiIPChange = True
+                bConfigChanged = True
             End If
             If objEcrbefore.VLan <> gblThisEcr.VLan Then
-                bCheckForMultiIPChange = True
+                bConfigChanged = True
             End If
 
             If objEcrbefore.SendSalesToTerminal <> gblThisEcr.SendSalesToTerminal Then
-                bCheckForMultiIPChange = True
+                bConfigChanged = True
             End If
 
             If gblThisEcr.Flag2(cECRRec.eFlags2.RunIRCHighPriority) = True Then
@@ -359,14 +358,14 @@ Partial Public Class cTCPServer2
             End If
 
 
-            If bCheckForMultiIPChange Then
+            If bConfigChanged Then
                 DisplayInfo()
             Else
                 RaiseEvent Status(Me, New TCPServerEventArgs(System.Threading.Thread.CurrentThread.ManagedThreadId, 0, "Config Refresh - No Change", Nothing, Nothing, m_iPort, IRCJobTypes.NoJobSpecified, False, String.Empty, Nothing))
             End If
 
 
-            If bIsNowBackup = True Then
+            If bFirstLoad = True Then
                 If Not gblThisEcr Is Nothing Then
                     If gblThisEcr.Platform = cECRRec.eNumPlatform.eEpos Then
                         Dim objSendBackups As cSendRemoveBackupTrack = New cSendRemoveBackupTrack(m_szAppPath, String.Empty, 0)
@@ -578,29 +577,29 @@ Partial Public Class cTCPServer2
     ''' the next accept until they return.
     ''' </summary>
     Private Sub DoListen()
-        Dim t As TcpClient = Nothing
+        Dim objClient As TcpClient = Nothing
 
         cTCPSession.InitTypes()
 
         Try
             While m_bRunning
                 Try
-                    t = m_Listener.AcceptTcpClient()
+                    objClient = m_Listener.AcceptTcpClient()
 
                 Catch ex As Exception
                     ' A failed accept while still running is dropped and the loop waits for the
                     ' next client.
                     If m_bRunning = False Then
-                        t = Nothing
+                        objClient = Nothing
                         Exit While
                     Else
-                        t = Nothing
+                        objClient = Nothing
                     End If
 
                 End Try
 
-                If Not t Is Nothing Then
-                    Dim objSession As cTCPSession = New cTCPSession(m_szAppPath, t, m_bEnableOnPacketEvent, m_bWantStatusEvents, gblThisEcr)
+                If Not objClient Is Nothing Then
+                    Dim objSession As cTCPSession = New cTCPSession(m_szAppPath, objClient, m_bEnableOnPacketEvent, m_bWantStatusEvents, gblThisEcr)
 
                     If m_bMemoryWatch = False Then
                         ' Handlers are attached and the session registered before Start, so no
@@ -630,7 +629,7 @@ Partial Public Class cTCPServer2
 
                         objSession.Start(False)
 
-                        RaiseEvent OnConnect(Me, New TCPServerEventArgs(objSession, t, objSession.SessionGUID))
+                        RaiseEvent OnConnect(Me, New TCPServerEventArgs(objSession, objClient, objSession.SessionGUID))
 
                     Catch ex As Exception
 

@@ -73,12 +73,10 @@ Partial Public Class cTCPServer2
             End Get
         End Property
         ''' <summary>
-        ''' Unlike GUID and ClientIP, this can return Nothing, because the session-and-client
-        ''' constructors never set it.
+        ''' Unlike GUID and ClientIP, this can return Nothing, when a constructor was given Nothing.
         ''' </summary>
         Public ReadOnly Property Message() As String
             Get
-                If m_szMessage Is Nothing Then Return Nothing
                 Return m_szMessage
             End Get
         End Property
@@ -159,15 +157,15 @@ Partial Public Class cTCPServer2
         ''' values instead of being reset.
         ''' </summary>
         Public Sub Decode(ByVal szData As String)
-            Dim arr() As String = szData.Split(Chr(3))
-            For i As Integer = 0 To arr.Length - 1
+            Dim arrFields() As String = szData.Split(Chr(3))
+            For i As Integer = 0 To arrFields.Length - 1
                 Select Case i
                     Case 0
-                        m_iFromEcr = cUtilities.StringToInt(arr(i))
+                        m_iFromEcr = cUtilities.StringToInt(arrFields(i))
                     Case 1
-                        m_szGUID = cUtilities.StringtoString(arr(i))
+                        m_szGUID = cUtilities.StringtoString(arrFields(i))
                     Case 2
-                        m_eJobCode = cUtilities.StringToInt(arr(i))
+                        m_eJobCode = cUtilities.StringToInt(arrFields(i))
                 End Select
             Next
         End Sub
@@ -231,17 +229,17 @@ Partial Public Class cTCPServer2
         ''' their current values.
         ''' </summary>
         Public Sub Decode(ByVal szData As String)
-            Dim arr() As String = szData.Split(Chr(3))
-            For i As Integer = 0 To arr.Length - 1
+            Dim arrFields() As String = szData.Split(Chr(3))
+            For i As Integer = 0 To arrFields.Length - 1
                 Select Case i
                     Case 0
-                        m_iFromEcr = cUtilities.StringToInt(arr(i))
+                        m_iFromEcr = cUtilities.StringToInt(arrFields(i))
                     Case 1
-                        m_szKioskOrderRef = cUtilities.StringtoString(arr(i))
+                        m_szKioskOrderRef = cUtilities.StringtoString(arrFields(i))
                     Case 2
-                        m_szKioskID = cUtilities.StringtoString(arr(i))
+                        m_szKioskID = cUtilities.StringtoString(arrFields(i))
                     Case 3
-                        m_iStatus = cUtilities.StringToInt(arr(i))
+                        m_iStatus = cUtilities.StringToInt(arrFields(i))
                 End Select
             Next
         End Sub
