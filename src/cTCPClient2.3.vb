@@ -4,7 +4,7 @@ Partial Public Class cTCPClient2
 
     Public Function GetTrackInfoList(ByVal lOffset As Long, ByVal eType As EposDatabase.cTransaction.eTrackType, ByVal bTraining As Boolean, ByVal bEngineer As Boolean, ByVal lLocation As Long, ByVal bFloatInLocationOnly As Boolean) As Collection
 
-        Dim lResult As New Collection
+        Dim objResult As New Collection
         Dim objReply As cTCPDataBuffer2
         Dim objTB As EposDatabase.cTrackMasterRec
 
@@ -26,13 +26,13 @@ Partial Public Class cTCPClient2
                     objTB = New EposDatabase.cTrackMasterRec
                     objTB.DecodeTrackInfoReply(objReply(iloop))
                     objTB.m_bSentFromMaster = True
-                    lResult.Add(objTB)
+                    objResult.Add(objTB)
                 End If
             Next
 
         End If
 
-        Return lResult
+        Return objResult
 
     End Function
 
@@ -70,7 +70,7 @@ Partial Public Class cTCPClient2
 
     Public Function GetTrackListFromTrackCard(ByVal szCardNo As String, ByVal bTraining As Boolean, ByVal bEngineer As Boolean, ByVal iLocation As Integer, ByVal bClerkLocationOnly As Boolean, ByVal bTableLocationOnly As Boolean, ByVal bTabLocationOnly As Boolean) As Collection
 
-        Dim lResult As New Collection
+        Dim objResult As New Collection
         Dim objReply As cTCPDataBuffer2
         Dim objTB As EposDatabase.cTrackMasterRec
 
@@ -93,18 +93,18 @@ Partial Public Class cTCPClient2
                     objTB = New EposDatabase.cTrackMasterRec
                     objTB.DecodeTrackInfoReply(objReply(iloop))
                     objTB.m_bSentFromMaster = True
-                    lResult.Add(objTB)
+                    objResult.Add(objTB)
                 End If
             Next
 
         End If
 
-        Return lResult
+        Return objResult
 
     End Function
     Public Function GetTracksList(ByVal lLocation As Long, ByVal eType As EposDatabase.cTransaction.eTrackType, ByVal bSuspendedSale As Boolean, ByVal bTraining As Boolean, ByVal bFloatInLocationOnly As Boolean, ByVal lOffset As Long) As Collection
 
-        Dim lResult As New Collection
+        Dim objResult As New Collection
         Dim objReply As cTCPDataBuffer2
         Dim objTB As EposDatabase.cTrackMasterRec
 
@@ -125,19 +125,19 @@ Partial Public Class cTCPClient2
                     objTB = New EposDatabase.cTrackMasterRec
                     objTB.DecodeString(objReply(iloop))
                     objTB.m_bSentFromMaster = True
-                    lResult.Add(objTB)
+                    objResult.Add(objTB)
                 End If
             Next
 
         End If
 
-        Return lResult
+        Return objResult
 
     End Function
 
     Public Function GetTracksList(ByVal lLocation As Long, ByVal eType As EposDatabase.cTransaction.eTrackType, ByVal lOffset As Long, ByVal lBillNo As Long, ByVal bFloatInLocationOnly As Boolean) As Collection
 
-        Dim lResult As New Collection
+        Dim objResult As New Collection
         Dim objReply As cTCPDataBuffer2
         Dim objTB As EposDatabase.cTrackMasterRec
 
@@ -158,19 +158,19 @@ Partial Public Class cTCPClient2
                     objTB = New EposDatabase.cTrackMasterRec
                     objTB.DecodeString(objReply(iloop))
                     objTB.m_bSentFromMaster = True
-                    lResult.Add(objTB)
+                    objResult.Add(objTB)
                 End If
             Next
 
         End If
 
-        Return lResult
+        Return objResult
 
     End Function
 
     Public Function GetTAList() As Collection
 
-        Dim lResult As New Collection
+        Dim objResult As New Collection
         Dim objReply As cTCPDataBuffer2
         Dim objTA As EposDatabase.cTimeAttendanceRec
 
@@ -185,14 +185,14 @@ Partial Public Class cTCPClient2
                     If Not objReply(iloop) = String.Empty Then
                         objTA = New EposDatabase.cTimeAttendanceRec
                         objTA.DecodeReplyString(objReply(iloop))
-                        lResult.Add(objTA)
+                        objResult.Add(objTA)
                     End If
                 Next
             End If
 
         End If
 
-        Return lResult
+        Return objResult
 
     End Function
     Public Function ListFiles(ByVal szFolderFromRoot As String, ByVal szMask As String) As ArrayList
@@ -358,7 +358,7 @@ Partial Public Class cTCPClient2
 
     Public Function GetReservationList(ByVal lTableNo As Long, ByVal eStatus As EposDatabase.cReservationRec.eStatus) As Collection
 
-        Dim lResult As New Collection
+        Dim objResult As New Collection
         Dim objReply As cTCPDataBuffer2
         Dim objRR As EposDatabase.cReservationRec
 
@@ -376,14 +376,14 @@ Partial Public Class cTCPClient2
                     If Not objReply(iloop) = String.Empty Then
                         objRR = New EposDatabase.cReservationRec
                         objRR.DecodeString(objReply(iloop))
-                        lResult.Add(objRR)
+                        objResult.Add(objRR)
                     End If
                 Next
             End If
 
         End If
 
-        Return lResult
+        Return objResult
 
     End Function
 

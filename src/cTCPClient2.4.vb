@@ -543,7 +543,7 @@ Partial Public Class cTCPClient2
 
                 ' The label shows the file and the target terminal before the transfer. It is
                 ' replaced by either a success message or a failure message.
-                Me.UpdateControlText(lblMessage, "Sending " & szFileNameOnly & Chr(13) & Chr(10) & "To: " & objToEcr.FormattedDescription)
+                Me.UpdateControlText(lblMessage, "Sending " & szFileNameOnly & vbCrLf & "To: " & objToEcr.FormattedDescription)
 
                 'SEND COMMAND TO RECEIVE FILE
                 thisPacket = Me.InitJob(cTCPServer2.IRCJobTypes.SendFile, szFileNameOnly & "," & fs.Length & "," & szDestSubFolder & "," & bOnlyCopyIfFileDoesNotExist, RECIEVE_TIMEOUT_SECONDS)
@@ -578,7 +578,7 @@ Partial Public Class cTCPClient2
                 ' Any outcome except a confirmed send or an already-present file shows a failure
                 ' message. When the terminal gave no reason, szErrorMessage stays empty.
                 If Not bResult Then
-                    Call Me.UpdateControlText(lblMessage, "Failed To Send " & szFileNameOnly & Chr(13) & Chr(10) & szErrorMessage & Chr(13) & Chr(10) _
+                    Call Me.UpdateControlText(lblMessage, "Failed To Send " & szFileNameOnly & vbCrLf & szErrorMessage & vbCrLf _
                      & "To: " & objToEcr.FormattedDescription)
                 End If
 
@@ -719,7 +719,6 @@ Partial Public Class cTCPClient2
 
         Else
             'FAILED TO OPEN FILE
-            Dim szMsg As String = "Cannot Open File: " & szFileName
             szFileName = String.Empty
         End If
 
@@ -758,7 +757,6 @@ Partial Public Class cTCPClient2
         Dim stream As System.IO.FileStream = Nothing
         Dim lFileLength As Long
         Dim szFileNameOnly As String
-        Dim szTerminalMessage As String = String.Empty
         Dim bResult As Boolean = False
 
         Dim szErrorMessage As String = String.Empty
@@ -786,15 +784,11 @@ Partial Public Class cTCPClient2
                                 Else
                                     szErrorMessage = finalReply(1)
                                 End If
-                            Else
-                                Dim Error2 As String = finalReply.Status.ToString
                             End If
                         End If
                     Else
                         szErrorMessage = thisPacket(1)
                     End If
-                Else
-                    Dim Error1 As String = thisPacket.Status.ToString
                 End If
                 cUtilities.CloseFileStream(stream)
             End If
@@ -811,14 +805,13 @@ Partial Public Class cTCPClient2
 
         Dim lImageType As Long = ImageType
         Dim szFileNameOnly As String = System.IO.Path.GetFileName(szFile)
-        Dim szTerminalMessage As String = String.Empty
         Dim lFileLength As Long
         Dim bResult As Boolean = False
 
         Dim szErrorMessage As String = String.Empty
         ' This value is passed to Thread.Sleep, so it is in milliseconds. Any failure, including a
         ' file that cannot be opened, holds the caller for two seconds before False is returned.
-        Dim iTimeOutSeconds As Integer = 2000
+        Dim iDelay As Integer = 2000
 
         cLog.Log(Me.m_szAppPath, eLogType.KioskDebugging, "In SendImage ImageType " & ImageType & " File " & szFile)
 
@@ -835,29 +828,25 @@ Partial Public Class cTCPClient2
                         If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             If finalReply(0) = "1" Then
                                 bResult = True
-                                iTimeOutSeconds = 2000
+                                iDelay = 2000
                             Else
                                 szErrorMessage = finalReply(1)
                             End If
-                        Else
-                            Dim Error2 As String = finalReply.Status.ToString
                         End If
                     End If
                 Else
                     szErrorMessage = thisPacket(1)
                 End If
-            Else
-                Dim Error1 As String = thisPacket.Status.ToString
             End If
             ' Only a failed send pauses. A successful send returns without sleeping.
             If Not bResult Then
-                System.Threading.Thread.Sleep(iTimeOutSeconds)
-                iTimeOutSeconds = NOBYTES_DELAY_TIME
+                System.Threading.Thread.Sleep(iDelay)
+                iDelay = NOBYTES_DELAY_TIME
             End If
             cUtilities.CloseFileStream(stream)
         Else
-            System.Threading.Thread.Sleep(iTimeOutSeconds)
-            iTimeOutSeconds = NOBYTES_DELAY_TIME
+            System.Threading.Thread.Sleep(iDelay)
+            iDelay = NOBYTES_DELAY_TIME
         End If
 
         Return bResult
@@ -870,14 +859,13 @@ Partial Public Class cTCPClient2
         Dim finalReply As cTCPDataBuffer2 = Nothing
 
         Dim szFileNameOnly As String = System.IO.Path.GetFileName(szFile)
-        Dim szTerminalMessage As String = String.Empty
         Dim lFileLength As Long
         Dim bResult As Boolean = False
 
         Dim szErrorMessage As String = String.Empty
         ' This is a Thread.Sleep argument in milliseconds. A failed theme send, or a file that
         ' cannot be opened, pauses the caller for two seconds before False is returned.
-        Dim iTimeOutSeconds As Integer = 2000
+        Dim iDelay As Integer = 2000
 
         cLog.Log(Me.m_szAppPath, eLogType.KioskDebugging, "In SendTheme File " & szFile)
 
@@ -895,28 +883,24 @@ Partial Public Class cTCPClient2
                         If finalReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                             If finalReply(0) = "1" Then
                                 bResult = True
-                                iTimeOutSeconds = 2000
+                                iDelay = 2000
                             Else
                                 szErrorMessage = finalReply(1)
                             End If
-                        Else
-                            Dim Error2 As String = finalReply.Status.ToString
                         End If
                     End If
                 Else
                     szErrorMessage = thisPacket(1)
                 End If
-            Else
-                Dim Error1 As String = thisPacket.Status.ToString
             End If
             If Not bResult Then
-                System.Threading.Thread.Sleep(iTimeOutSeconds)
-                iTimeOutSeconds = NOBYTES_DELAY_TIME
+                System.Threading.Thread.Sleep(iDelay)
+                iDelay = NOBYTES_DELAY_TIME
             End If
             cUtilities.CloseFileStream(stream)
         Else
-            System.Threading.Thread.Sleep(iTimeOutSeconds)
-            iTimeOutSeconds = NOBYTES_DELAY_TIME
+            System.Threading.Thread.Sleep(iDelay)
+            iDelay = NOBYTES_DELAY_TIME
         End If
 
         Return bResult

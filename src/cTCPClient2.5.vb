@@ -284,7 +284,7 @@ Partial Public Class cTCPClient2
     End Sub
 
     ''' <summary>
-    ''' Returns 0 both when nothing is pending and when the job does not return ircOK.
+    ''' Returns 0 both when nothing is pending and when the job does not return OK.
     ''' </summary>
     Public Function PendingSalesFilesCount(ByVal iLoopTimes As Integer) As Long
         Dim lCount As Long
@@ -296,7 +296,7 @@ Partial Public Class cTCPClient2
 
         objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.PendingSalesFilesCount, iLoopTimes, RECIEVE_TIMEOUT_SECONDS)
         If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            ' On ircOK the reply must be numeric text, or CLng throws.
+            ' On OK the reply must be numeric text, or CLng throws.
             lCount = CLng(objDataBuffer.DataString)
         End If
 
@@ -337,11 +337,11 @@ Partial Public Class cTCPClient2
                 End Try
 
             Else
-                ' Passing 0 sets the range to 0..NOBYTES_DELAY_TIME (100) and shows the bar, so 0
+                ' Passing 0 sets the range to 0..100 and shows the bar, so 0
                 ' must be sent first. Later values must stay within 0..100, because
                 ' ProgressBar.Value throws outside Minimum..Maximum.
                 If iVal = 0 Then
-                    objControl.Maximum = NOBYTES_DELAY_TIME
+                    objControl.Maximum = 100
                     objControl.Minimum = 0
                     objControl.Visible = True
                 End If
@@ -708,7 +708,7 @@ Partial Public Class cTCPClient2
             ' The fields are port, baud rate, the text False, buffer length, handshake, delay,
             ' paper flag and whole-packet flag. For example:
             ' COM1,9600,False,1024,<handshake>,<delay>,1,0.
-            objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.OpenComPort, szPortName & "," & iBaudRate & "," & False & "," & iSendBufferLength & "," & CInt(eHandShake) & "," & CInt(iPrinterDelay) & "," & iDoPaperStatus & "," & iDoWholePacket, RECIEVE_TIMEOUT_SECONDS)
+            objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.OpenComPort, szPortName & "," & iBaudRate & "," & False & "," & iSendBufferLength & "," & CInt(eHandShake) & "," & iPrinterDelay & "," & iDoPaperStatus & "," & iDoWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 iResult = EposDatabase.cUtilities.StringToInt(objDataBuffer(0))
 
@@ -722,7 +722,7 @@ Partial Public Class cTCPClient2
                     End Try
                 End If
 
-                ' Paper status is taken from field 2 of every ircOK reply, including failed opens.
+                ' Paper status is taken from field 2 of every OK reply, including failed opens.
                 objReturn.m_ePaperStatus = CType(EposDatabase.cUtilities.StringToInt(objDataBuffer(2)), cTCPSession.eNumPrinterPaperStatus)
 
                 ' An open succeeds or a port is invalid: stop. Port in use: retry after 10 ms.
@@ -790,7 +790,7 @@ Partial Public Class cTCPClient2
         For iTry = 1 To iTrys
             ' The field order matches OpenComPort, so the terminal can parse both requests the
             ' same way.
-            objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.OpenUSBPort, iPortNo & ",0," & False & "," & iSendBufferLength & "," & CInt(eHandShake) & "," & CInt(iPrinterDelay) & "," & iDoPaperStatus & "," & iDoWholePacket, RECIEVE_TIMEOUT_SECONDS)
+            objDataBuffer = InitJob(cTCPServer2.IRCJobTypes.OpenUSBPort, iPortNo & ",0," & False & "," & iSendBufferLength & "," & CInt(eHandShake) & "," & iPrinterDelay & "," & iDoPaperStatus & "," & iDoWholePacket, RECIEVE_TIMEOUT_SECONDS)
             If objDataBuffer.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                 iResult = EposDatabase.cUtilities.StringToInt(objDataBuffer(0))
 

@@ -54,16 +54,16 @@ Partial Public Class cTCPClient2
                 ' or unknown codes wait 10 ms. With iTrys = 5 and printer-not-ready every time,
                 ' that adds about 5 seconds of sleeps on top of up to 30 seconds per request.
                 Select Case iRes
-                    Case 1
+                    Case cPrinters.eOpenPort.eOpenOK
                         objResult.m_eResult = eComPortStatus.eOpenOK
                         Exit For
-                    Case 0
+                    Case cPrinters.eOpenPort.eInUse
                         objResult.m_eResult = eComPortStatus.eNotAvailable
                         System.Threading.Thread.Sleep(10)
-                    Case 2
+                    Case cPrinters.eOpenPort.ePrinterNotReady
                         objResult.m_eResult = eComPortStatus.ePrinterNotReady
                         System.Threading.Thread.Sleep(1000)
-                    Case 3
+                    Case cPrinters.eOpenPort.eInvalidPortNumber
                         objResult.m_eResult = eComPortStatus.eInvalidPortNumber
                         Exit For
                     Case Else
@@ -111,16 +111,16 @@ Partial Public Class cTCPClient2
 
                 End Try
                 Select Case iRes
-                    Case 1
+                    Case cPrinters.eOpenPort.eOpenOK
                         objResult.m_eResult = eComPortStatus.eOpenOK
                         Exit For
-                    Case 0
+                    Case cPrinters.eOpenPort.eInUse
                         objResult.m_eResult = eComPortStatus.eNotAvailable
                         System.Threading.Thread.Sleep(10)
-                    Case 2
+                    Case cPrinters.eOpenPort.ePrinterNotReady
                         objResult.m_eResult = eComPortStatus.ePrinterNotReady
                         System.Threading.Thread.Sleep(1000)
-                    Case 3
+                    Case cPrinters.eOpenPort.eInvalidPortNumber
                         objResult.m_eResult = eComPortStatus.eInvalidPortNumber
                         Exit For
                     Case Else
@@ -168,16 +168,16 @@ Partial Public Class cTCPClient2
 
                 End Try
                 Select Case iRes
-                    Case 1
+                    Case cPrinters.eOpenPort.eOpenOK
                         objResult.m_eResult = eComPortStatus.eOpenOK
                         Exit For
-                    Case 0
+                    Case cPrinters.eOpenPort.eInUse
                         objResult.m_eResult = eComPortStatus.eNotAvailable
                         System.Threading.Thread.Sleep(10)
-                    Case 2
+                    Case cPrinters.eOpenPort.ePrinterNotReady
                         objResult.m_eResult = eComPortStatus.ePrinterNotReady
                         System.Threading.Thread.Sleep(1000)
-                    Case 3
+                    Case cPrinters.eOpenPort.eInvalidPortNumber
                         objResult.m_eResult = eComPortStatus.eInvalidPortNumber
                         Exit For
                     Case Else
@@ -248,7 +248,7 @@ Partial Public Class cTCPClient2
         Dim objReply1 As cTCPDataBuffer2
         Dim bRes As Boolean = False
         ' Always sent as 0 from this method.
-        Dim lLastAudit As Integer = 0
+        Dim iLastAudit As Integer = 0
         Dim szFullName As String = m_szAppPath & "BackupToSend\" & szFileName & ".Bin"
 
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TempDebugging, "In SendBackupTrack FileName " & szFileName)
@@ -258,7 +258,7 @@ Partial Public Class cTCPClient2
                 If fs.Length > 0 Then
                     ' The length in the header must equal the number of bytes SendFileStream then
                     ' writes.
-                    objReply1 = InitJob(cTCPServer2.IRCJobTypes.SendTrackToBackup, szFileName & "," & fs.Length & "," & lLastAudit, RECIEVE_TIMEOUT_SECONDS)
+                    objReply1 = InitJob(cTCPServer2.IRCJobTypes.SendTrackToBackup, szFileName & "," & fs.Length & "," & iLastAudit, RECIEVE_TIMEOUT_SECONDS)
                     If objReply1.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
                         If objReply1.DataString = "1" Then
                             If SendFileStream(fs, Nothing) = True Then

@@ -16,11 +16,11 @@ Partial Public Class cTCPClient2
 
         ' Fields are comma-joined with no escaping, so the GUID must not contain a comma; Booleans
         ' go as their text form. Any failure reads the same as "no suspended tracks".
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.AnySuspendedSales, lLocation & "," & lClerkID & "," & szCurrentTrackGUID & "," & bTraining & "," & bFloatInLocationOnly, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.AnySuspendedSales, lLocation & "," & lClerkID & "," & szCurrentTrackGUID & "," & bTraining & "," & bFloatInLocationOnly, RECIEVE_TIMEOUT_SECONDS)
 
         ' Unlike the other calls, this one also requires PacketComplete before the reply counts.
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso ccReceivedData.PacketComplete Then
-            If ccReceivedData.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.PacketComplete Then
+            If objReply.DataString = "1" Then
                 Return True
             Else
                 Return False
@@ -41,14 +41,14 @@ Partial Public Class cTCPClient2
 
         ' This job waits 10 seconds, not RECIEVE_TIMEOUT_SECONDS. Field order differs from
         ' RemoveTrackFromMaster: here bFinalize is seventh, followed by iTransPOS.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SubTrackFinalized, szTransID & "," & bWasLocal & "," & dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize & "," & iTransPOS, 10)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             ' "1" is success and "2" means the track changed since it was last stored. Any other
             ' reply is an error carrying the reply text; a non-OK status puts the status value in
             ' the message instead.
-            Select Case ccReceivedData.DataString
+            Select Case objReply.DataString
                 Case "1"
                     res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
                     res.m_szError = String.Empty
@@ -57,11 +57,11 @@ Partial Public Class cTCPClient2
                     res.m_szError = "Track Modified Since Last Store"
                 Case Else
                     res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eError
-                    res.m_szError = "Failed To SubTrackFinalized Track From Master: " & ccReceivedData.DataString
+                    res.m_szError = "Failed To SubTrackFinalized Track From Master: " & objReply.DataString
             End Select
         Else
             res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eError
-            res.m_szError = "Failed To SubTrackFinalized Track From Master " & ccReceivedData.Status
+            res.m_szError = "Failed To SubTrackFinalized Track From Master " & objReply.Status
         End If
 
         Return res
@@ -77,11 +77,11 @@ Partial Public Class cTCPClient2
 
         ' bLogoffClerk leads the field list here, and bFinalize comes last. This job also waits
         ' only 10 seconds.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize, 10)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTransID & "," & bWasLocal & "," & dTransTotal.ToString(Globalization.CultureInfo.InvariantCulture) & "," & szEFTTransRef & "," & eTrackType & "," & lTrackOffset & "," & bFinalize, 10)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
-            Select Case ccReceivedData.DataString
+            Select Case objReply.DataString
                 Case "1"
                     res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
                     res.m_szError = String.Empty
@@ -90,11 +90,11 @@ Partial Public Class cTCPClient2
                     res.m_szError = "Track Modified Since Last Store"
                 Case Else
                     res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eError
-                    res.m_szError = "Failed To Remove Track From Master: " & ccReceivedData.DataString
+                    res.m_szError = "Failed To Remove Track From Master: " & objReply.DataString
             End Select
         Else
             res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eError
-            res.m_szError = "Failed To Remove Track From Master " & ccReceivedData.Status
+            res.m_szError = "Failed To Remove Track From Master " & objReply.Status
         End If
 
         Return res
@@ -106,11 +106,11 @@ Partial Public Class cTCPClient2
 
         Call Log(m_szAppPath, eLogType.ClientCommLog, "In DeleteTrackFromMaster GUID: " & szTransID)
 
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.DeleteTrack, szTransID, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.DeleteTrack, szTransID, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
-            Select Case ccReceivedData.DataString
+            Select Case objReply.DataString
                 ' Both "OK" and "1" are accepted as success.
                 Case "OK"
                     res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eOK
@@ -120,11 +120,11 @@ Partial Public Class cTCPClient2
                     res.m_szError = String.Empty
                 Case Else
                     res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eError
-                    res.m_szError = "Failed To Delete Track From Master: " & ccReceivedData.DataString
+                    res.m_szError = "Failed To Delete Track From Master: " & objReply.DataString
             End Select
         Else
             res.m_eErrorCode = cStoreTrackResult.eNumErrorCodes.eError
-            res.m_szError = "Failed To Delete Track From Master " & ccReceivedData.Status
+            res.m_szError = "Failed To Delete Track From Master " & objReply.Status
         End If
 
         Return res
@@ -138,10 +138,10 @@ Partial Public Class cTCPClient2
 
         ' Shares the RemoveTrack job with RemoveTrackFromMaster but sends only the logoff flag,
         ' always False here, and the track name.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTrackName, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveTrack, bLogoffClerk & "," & szTrackName, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            If ccReceivedData.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            If objReply.DataString = "1" Then
                 Return True
             Else
                 Return False
@@ -158,10 +158,10 @@ Partial Public Class cTCPClient2
 
         Call Log(m_szAppPath, eLogType.ClientCommLog, "In RemoveBackupTrack FileName: " & szFileName)
 
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveBackupTrack, szFileName, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.RemoveBackupTrack, szFileName, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            If ccReceivedData.DataString = "1" Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            If objReply.DataString = "1" Then
                 Return True
             Else
                 Return False
@@ -272,7 +272,7 @@ Partial Public Class cTCPClient2
         Dim lMaxBuffer As Long = 60000
 
         Dim lBytesSent As Long = 0
-        Dim l As Long
+        Dim lTotalRead As Long
 
         Dim data(CInt(lMaxBuffer)) As Byte
 
@@ -291,8 +291,8 @@ Partial Public Class cTCPClient2
                 ' The last chunk shrinks to the bytes left, e.g. 130000 bytes go as 60000, 60000
                 ' and 10000. This keeps the array exactly the size to send, because WriteBytes
                 ' sends the whole array, not just lSent bytes.
-                If s.Length - l < lMaxBuffer Then
-                    lMaxBuffer = s.Length - l
+                If s.Length - lTotalRead < lMaxBuffer Then
+                    lMaxBuffer = s.Length - lTotalRead
                 End If
 
                 ReDim data(CInt(lMaxBuffer - 1))
@@ -307,7 +307,7 @@ Partial Public Class cTCPClient2
                     Exit Do
                 End If
 
-                l = l + lSent
+                lTotalRead = lTotalRead + lSent
 
                 If s.Length > 0 Then
                     'Send progress
@@ -355,12 +355,12 @@ Partial Public Class cTCPClient2
         ' The date goes as separate year, month, day, hour, minute and second numbers, so no date
         ' text format has to be agreed. Fields are comma-joined without escaping, so no value may
         ' contain a comma.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TALogonLogoff, iClerkID & "," & iType & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture) & "," & lCurrentJob & "," & dtNowDate.Year & "," & dtNowDate.Month & "," & dtNowDate.Day & "," & dtNowDate.Hour & "," & dtNowDate.Minute & "," & dtNowDate.Second, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TALogonLogoff, iClerkID & "," & iType & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture) & "," & lCurrentJob & "," & dtNowDate.Year & "," & dtNowDate.Month & "," & dtNowDate.Day & "," & dtNowDate.Hour & "," & dtNowDate.Minute & "," & dtNowDate.Second, RECIEVE_TIMEOUT_SECONDS)
 
         ' On a comms failure the record is only flagged, not decoded; otherwise cTimeAttendanceRec
         ' parses the reply text.
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            res.DecodeReplyString(ccReceivedData.DataString)
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            res.DecodeReplyString(objReply.DataString)
         Else
             res.m_bCommsError = True
         End If
@@ -375,10 +375,10 @@ Partial Public Class cTCPClient2
 
         Call Log(m_szAppPath, eLogType.ClientCommLog, "In TaStatus ClerkID " & iClerkID & " HoursTolerance " & dHoursTolerance)
 
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture), RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TAStatus, iClerkID & "," & dHoursTolerance.ToString(Globalization.CultureInfo.InvariantCulture), RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            res.DecodeReplyString(ccReceivedData.DataString)
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            res.DecodeReplyString(objReply.DataString)
         Else
             res.m_bCommsError = True
         End If
@@ -395,10 +395,10 @@ Partial Public Class cTCPClient2
 
         ' Field order here is day, month, year, then hour and minute, unlike the year-first order
         ' in TaLogonLogoff. Seconds are not sent.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TaLogoffByID, lDatabaseID & "," & iDay & "," & iMonth & "," & iYear & "," & iHour & "," & iMin, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.TaLogoffByID, lDatabaseID & "," & iDay & "," & iMonth & "," & iYear & "," & iHour & "," & iMin, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            res.DecodeReplyString(ccReceivedData.DataString)
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+            res.DecodeReplyString(objReply.DataString)
         Else
             res.m_bCommsError = True
         End If
@@ -424,22 +424,22 @@ Partial Public Class cTCPClient2
 
         ' Unlike the other jobs, these fields are joined with cTCPDataBuffer2.SEPERATOR rather
         ' than commas. A clerk ID of 0 is sent when no clerk is given.
-        Dim ccReceivedData As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.MoveTrack, szSourceTrackGUID & cTCPDataBuffer2.SEPERATOR & lToOffset & cTCPDataBuffer2.SEPERATOR & lClerkID, RECIEVE_TIMEOUT_SECONDS)
+        Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.MoveTrack, szSourceTrackGUID & cTCPDataBuffer2.SEPERATOR & lToOffset & cTCPDataBuffer2.SEPERATOR & lClerkID, RECIEVE_TIMEOUT_SECONDS)
 
-        If ccReceivedData.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
+        If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
 
             ' Field 0 is the result code. On 0, fields 3 to 6 carry the KPs, the KVs, the file
             ' name and the file size; fields 1 and 2 are not read here. Every non-zero code is
             ' reported as CommsError with its own message.
-            iErr = StringToInt(ccReceivedData(0))
+            iErr = StringToInt(objReply(0))
 
             Select Case iErr
                 Case 0
                     ret.eReturn = eNumTrackResultReturnCodes.TrackOK
-                    ret.szSentToKPs = ccReceivedData(3)
-                    ret.szSentToKVs = ccReceivedData(4)
-                    ret.szFileName = ccReceivedData(5)
-                    ret.lFileSize = ccReceivedData.GetDataArrayValue(6)
+                    ret.szSentToKPs = objReply(3)
+                    ret.szSentToKVs = objReply(4)
+                    ret.szFileName = objReply(5)
+                    ret.lFileSize = objReply.GetDataArrayValue(6)
                 Case 1
                     ret.eReturn = eNumTrackResultReturnCodes.CommsError
                     ret.szError = "Cannot Update TrackMaster Database"

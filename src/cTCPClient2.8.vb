@@ -13,7 +13,6 @@ Partial Public Class cTCPClient2
     ''' </summary>
     Private m_Recievebytebuffer() As Byte = New Byte(m_lRecieveBuffLen) {}
     Private m_szAppPath As String = String.Empty
-    Private m_bLocalFileComms As Boolean = False
 
     Private m_eDoRunJob_bOnThread As Boolean = False
     Private m_eDoRunJob_szData As String = String.Empty
@@ -53,19 +52,19 @@ Partial Public Class cTCPClient2
         Dim bTransHasEFT As Boolean = False
         Dim lClerkID As Long = 0
         Dim bIsEngineer As Boolean = False
-        Dim lCreateNewTrans As Integer = 0
-        Dim szTrackLocksName As String
+        Dim iReplyCode As Integer = 0
+        Dim szTypeText As String
 
         Select Case eType
-            Case EposDatabase.cTransaction.eTrackType.RoomSlip : szTrackLocksName = EposDatabase.cUsrTxt.Txt("Tab #1", lOffset.ToString)
-            Case EposDatabase.cTransaction.eTrackType.ClerkFloat : szTrackLocksName = EposDatabase.cUsrTxt.Txt("Clerk #1", lOffset.ToString)
-            Case EposDatabase.cTransaction.eTrackType.Table : szTrackLocksName = EposDatabase.cUsrTxt.Txt("Table #1", lOffset.ToString)
-            Case Else : szTrackLocksName = EposDatabase.cUsrTxt.Txt("Track #1", lOffset.ToString)
+            Case EposDatabase.cTransaction.eTrackType.RoomSlip : szTypeText = EposDatabase.cUsrTxt.Txt("Tab #1", lOffset.ToString)
+            Case EposDatabase.cTransaction.eTrackType.ClerkFloat : szTypeText = EposDatabase.cUsrTxt.Txt("Clerk #1", lOffset.ToString)
+            Case EposDatabase.cTransaction.eTrackType.Table : szTypeText = EposDatabase.cUsrTxt.Txt("Table #1", lOffset.ToString)
+            Case Else : szTypeText = EposDatabase.cUsrTxt.Txt("Track #1", lOffset.ToString)
         End Select
 
-        EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.ProxDebug, "In OpenTrack TypeText " & szTrackLocksName)
+        EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.ProxDebug, "In OpenTrack TypeText " & szTypeText)
 
-        objTrackResult.TrackDescription = szTrackLocksName
+        objTrackResult.TrackDescription = szTypeText
 
         If objCurrentClerk IsNot Nothing Then
             lClerkID = objCurrentClerk.ClerkID
@@ -98,8 +97,8 @@ Partial Public Class cTCPClient2
             ' The first reply field picks the outcome. 1 means locked or refused, with details. 2
             ' means the file is ready to download. 3 means multiple entries. 4 means the track is
             ' not on the master. Anything else is treated as a comms error.
-            lCreateNewTrans = StringToInt(objRecieveBuffer(0))
-            Select Case lCreateNewTrans
+            iReplyCode = StringToInt(objRecieveBuffer(0))
+            Select Case iReplyCode
                 Case 1
                     objTrackResult.eReturn = cTCPClient2.eNumTrackResultReturnCodes.CommsError
                     ' The lock details grow with each optional field. Each later index is read
@@ -729,9 +728,7 @@ Partial Public Class cTCPClient2
     ''' Unlike InitJob, this does not try to reconnect. It returns False when the socket is down. A
     ''' Nothing payload is sent as an empty packet of the given type.
     ''' </summary>
-    Private Function DataTransmit(ByVal szData As String, Optional ByVal cStartChar As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
-        Dim bResult As Boolean = False
-
+    Private Function DataTransmit(ByVal szData As String, Optional ByVal ePacketType As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
         If Not Me.m_objClientSocket.Connected Then
             EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.Exceptions, "cTCPCLient DataTransmit Client Not Connected")
             Return False
@@ -741,11 +738,9 @@ Partial Public Class cTCPClient2
 
             ' The string is converted to bytes and wrapped by CreateSendBuff with the packet type,
             ' so the master can tell job, data and disconnect packets apart.
-            Dim sendbuff() As Byte = cTCPSession.CreateSendBuff(cTCPServer2.ConvertStringToByteArray(szData), cStartChar)
+            Dim sendbuff() As Byte = cTCPSession.CreateSendBuff(cTCPServer2.ConvertStringToByteArray(szData), ePacketType)
 
-            bResult = Me.m_objClientSocket.WriteBytes(sendbuff)
-
-            Return bResult
+            Return Me.m_objClientSocket.WriteBytes(sendbuff)
 
         End If 'End ELSE Not m_objClientSocket.Connected
 
@@ -754,14 +749,11 @@ Partial Public Class cTCPClient2
     ''' <summary>
     ''' The byte overload skips the log entry when not connected and wraps the bytes as they are.
     ''' </summary>
-    Private Function DataTransmit(ByVal arrDataBuff() As Byte, Optional ByVal cStartChar As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
-        Dim bResult As Boolean
-
+    Private Function DataTransmit(ByVal arrDataBuff() As Byte, Optional ByVal ePacketType As cTCPServer2.PacketTypes = cTCPServer2.PacketTypes.NORMAL) As Boolean
         If Not Me.m_objClientSocket.Connected Then Return False
 
-        Dim sendbuff() As Byte = cTCPSession.CreateSendBuff(arrDataBuff, cStartChar)
-        bResult = Me.m_objClientSocket.WriteBytes(sendbuff)
-        Return bResult
+        Dim sendbuff() As Byte = cTCPSession.CreateSendBuff(arrDataBuff, ePacketType)
+        Return Me.m_objClientSocket.WriteBytes(sendbuff)
 
     End Function
 

@@ -223,7 +223,7 @@ Partial Public Class cTCPClient2
             Dim objFolio As cExternalDeviceRoomComms.cPostToRoomResult.cFolioResult = Nothing
             Dim arrRet() As cExternalDeviceRoomComms.cPostToRoomResult.cFolioResult = Nothing
             Dim bQues As Boolean = False
-            Dim iLine As Integer
+            Dim iCharPos As Integer
             Dim iLen As Integer
             Dim aryResults As ArrayList
             Dim szItem As String
@@ -235,7 +235,7 @@ Partial Public Class cTCPClient2
             ' Descriptions of 0 or 1 characters give Nothing.
             If m_bError = False OrElse m_szErrorDesc.Length <= 1 Then Return Nothing
 
-            iLine = 1
+            iCharPos = 1
             aryResults = New ArrayList
             szItem = String.Empty
             For Each szChar In m_szErrorDesc
@@ -243,7 +243,7 @@ Partial Public Class cTCPClient2
                 ' The description is read as fixed 16-character fields, each trimmed. A trailing
                 ' run shorter than 16 is dropped, so a 40-character description yields two fields
                 ' and loses its last 8 characters.
-                If iLine = 16 Then
+                If iCharPos = 16 Then
                     szItem = Trim(szItem)
                     If szItem.Length > 0 Then
                         ' A field of exactly "?" marks the text as a folio list. Without one the
@@ -255,9 +255,9 @@ Partial Public Class cTCPClient2
                         End If
                     End If
                     szItem = String.Empty
-                    iLine = 1
+                    iCharPos = 1
                 Else
-                    iLine = iLine + 1
+                    iCharPos = iCharPos + 1
                 End If
 
             Next

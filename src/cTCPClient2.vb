@@ -20,7 +20,7 @@ Partial Public Class cTCPClient2
 
     ''' <summary>
     ''' Reading this property has side effects. It sends a PINGBACK packet, waits up to 5 seconds
-    ''' for a PACKETOK reply, and disconnects the socket if the ping fails.
+    ''' for a OK reply, and disconnects the socket if the ping fails.
     ''' </summary>
     Public ReadOnly Property ConnectedWithPingBack() As Boolean
         Get
@@ -77,7 +77,7 @@ Partial Public Class cTCPClient2
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.CompleteReportData, CStr(iEcrNo) & Chr(4) & szReport, RECIEVE_TIMEOUT_SECONDS)
         If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
             ' Only "1" in field 0 means the report was completed. Any other value, or any comms
-            ' status other than PACKETOK, returns False.
+            ' status other than OK, returns False.
             If objReply(0) = "1" Then
                 bResult = True
             Else
@@ -142,7 +142,7 @@ Partial Public Class cTCPClient2
                     End If
                 End If
             End If
-            ' The call succeeds on any PACKETOK, whether or not the clock was set.
+            ' The call succeeds on any OK, whether or not the clock was set.
             bResult = True
         Else
             bResult = False
@@ -169,7 +169,7 @@ Partial Public Class cTCPClient2
         EposDatabase.cLog.Log(m_szAppPath, EposDatabase.cLog.eLogType.TCPClient, "In SetWorkingFolder folderPath " & folderPath)
         Dim bResult As Boolean
         ' The path is Base64-encoded for the same reason as in UpdateDbConfig. Success depends
-        ' only on a PACKETOK reply.
+        ' only on a OK reply.
         Dim szEncoded As String = EposDatabase.cUtilities.ToBase64String(folderPath)
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.SetWorkingFolder, szEncoded, 10)
         If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
@@ -270,7 +270,7 @@ Partial Public Class cTCPClient2
         ' sent as "True" or "False".
         Dim objReply As cTCPDataBuffer2 = InitJob(cTCPServer2.IRCJobTypes.EndOfSessionMarker, szGUID & Chr(31) & szLocation & Chr(31) & CStr(dtBusDate.Day) & Chr(31) & CStr(dtBusDate.Month) & Chr(31) & CStr(dtBusDate.Year) & Chr(31) & CStr(iSessionNo) & Chr(31) & CStr(iTillNo) & Chr(31) & CStr(iNewSessionNo) & Chr(31) & CStr(bSelected) & Chr(31) & CStr(bSessionsFromTill), RECIEVE_TIMEOUT_SECONDS)
         ' Success requires the whole reply to be exactly "1". Any other text counts as failure
-        ' even with PACKETOK.
+        ' even with OK.
         If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK AndAlso objReply.DataString = "1" Then
             bResult = True
         End If
@@ -527,7 +527,7 @@ Partial Public Class cTCPClient2
     Public Function ClearBackOfficeReport(ByVal szReport As String) As Return_Result
         Dim objResult As New Return_Result
         objResult.szError = String.Empty
-        ' The status starts as NOTCONNECTED and changes only on PACKETOK. Every failure, whatever
+        ' The status starts as NOTCONNECTED and changes only on OK. Every failure, whatever
         ' its real cause, is reported as NOTCONNECTED.
         objResult.eStatus = cTCPDataBuffer2.enumStatusTypes.NOTCONNECTED
         Dim eReport As EposDatabase.cReportTotals.eNumReports = Nothing
@@ -575,7 +575,7 @@ Partial Public Class cTCPClient2
         ' Room enquiries wait 10 seconds instead of the usual 30.
         objReply = InitJob(cTCPServer2.IRCJobTypes.GetRoomInfo, szSend, 10)
         If objReply.Status = cTCPDataBuffer2.enumStatusTypes.OK Then
-            ' For a PACKETOK reply, DecodePacket decides success and error details. Only comms
+            ' For a OK reply, DecodePacket decides success and error details. Only comms
             ' failures set the error description here.
             objResult.DecodePacket(objReply.DataString)
         Else
